@@ -1,0 +1,9 @@
+namespace AcnViewerControl
+{
+    /// <summary>
+    /// Holds no members.
+    /// </summary>
+    class Transform
+    {
+    }
+}

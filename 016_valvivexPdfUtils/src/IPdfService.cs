@@ -1,0 +1,6 @@
+namespace valvivex.Pdf.Utils
+{
+    public interface IPdfService : IPdfAttachments, IPdfSignature, IPdfGenerator
+    {
+    }
+}
