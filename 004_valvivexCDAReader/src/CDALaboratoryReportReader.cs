@@ -818,7 +818,7 @@ namespace valvivex.CDA.Reader
 			protected bool TryGetExaminationData(XDocument document, List<string> codesSystem, out string examinationCode, out string examinationDescription, out string examinationCodeSystem, out string examinationCodeSystemName)
 			{
                 examinationCode = examinationDescription = examinationCodeSystem = examinationCodeSystemName = null;
-				CDAItems[] ca = new CDAItems[0], cmatch = null;
+				CDAItems[] ca = new CDAItems[0]; CDAItems cmatch = null;
                 if (document != null && document.Root != null)
 				{
 					XDocument current_Root = document;
