@@ -13,8 +13,8 @@ namespace quariRa
     public class Licensing : ILicensing
     {
         AttivazioneModel ModelAttivazione = new AttivazioneModel();
-        Asset asset;
-        Cliente cliente;
+        Model.Asset asset;
+        Model.Cliente cliente;
 
         #region IIntegraLicensing Members
         public string CheckLicense(string prms)

@@ -66,7 +66,7 @@ namespace quariRa.Common
             try
             {
                 ServicePointManager.Expect100Continue = false;
-                EndpointAddress address = new EndpointAddress("http://usermanager.example/hdaws/UserManager.asmx");
+                EndpointAddress address = new EndpointAddress(System.Configuration.ConfigurationManager.AppSettings["UserManagerUrl"] ?? "http://usermanager.example/hdaws/UserManager.asmx");
 
                 BasicHttpBinding bind = new BasicHttpBinding();
                 UserManagerSoap userMan = new UserManagerSoapClient(bind, address);
