@@ -49,7 +49,7 @@ namespace valvivex.it.LiveUpdates
     public class UpdatesManager
     {
 
-        public readonly string SERVICE_URL = "http://updates.example/checkupdates/";
+        public readonly string SERVICE_URL = System.Configuration.ConfigurationManager.AppSettings["SERVICE_URL"] ?? "http://updates.example/checkupdates/";
 
         #region Public Method
 

@@ -1,0 +1,2 @@
+global using ServiceStack;
+namespace ServiceStack.ServiceClient.Web { }
