@@ -19,7 +19,7 @@ Public Class Data_Parametri
         Dim resultado As New Data_Parametri()
 
 
-        resultado = Load(ConfigParametri, tipo, errorMessage)
+        resultado = MyBase.Load(ConfigParametri, tipo, errorMessage)
         ' Both tests use And, so both dimensions must exceed the limits, and the working area
         ' excludes the taskbar. A 1024x768 screen with a 40-pixel taskbar has a 1024x728 area and
         ' gets 2. A 1366x600 area gets 1, because 600 is not above 600.

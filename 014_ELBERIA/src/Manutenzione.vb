@@ -71,7 +71,7 @@ Public Class manutenzione
             ' The forced-upgrade flag is cleared only when the recorded version reaches the
             ' release. CInt rounds the Single, so 105.0 matches a release of 105.
             If Release_DB_Assistiti = CInt(versione) Then db.Config.aggiornamento_forzato = False
-            Dim ris As String = db.Config.Update_Version(db, Global.DFDenums.DB.tipo_database.pazienti)
+            Dim ris As String = db.Config.Update_Version(db, [Global].DFDenums.DB.tipo_database.pazienti)
             If ris <> "OK" Then
                 MessageBox.Show(Form.ActiveForm, "Errore in aggiornamento versione" & vbCrLf & vbCrLf & ris, "Errore in aggiornamento struttura database", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return "KO"
@@ -231,7 +231,7 @@ Public Class manutenzione
         ''' </summary>
         Public Shared Function Aggiorna_Versione_Prontuario(versione As Single, ByRef db As SQL) As String
             db.Config.versione = versione
-            Dim ris As String = db.Config.Update_Version(db, Global.DFDenums.DB.tipo_database.prontuario)
+            Dim ris As String = db.Config.Update_Version(db, [Global].DFDenums.DB.tipo_database.prontuario)
             If ris <> "OK" Then
                 MessageBox.Show(Form.ActiveForm, "Errore in aggiornamento versione" & vbCrLf & vbCrLf & ris, "Errore in aggiornamento struttura database", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return "KO"

@@ -18,7 +18,7 @@ Public Class MetadatiPrestazione
             Dim tp As String = ""
             ' Only "P" and "S" are recognised. Any other code, or a missing key, gives
             ' Non_Specificato.
-            If Me.tryGetPropertyValue(Of String)(enMetadataID.Tipo_accesso, tp) Then
+            If Me.tryGetPropertyValue(Of String)(enMetadataID.sTipoAccesso, tp) Then
                 Select Case tp
                     Case "P"
                         Return enTipoAccesso.Prima_visita
@@ -36,7 +36,7 @@ Public Class MetadatiPrestazione
             Dim obb As Integer = -1
             ' Codes 0, 1 and 2 map to the three modes. Any other value, or a missing key, gives
             ' Non_Specificato.
-            If Me.tryGetPropertyValue(Of Integer)(enMetadataID.Obbligatorieta_tipo_accesso, obb) Then
+            If Me.tryGetPropertyValue(Of Integer)(enMetadataID.ObbligatorietaTipoAccesso, obb) Then
                 Select Case obb
                     Case 0
                         Return enObbligatorietaTipoAccesso.Forza_TipoAccesso
@@ -56,7 +56,7 @@ Public Class MetadatiPrestazione
             Dim applic As Integer = -1
             ' Only 1 and 2 restrict by sex. Any other value, or a missing key, means the service
             ' applies to both.
-            If Me.tryGetPropertyValue(Of Integer)(enMetadataID.A_Sesso, applic) Then
+            If Me.tryGetPropertyValue(Of Integer)(enMetadataID.nApplicazSesso, applic) Then
                 Select Case applic
                     Case 1
                         Return enApplicabilitaSesso.Maschi
@@ -76,7 +76,7 @@ Public Class MetadatiPrestazione
     Public ReadOnly Property NumeroMaxPrestazioni As Integer
         Get
             Dim nmp As Integer = Integer.MaxValue
-            If Me.tryGetPropertyValue(Of Integer)(enMetadataID.A_Sesso, nmp) Then
+            If Me.tryGetPropertyValue(Of Integer)(enMetadataID.NumeroMaxPrestazioni, nmp) Then
                 Return nmp
             Else
                 Return nmp
@@ -89,7 +89,7 @@ Public Class MetadatiPrestazione
             Dim cod As String = ""
             ' The value is a list of codes separated by "|", for example "B|U" gives Breve Or
             ' Urgente. "NOP" explicitly means no priority is allowed.
-            If Me.tryGetPropertyValue(Of String)(enMetadataID.Priorita_Utilizzabili, cod) Then
+            If Me.tryGetPropertyValue(Of String)(enMetadataID.ListaPriorita, cod) Then
                 If cod = "NOP" Then
                     Return enListaPrioritaUtilizzabile.Nessuna
                 Else
@@ -121,7 +121,7 @@ Public Class MetadatiPrestazione
     Public ReadOnly Property PrioritaConsentita(ByVal codice_priorita As String) As Boolean
         Get
             Dim cod As String = ""
-            If Me.tryGetPropertyValue(Of String)(enMetadataID.Priorita_Utilizzabili, cod) Then
+            If Me.tryGetPropertyValue(Of String)(enMetadataID.ListaPriorita, cod) Then
                 ' The priority code is checked only when it is not empty, so an empty code still
                 ' passes under "NOP", because Contains("") is True.
                 If cod = "NOP" And codice_priorita <> "" Then Return False
@@ -144,7 +144,7 @@ Public Class MetadatiPrestazione
     Public ReadOnly Property IgnoraCasellaAltro As Boolean
         Get
             Dim ret As Boolean = False
-            If Me.tryGetPropertyValue(Of Boolean)(enMetadataID.Ignora_Casella_Altro, ret) Then
+            If Me.tryGetPropertyValue(Of Boolean)(enMetadataID.IgnoraCasellaAltro, ret) Then
                 Return ret
             End If
             Return ret
@@ -154,7 +154,7 @@ Public Class MetadatiPrestazione
     Public ReadOnly Property PNGLA As Boolean
         Get
             Dim ret As Boolean = False
-            If Me.tryGetPropertyValue(Of Boolean)(enMetadataID.PNGLA, ret) Then
+            If Me.tryGetPropertyValue(Of Boolean)(enMetadataID.lPNGLA, ret) Then
                 Return ret
             End If
             Return ret
@@ -164,7 +164,7 @@ Public Class MetadatiPrestazione
     Public ReadOnly Property UnicaInRicetta As Boolean
         Get
             Dim ret As Boolean = False
-            If Me.tryGetPropertyValue(Of Boolean)(enMetadataID.Unica_in_ricetta, ret) Then
+            If Me.tryGetPropertyValue(Of Boolean)(enMetadataID.UnicaInRicetta, ret) Then
                 Return ret
             End If
             Return ret
@@ -174,7 +174,7 @@ Public Class MetadatiPrestazione
     Public ReadOnly Property SoloResidenti As Boolean
         Get
             Dim ret As Boolean = False
-            If Me.tryGetPropertyValue(Of Boolean)(enMetadataID.Solo_residenti, ret) Then
+            If Me.tryGetPropertyValue(Of Boolean)(enMetadataID.SoloResidenti, ret) Then
                 Return ret
             End If
             Return ret
@@ -215,7 +215,7 @@ Public Class MetadatiPrestazione
     Public ReadOnly Property NotePDTA As String
         Get
             Dim ret As String = ""
-            If Me.tryGetPropertyValue(Of String)(enMetadataID.Note_pdta, ret) Then
+            If Me.tryGetPropertyValue(Of String)(enMetadataID.NotePDTA, ret) Then
                 Return ret
             End If
             Return ret
@@ -236,7 +236,7 @@ Public Class MetadatiPrestazione
     Public ReadOnly Property Conflitti As String
         Get
             Dim sr As String = ""
-            If Me.tryGetPropertyValue(Of String)(enMetadataID.Conflitti_pdta, sr) Then
+            If Me.tryGetPropertyValue(Of String)(enMetadataID.Conflitti, sr) Then
                 Return sr
             Else
                 Return sr
@@ -248,7 +248,7 @@ Public Class MetadatiPrestazione
     Public ReadOnly Property InibizioneDM As Boolean
         Get
             Dim sr As Boolean = False
-            If Me.tryGetPropertyValue(Of Boolean)(enMetadataID.Inibizioni_dm, sr) Then
+            If Me.tryGetPropertyValue(Of Boolean)(enMetadataID.InibizioneDM, sr) Then
                 Return sr
             Else
                 Return sr

@@ -122,7 +122,7 @@ Public Class Record_Agenda
         ' rowguid. Moving an appointment to another date or hour therefore gives the row a new
         ' rowguid in the table, and this object keeps the old one.
         strSQL = "UPDATE seltaren_agenda set " _
-                    & "rowguid = '{" & SQL.vguid(Format(data, "dd/MM/yyyy") & ora_inizio.ToString & "0") & "}'" _
+                    & "rowguid = '{" & SQL.vguid(Format(data, "dd/MM/yyyy") & ora_inizio.ToString & "0").ToString & "}'" _
                     & ",data = " & ValidateData.SQLDateTime(data) _
                     & ",appuntamento = " & ValidateData.SQLString(appuntamento, 0, True) _
                     & ",note = " & ValidateData.SQLString(note, 0, True) _

@@ -65,7 +65,7 @@ Public Class Record_Annotazioni
         rc = DB.execCommand(strSQL)
         If rc <> "OK" Then Return rc
         rc = Me.Update(DB, loggable)
-        log_line.scrivi_log(Me.inserimento_data, "seltaren_annotazioni", Me.rowguid, strSQL, rc, loggable, Global.GB.log_inserts, Global.GB.log_inserts_file, DB)
+        log_line.scrivi_log(Me.inserimento_data, "seltaren_annotazioni", Me.rowguid, strSQL, rc, loggable, [Global].GB.log_inserts, [Global].GB.log_inserts_file, DB)
         Return rc
     End Function
 
@@ -78,7 +78,7 @@ Public Class Record_Annotazioni
         rc = DB.execCommand(strSQL)
         If rc <> "OK" Then Return rc
         rc = UpdateNet(DB, False, loggable)
-        log_line.scrivi_log(Me.inserimento_data, "seltaren_annotazioni", Me.rowguid, strSQL, rc, loggable, Global.GB.log_inserts, Global.GB.log_inserts_file, DB)
+        log_line.scrivi_log(Me.inserimento_data, "seltaren_annotazioni", Me.rowguid, strSQL, rc, loggable, [Global].GB.log_inserts, [Global].GB.log_inserts_file, DB)
         Return rc
     End Function
 
@@ -109,7 +109,7 @@ Public Class Record_Annotazioni
         rc = DB.execCommand(strSQL)
         ' Restores the plain text after the write, so the object stays readable to callers.
         If DB.Archivio_Rete <> "" Then Me.decode()
-        log_line.scrivi_log(Me.aggiornamento_data, "seltaren_annotazioni", Me.rowguid, strSQL, rc, loggable, Global.GB.log_updates, Global.GB.log_updates_file, DB)
+        log_line.scrivi_log(Me.aggiornamento_data, "seltaren_annotazioni", Me.rowguid, strSQL, rc, loggable, [Global].GB.log_updates, [Global].GB.log_updates_file, DB)
         Return rc
     End Function
     Public Function Delete(ByRef DB As SQL, Optional ByVal tipo_canc As String = "AUT") As String Implements INetRecord.Delete
@@ -125,7 +125,7 @@ Public Class Record_Annotazioni
 
         Dim strSQL As String = "DELETE FROM seltaren_annotazioni  WHERE rowguid = '{" & rowguid.ToString & "}'"
         rc = DB.execCommand(strSQL)
-        log_line.scrivi_log(Me.aggiornamento_data, "seltaren_annotazioni", Me.rowguid, strSQL, rc, loggable, Global.GB.log_deletes, Global.GB.log_deletes_file, DB)
+        log_line.scrivi_log(Me.aggiornamento_data, "seltaren_annotazioni", Me.rowguid, strSQL, rc, loggable, [Global].GB.log_deletes, [Global].GB.log_deletes_file, DB)
         If rc <> "OK" Then Return rc
 
         'Insert Deleted record info

@@ -120,9 +120,9 @@ Public Class Record_Config
         rc = DB.ExecCommand(sql)
         Return rc
     End Function
-    Public Function Update_Version(ByRef DB As SQL, ByVal tipo_db As Global.DFDenums.DB.tipo_database) As String
+    Public Function Update_Version(ByRef DB As SQL, ByVal tipo_db As [Global].DFDenums.DB.tipo_database) As String
         Dim forzo As Boolean
-        If tipo_db = Global.DFDenums.DB.tipo_database.pazienti Then
+        If tipo_db = [Global].DFDenums.DB.tipo_database.pazienti Then
             ' The threshold is read from DB.Config, not from this record. While forzo is true,
             ' the UPDATE sets only versione and leaves aggiornamento_forzato out.
             forzo = (DB.Config.versione < 97)

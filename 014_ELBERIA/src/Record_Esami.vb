@@ -1,4 +1,4 @@
-Imports nuovaPrescrizione
+Imports ELBERIA.nuovaPrescrizione
 Public Class Record_Esami
     Inherits ELBERIA.SerializableData
     Implements INetRecord

@@ -262,12 +262,12 @@ Public Class Record_Esami_Temp
                                                                                  Optional ByVal invalidita As Boolean = True, Optional ByVal gravidanza As Boolean = True, Optional ByVal includi_tutte_048_rare As Boolean = False) As Dictionary(Of String, Record_Esenzione)
         Get
             ' With no active patient the result is an empty dictionary, never Nothing.
-            If get_pazienteAttivo(True) Is Nothing Then Return New Dictionary(Of String, Record_Esenzione)
+            If pazienteAttivo(True) Is Nothing Then Return New Dictionary(Of String, Record_Esenzione)
 
             Dim tmp_0 As New Dictionary(Of String, Record_Esenzione)
 
             'aggiunta applicata solo a quelle generiche dei medici di base: 0-14 anni leggi 415 del 2011
-            Dim dizionario As List(Of Record_Esenzione) = (From es In get_pazienteAttivo(True).esenzioni_applicabili.Values _
+            Dim dizionario As List(Of Record_Esenzione) = (From es In pazienteAttivo(True).esenzioni_applicabili.Values _
                                                  Where (es.scadenza > Today Or es.scadenza = CDate("01/01/1800")) And (es.totale = Record_Esenzione_Base.EnumTipoEsenzioneTotale.Esami Or es.totale = Record_Esenzione_Base.EnumTipoEsenzioneTotale.Tutti) _
                                                   Select es).ToList()
 
@@ -281,13 +281,13 @@ Public Class Record_Esami_Temp
             ' "VS" exams are matched by their database code, and all other types by their DM96
             ' code, so both fields must be filled for the matching type.
             If Me.tipo = "VS" Then
-                lista_ese_associate = Record_tab_esenzioni_prestazioni.codici_esenzioni_associabili_esame(GB, Me.codice_banca_dati, get_pazienteAttivo(True).rowguid)
+                lista_ese_associate = Record_tab_esenzioni_prestazioni.codici_esenzioni_associabili_esame(GB, Me.codice_banca_dati, pazienteAttivo(True).rowguid)
             Else
-                lista_ese_associate = Record_tab_esenzioni_prestazioni.codici_esenzioni_associabili_esame(GB, Me.codice_dm96, get_pazienteAttivo(True).rowguid)
+                lista_ese_associate = Record_tab_esenzioni_prestazioni.codici_esenzioni_associabili_esame(GB, Me.codice_dm96, pazienteAttivo(True).rowguid)
             End If
 
             'aggiunge le altre esenzioni
-            For Each es048 As Record_Esenzione In get_pazienteAttivo(True).esenzioni_applicabili.Values
+            For Each es048 As Record_Esenzione In pazienteAttivo(True).esenzioni_applicabili.Values
                 ' Exemptions limited to exams, or to drugs and exams, are added only if the exam
                 ' lists them as associable. Rare ones ("RA", or a code starting with 048) also
                 ' pass when includi_tutte_048_rare is set. An expiry of 01/01/1800 means no

@@ -540,7 +540,7 @@ Public Class Record_Immunizzazione
         Try
             ' The ASL code must be exactly 6 characters after trimming. Only the part from the 4th
             ' character onward is used, e.g. "ABC123" gives "123".
-            If (obj_Titolare.Codice_ASL Is Nothing OrElse obj_Titolare.Codice_ASL.Trim.Length <> 6) Then
+            If (GB.obj_Titolare.Codice_ASL Is Nothing OrElse GB.obj_Titolare.Codice_ASL.Trim.Length <> 6) Then
                 Throw New Exception("Il codice ASL del titolare non è stato compilato correttamente nella configurazione dei dati del titolare")
             End If
 
@@ -548,8 +548,8 @@ Public Class Record_Immunizzazione
             ' separator, e.g. "A-B" gives "...AB".
             Dim campagna() As String = campagna_vaccinale.Split("-")
             If campagna.Length <> 2 Then Throw New Exception("Non è stato indicato un valore corretto per la campagna vaccinale")
-            codice_report_vaccinazioni = Mid(obj_Titolare.Codice_ASL, 4) &
-                obj_Titolare.Codice_Fiscale_Titolare &
+            codice_report_vaccinazioni = Mid(GB.obj_Titolare.Codice_ASL, 4) &
+                GB.obj_Titolare.Codice_Fiscale_Titolare &
                 campagna(0) &
                 campagna(1)
 

@@ -112,7 +112,7 @@ Public Class Record_Monitoraggio
             Return rc
         End If
         rc = Update(DB, loggable:=loggable)
-        log_line.scrivi_log(inserimento_data, TableName, rowguid, str_sql, rc, loggable, Global.GB.log_inserts, Global.GB.log_inserts_file, DB)
+        log_line.scrivi_log(inserimento_data, TableName, rowguid, str_sql, rc, loggable, [Global].GB.log_inserts, [Global].GB.log_inserts_file, DB)
         Return rc
     End Function
 
@@ -132,7 +132,7 @@ Public Class Record_Monitoraggio
             Return rc
         End If
         rc = UpdateNet(DB, loggable:=loggable)
-        log_line.scrivi_log(inserimento_data, TableName, rowguid, str_sql, rc, loggable, Global.GB.log_inserts, Global.GB.log_inserts_file, DB)
+        log_line.scrivi_log(inserimento_data, TableName, rowguid, str_sql, rc, loggable, [Global].GB.log_inserts, [Global].GB.log_inserts_file, DB)
         Return rc
     End Function
 #End Region
@@ -166,7 +166,7 @@ Public Class Record_Monitoraggio
 			If DB.Archivio_Rete <> "" Then
 				decode()
 			End If
-            log_line.scrivi_log(aggiornamento_data, TableName, rowguid, str_sql, rc, loggable, Global.GB.log_updates, Global.GB.log_updates_file, DB)
+            log_line.scrivi_log(aggiornamento_data, TableName, rowguid, str_sql, rc, loggable, [Global].GB.log_updates, [Global].GB.log_updates_file, DB)
 			Return rc
 		End If
 	End Function
@@ -186,7 +186,7 @@ Public Class Record_Monitoraggio
         Dim str_sql As String = "DELETE FROM " & TableName & "  WHERE rowguid = '{" & rowguid.ToString & "}'"
         rc = DB.ExecCommand(str_sql)
         ' The attempt is logged before rc is checked, so failed deletions are logged too.
-        log_line.scrivi_log(aggiornamento_data, TableName, rowguid, str_sql, rc, loggable, Global.GB.log_deletes, Global.GB.log_deletes_file, DB)
+        log_line.scrivi_log(aggiornamento_data, TableName, rowguid, str_sql, rc, loggable, [Global].GB.log_deletes, [Global].GB.log_deletes_file, DB)
         If rc <> "OK" Then
             Return rc
         End If

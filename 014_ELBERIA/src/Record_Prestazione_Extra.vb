@@ -185,7 +185,7 @@ Public Class Record_Prestazione_Extra
 
         rc = Update(DB, loggable)
 
-        log_line.scrivi_log(inserimento_data, TableName, rowguid, strInsert, rc, loggable, log_inserts, log_inserts_file, DB)
+        log_line.scrivi_log(inserimento_data, TableName, rowguid, strInsert, rc, loggable, GB.log_inserts, GB.log_inserts_file, DB)
 
         Return rc
 
@@ -211,7 +211,7 @@ Public Class Record_Prestazione_Extra
         ' with the current time and user.
         rc = UpdateNet(DB, False, loggable)
 
-        log_line.scrivi_log(inserimento_data, TableName, rowguid, strInsert, rc, loggable, log_inserts, log_inserts_file, DB)
+        log_line.scrivi_log(inserimento_data, TableName, rowguid, strInsert, rc, loggable, GB.log_inserts, GB.log_inserts_file, DB)
 
         Return rc
 
@@ -289,7 +289,7 @@ Public Class Record_Prestazione_Extra
             ' whatever rc the statement returned.
             decode()   'decodifico tutti i capi codificabili
         End If
-        log_line.scrivi_log(aggiornamento_data, TableName, rowguid, strUpdate, rc, loggable, log_updates, log_updates_file, DB)
+        log_line.scrivi_log(aggiornamento_data, TableName, rowguid, strUpdate, rc, loggable, GB.log_updates, GB.log_updates_file, DB)
         Return rc
     End Function
 
@@ -308,7 +308,7 @@ Public Class Record_Prestazione_Extra
         rc = DB.ExecCommand(strDelete)
 
         ' The delete is logged whether or not it succeeded.
-        log_line.scrivi_log(aggiornamento_data, TableName, rowguid, strDelete, rc, loggable, log_deletes, log_deletes_file, DB)
+        log_line.scrivi_log(aggiornamento_data, TableName, rowguid, strDelete, rc, loggable, GB.log_deletes, GB.log_deletes_file, DB)
 
         If rc <> "OK" Then
             Return rc

@@ -259,7 +259,7 @@ Public Class Record_Ricette
         For Each ricetta In listaFarmaciPrescrizione(Me.rowguid, DB).Values
             rc = ricetta.Delete(DB, tipo_canc, loggable)
             If ricetta.rc <> "OK" Then
-                Global.LogApplicativo.Error(String.Format("Non è stato possibile cancellare da seltaren_ricette_dettaglio il record con guid {0} associato alla prescrizione {1}", ricetta.rowguid, Me.rowguid) & vbCrLf & rc)
+                [Global].LogApplicativo.Error(String.Format("Non è stato possibile cancellare da seltaren_ricette_dettaglio il record con guid {0} associato alla prescrizione {1}", ricetta.rowguid, Me.rowguid) & vbCrLf & rc)
                 errore = True
             End If
         Next

@@ -106,7 +106,7 @@ Public Class Record_Ricoveri_Icd
         ' scrivo il record in locale
         rc = Update(DB, loggable)
         ' The logged statement is the INSERT, but rc is the result of the Update that followed it.
-        log_line.scrivi_log(inserimento_data, TableName, rowguid, strSQL, rc, loggable, log_inserts, log_inserts_file, DB)
+        log_line.scrivi_log(inserimento_data, TableName, rowguid, strSQL, rc, loggable, GB.log_inserts, GB.log_inserts_file, DB)
         Return rc
     End Function
 
@@ -130,7 +130,7 @@ Public Class Record_Ricoveri_Icd
 
         ' scrivo il record in locale
         rc = UpdateNet(DB, False, loggable)
-        log_line.scrivi_log(inserimento_data, TableName, rowguid, strSQL, rc, loggable, log_inserts, log_inserts_file, DB)
+        log_line.scrivi_log(inserimento_data, TableName, rowguid, strSQL, rc, loggable, GB.log_inserts, GB.log_inserts_file, DB)
         Return rc
     End Function
 
@@ -227,7 +227,7 @@ Public Class Record_Ricoveri_Icd
             ' sono connesso al database di rete riscrivo in locale in chiaro il record (decodificato)
             decode()
         End If
-        log_line.scrivi_log(aggiornamento_data, TableName, rowguid, strSQL, rc, loggable, log_updates, log_updates_file, DB)
+        log_line.scrivi_log(aggiornamento_data, TableName, rowguid, strSQL, rc, loggable, GB.log_updates, GB.log_updates_file, DB)
         Return rc
     End Function
 
@@ -261,7 +261,7 @@ Public Class Record_Ricoveri_Icd
                                 " WHERE rowguid = '{" & rowguid.ToString & "}'"
         rc = DB.ExecCommand(strSQL)
         ' The log is written before rc is checked, so failed deletes are logged too.
-        log_line.scrivi_log(aggiornamento_data, TableName, rowguid, strSQL, rc, loggable, log_deletes, log_deletes_file, DB)
+        log_line.scrivi_log(aggiornamento_data, TableName, rowguid, strSQL, rc, loggable, GB.log_deletes, GB.log_deletes_file, DB)
         If rc <> "OK" Then
             Return rc
         End If

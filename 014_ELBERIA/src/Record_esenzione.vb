@@ -389,6 +389,7 @@ Partial Public Class Record_Esenzione
             aggiornamento_data = Now()
             aggiornamento_medico = GB.UtenteAttivo.codice_fiscale
         End If
+        Return modificato
 
     End Function
     ''' <summary>

@@ -11,10 +11,10 @@ Public Class Tab_Priorita
 
     Public Sub New()
         ' Without arguments all four priorities are allowed; Nessuna is not included.
-        Me.New(Global.DFDenums.enListaPrioritaUtilizzabile.Programmata Or Global.DFDenums.enListaPrioritaUtilizzabile.Breve Or Global.DFDenums.enListaPrioritaUtilizzabile.Differita Or Global.DFDenums.enListaPrioritaUtilizzabile.Urgente)
+        Me.New([Global].DFDenums.enListaPrioritaUtilizzabile.Programmata Or [Global].DFDenums.enListaPrioritaUtilizzabile.Breve Or [Global].DFDenums.enListaPrioritaUtilizzabile.Differita Or [Global].DFDenums.enListaPrioritaUtilizzabile.Urgente)
     End Sub
 
-    Public Sub New(ByVal prioritaConsentite As Global.DFDenums.enListaPrioritaUtilizzabile)
+    Public Sub New(ByVal prioritaConsentite As [Global].DFDenums.enListaPrioritaUtilizzabile)
         MyBase.New()
 
         myDataSet = New DataSet("tab_priorita")
@@ -31,36 +31,36 @@ Public Class Tab_Priorita
 
         ' When the Nessuna flag is set the table stays empty, with no blank row, even if other
         ' flags are set too.
-        If (prioritaConsentite And Global.DFDenums.enListaPrioritaUtilizzabile.Nessuna) <> 0 Then
+        If (prioritaConsentite And [Global].DFDenums.enListaPrioritaUtilizzabile.Nessuna) <> 0 Then
             Return
         End If
         myDataTable.Rows.Add(New Object() {"", ""})
         ' Both branches store the same codes U, B, D, P in that order; only the shown text
         ' differs. Example: Urgente Or Breve gives rows "", U, B.
         If GB.obj_Titolare.isEmilia Then
-            If (prioritaConsentite And Global.DFDenums.enListaPrioritaUtilizzabile.Urgente) <> 0 Then
+            If (prioritaConsentite And [Global].DFDenums.enListaPrioritaUtilizzabile.Urgente) <> 0 Then
                 myDataTable.Rows.Add(New Object() {"U (entro 72 h)", "U"})
             End If
-            If (prioritaConsentite And Global.DFDenums.enListaPrioritaUtilizzabile.Breve) <> 0 Then
+            If (prioritaConsentite And [Global].DFDenums.enListaPrioritaUtilizzabile.Breve) <> 0 Then
                 myDataTable.Rows.Add(New Object() {"B (entro 10 gg)", "B"})
             End If
-            If (prioritaConsentite And Global.DFDenums.enListaPrioritaUtilizzabile.Differita) <> 0 Then
+            If (prioritaConsentite And [Global].DFDenums.enListaPrioritaUtilizzabile.Differita) <> 0 Then
                 myDataTable.Rows.Add(New Object() {"D (entro 30/60 gg)", "D"})
             End If
-            If (prioritaConsentite And Global.DFDenums.enListaPrioritaUtilizzabile.Programmata) <> 0 Then
+            If (prioritaConsentite And [Global].DFDenums.enListaPrioritaUtilizzabile.Programmata) <> 0 Then
                 myDataTable.Rows.Add(New Object() {"P (entro 120 gg)", "P"})
             End If
         Else
-            If (prioritaConsentite And Global.DFDenums.enListaPrioritaUtilizzabile.Urgente) <> 0 Then
+            If (prioritaConsentite And [Global].DFDenums.enListaPrioritaUtilizzabile.Urgente) <> 0 Then
                 myDataTable.Rows.Add(New Object() {"Urgente", "U"})
             End If
-            If (prioritaConsentite And Global.DFDenums.enListaPrioritaUtilizzabile.Breve) <> 0 Then
+            If (prioritaConsentite And [Global].DFDenums.enListaPrioritaUtilizzabile.Breve) <> 0 Then
                 myDataTable.Rows.Add(New Object() {"Breve", "B"})
             End If
-            If (prioritaConsentite And Global.DFDenums.enListaPrioritaUtilizzabile.Differita) <> 0 Then
+            If (prioritaConsentite And [Global].DFDenums.enListaPrioritaUtilizzabile.Differita) <> 0 Then
                 myDataTable.Rows.Add(New Object() {"Differita", "D"})
             End If
-            If (prioritaConsentite And Global.DFDenums.enListaPrioritaUtilizzabile.Programmata) <> 0 Then
+            If (prioritaConsentite And [Global].DFDenums.enListaPrioritaUtilizzabile.Programmata) <> 0 Then
                 myDataTable.Rows.Add(New Object() {"Programmata", "P"})
             End If
         End If

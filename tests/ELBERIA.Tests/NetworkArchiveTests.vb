@@ -1,0 +1,34 @@
+' ELB-11 over SOAP: with a network archive named, reads and writes go through the proxy fpfnet1 to
+' the archive, whose sign-in (GetTocken) comes first. The stand-in always refuses it.
+<Collection("ELBERIA")>
+Public Class NetworkArchiveTests
+
+    Public Sub New()
+        Prepara()
+    End Sub
+
+    <Fact>
+    Public Sub ELB11_archivio_di_rete_rifiuta_l_accesso()
+        Dim certificati As String = Path.Combine(Path.GetTempPath(), "elberia-na-" & Guid.NewGuid.ToString("N"))
+        Dim parametriPrima As Data_Parametri = [Global].obj_Parametri
+        Dim callbackPrima = System.Net.ServicePointManager.ServerCertificateValidationCallback
+        Using server As New NetworkArchive.NetworkArchiveServer(0, certificati)
+            Try
+                [Global].obj_Parametri = New Data_Parametri With {.URL_Rete = server.UrlRete, .RETE_Usa_Socket = "N"}
+                Dim impronta As String = server.Certificate.Thumbprint
+                System.Net.ServicePointManager.ServerCertificateValidationCallback =
+                    Function(s, cert, chain, errori) cert IsNot Nothing AndAlso cert.GetCertHashString() = impronta
+                Dim db As New SQL([Global].GB)
+                db.Archivio_Rete = "studio1"
+                Dim impostazione As New Record_Settings
+                Assert.Equal(NetworkArchive.NetworkArchiveServer.Refusal, impostazione.ReadByTipo("prova", db))
+                Assert.Equal(NetworkArchive.NetworkArchiveServer.Refusal, db.ExecCommand("DELETE FROM seltaren_settings"))
+                Assert.Equal(2, server.Requests)
+            Finally
+                [Global].obj_Parametri = parametriPrima
+                System.Net.ServicePointManager.ServerCertificateValidationCallback = callbackPrima
+            End Try
+        End Using
+    End Sub
+
+End Class
