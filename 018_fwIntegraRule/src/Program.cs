@@ -134,7 +134,7 @@ namespace fwIntegraRule
                 // separate netsh arguments.
                 netshArguments = string.Format(@" advfirewall firewall add rule name={0} dir=in action=allow program=""{1}""", ruleName, app);
                 netshArguments_Test = string.Format(CultureInfo.InvariantCulture, @" advfirewall firewall show rule name=""{0}""", ruleName);
-                netshArguments_Update = string.Format(@" advfirewall firewall set rule name={0} dir=in action=allow program=""{1}""", ruleName, app);
+                netshArguments_Update = string.Format(@" advfirewall firewall set rule name={0} new dir=in action=allow program=""{1}""", ruleName, app);
             }
           
             // Aggiunta in firewall regole

@@ -29,7 +29,7 @@ namespace DraneMex {
             m_aEventSinkHelpers = new System.Collections.ArrayList();
         }
 
-        public void add_Status(__DataExchange_StatusEventHandler handler) {
+        public event __DataExchange_StatusEventHandler Status { add { __DataExchange_StatusEventHandler handler = value;
             // Locking on this instance serializes add and remove, so the sink list and the
             // connection point change together.
             System.Threading.Monitor.Enter(this);
@@ -51,7 +51,7 @@ namespace DraneMex {
             }
         }
 
-        public void remove_Status(__DataExchange_StatusEventHandler handler) {
+        remove { __DataExchange_StatusEventHandler handler = value;
             System.Threading.Monitor.Enter(this);
             try {
                 // The list is null before any subscription and after the last one is removed, so a
@@ -83,7 +83,7 @@ namespace DraneMex {
             finally {
                 System.Threading.Monitor.Exit(this);
             }
-        }
+        } }
 
         public __DataExchange_EventProvider(object container) {
             this.m_ConnectionPointContainer = ((System.Runtime.InteropServices.ComTypes.IConnectionPointContainer)(container));
