@@ -147,6 +147,7 @@ namespace valvivex.IntegraSISS.Host
             this.chiudiToolStripMenuItem.Size = new System.Drawing.Size(109, 22);
             this.chiudiToolStripMenuItem.Text = "Chiudi";
             this.chiudiToolStripMenuItem.Click += new System.EventHandler(this.chiudiToolStripMenuItem_Click);
+            this.notifyIcon.ContextMenuStrip = this.MenuServizio;
             //
             // BaseHost
             //

@@ -30,6 +30,9 @@ namespace valvivex.IntegraSISS.Host
                 args[0] = string.Format(args[0], ProjectSettings.ProjectName, Environment.UserName);
             }
 
+            Application.ThreadException += ThreadException;
+            AppDomain.CurrentDomain.UnhandledException += UnhandledException;
+            Application.ApplicationExit += OnApplicationExit;
             Application.EnableVisualStyles();
             Application.SetCompatibleTextRenderingDefault(false);
             

@@ -1,0 +1,9 @@
+namespace valvivex.Integra.Messages.Markers
+{
+    /// <summary>
+    /// Marca i messaggi che il MessageBroker consegna ai sottoscrittori.
+    /// </summary>
+    public interface IBrokerMessage
+    {
+    }
+}
