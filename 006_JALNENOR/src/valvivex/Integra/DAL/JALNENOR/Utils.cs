@@ -131,7 +131,7 @@ namespace valvivex.Integra.DAL.JALNENOR
                 }
             }
             oGB.MyDB = new SQL(ref oGB);
-            oGB.MyDB.setConnection(connection, SQL.enConnectionType.Assistiti);
+            oGB.MyDB.setConnection(connection, SQL.enConnectionType.assistiti);
             string my_error = oGB.MyDB.open();
             if (my_error != "OK")
             {
@@ -160,7 +160,7 @@ namespace valvivex.Integra.DAL.JALNENOR
                 }
             }
             oGB.MyTB = new SQL(ref oGB);
-            oGB.MyTB.setConnection(connection, SQL.enConnectionType.Tabelle);
+            oGB.MyTB.setConnection(connection, SQL.enConnectionType.prontuario);
             string my_error = oGB.MyTB.open();
             if (my_error != "OK")
             {

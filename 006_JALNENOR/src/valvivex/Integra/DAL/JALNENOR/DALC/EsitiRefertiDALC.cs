@@ -163,8 +163,8 @@ namespace valvivex.Integra.DAL.JALNENOR.DALC
                 Record_Esami_Esiti efound = new Record_Esami_Esiti();
 
                 var numDoc = HDRitems.GetByKey(PublicCatalogs.DocumentHeaderFields.Document_Id, "").Value;
-                var numRe = HDRitems.GetByKey(PublicCatalogs.OID.NumeroRicettaElettronico, "").Value;
-                var numRest = HDRitems.GetByKey(PublicCatalogs.OID.NumeroRicettaSSN, "").Value;
+                var numRe = HDRitems.GetByKey(PublicCatalogs.DocumentHeaderFields.Prescription_Id, "").Value;
+                var numRest = HDRitems.GetByKey(PublicCatalogs.DocumentHeaderFields.Prescription_Id, "").Value;
 
                 // Without an effective time in the header today's date in yyyyMMdd form is used.
                 var date = HDRitems.GetByKey(PublicCatalogs.DocumentHeaderFields.Document_EffectiveTime, DateTime.Now.ToString("yyyyMMdd")).Value;
@@ -192,7 +192,7 @@ namespace valvivex.Integra.DAL.JALNENOR.DALC
                 {
                     var numRe1 = numRe.Substring(0, 5);
                     var numRe2 = numRe.Substring(5, 10);
-                    sql = "SELECT seltaren_esami_esiti.* FROM seltaren_esami_esiti" +
+                    sql = "SELECT ES.* FROM seltaren_esami_esiti" +
                                       " ES LEFT JOIN seltaren_esami EX ON ES.id =  EX.rowguid WHERE " +
                                       "EX.estremi_1 = " + numRe1 +
                                       " AND EX.estremi_2 = " + numRe2 +
@@ -219,16 +219,16 @@ namespace valvivex.Integra.DAL.JALNENOR.DALC
                     if (numRest.Length == 17)
                     {
                         numRe1 = numRest.Substring(1, 5);
-                        numRe2 = numRest.Substring(8, 10);
+                        numRe2 = numRest.Substring(7, 10);
                     }
                     else if (numRest.Length == 15)
                     {
                         numRe1 = numRest.Substring(0, 5);
-                        numRe2 = numRest.Substring(6, 10);
+                        numRe2 = numRest.Substring(5, 10);
                     }
                     if (IsNumeric(numRe1) && IsNumeric(numRe2))
                     {
-                        sql = "SELECT seltaren_esami_esiti.* FROM seltaren_esami_esiti" +
+                        sql = "SELECT ES.* FROM seltaren_esami_esiti" +
                                          " ES LEFT JOIN seltaren_esami EX ON ES.id =  EX.rowguid WHERE " +
                                          "EX.estremi_1 = " + numRe1 +
                                          " AND EX.estremi_2 = " + numRe2 +
