@@ -1,6 +1,8 @@
 // Esempio di valvivex.Support.DbSync: consegna a SyncDB il modello LINQ to SQL (Model.cs, in questo
 // stesso assembly) e allinea un database nuovo e uno esistente, in modalita' Compact35 (file .sdf,
-// stand-in di stubs/SqlServerCe) e SqlServer (stand-in di stubs/SqlServer, avviato qui).
+// stand-in di stubs/SqlServerCe) e SqlServer (stand-in di stubs/SqlServer, avviato qui). In SqlServer
+// l'allineamento dalla V1 si ferma dove DbBuilder toglie una colonna con un reader aperto (serve MARS):
+// per questo quella modalita' allinea anche un database creato dalla V1b, a cui non toglie colonne.
 //   mono DbSyncExample.exe
 using System;
 using System.Collections.Generic;
@@ -27,8 +29,7 @@ namespace DbSyncExample
 
             Console.WriteLine("=== Compact35 ===");
             string nuovo = "Data Source=" + Path.Combine(work, "nuovo.sdf");
-            string esistente = "Data Source=" + Path.Combine(work, "esistente.sdf");
-            Run(DbMode.Compact35, nuovo, esistente, cs => new SqlCeConnection(cs));
+            Run(DbMode.Compact35, nuovo, v => "Data Source=" + Path.Combine(work, "esistente" + v + ".sdf"), cs => new SqlCeConnection(cs), "V1");
 
             Console.WriteLine();
             Console.WriteLine("=== SqlServer ===");
@@ -40,7 +41,7 @@ namespace DbSyncExample
                 string line;
                 while ((line = server.StandardOutput.ReadLine()) != null && !line.Contains("listening")) { }
                 string login = "Data Source=127.0.0.1," + port + ";User Id=sa;Password=YOUR_PASSWORD;Initial Catalog=";
-                Run(DbMode.SqlServer, login + "AmbulatorioNuovo", login + "AmbulatorioEsistente", cs => new SqlConnection(cs));
+                Run(DbMode.SqlServer, login + "AmbulatorioNuovo", v => login + "AmbulatorioEsistente" + v, cs => new SqlConnection(cs), "V1", "V1b");
             }
             finally
             {
@@ -50,22 +51,26 @@ namespace DbSyncExample
             return 0;
         }
 
-        static void Run(DbMode mode, string nuovo, string esistente, Func<string, IDbConnection> open)
+        static void Run(DbMode mode, string nuovo, Func<string, string> esistenti, Func<string, IDbConnection> open, params string[] versioni)
         {
             Step("database nuovo, modello V2: " + nuovo, () =>
             {
                 new SyncDB(Model, "DbSyncExample.V2.Ambulatorio", nuovo, mode).Execute();
                 PrintSchema(mode, open(nuovo));
             });
+            foreach (var v in versioni) Allinea(mode, v, esistenti(v), open);
+        }
 
-            if (!Step("database esistente, creato dal modello V1 con due pazienti: " + esistente, () =>
+        static void Allinea(DbMode mode, string versione, string esistente, Func<string, IDbConnection> open)
+        {
+            if (!Step("database esistente, creato dal modello " + versione + " con due pazienti: " + esistente, () =>
             {
-                new SyncDB(Model, "DbSyncExample.V1.Ambulatorio", esistente, mode).Execute();
+                new SyncDB(Model, "DbSyncExample." + versione + ".Ambulatorio", esistente, mode).Execute();
                 using (var c = open(esistente))
                 {
                     c.Open();
-                    Exec(c, "INSERT INTO Pazienti (Id, Cognome, Nome, Telefono) VALUES (@p0, @p1, @p2, @p3)", 1, "ROSSI", "MARIO", "06 5550101");
-                    Exec(c, "INSERT INTO Pazienti (Id, Cognome, Nome, Telefono) VALUES (@p0, @p1, @p2, @p3)", 2, "BIANCHI", "ANNA", "02 5550202");
+                    Exec(c, "INSERT INTO Pazienti (Id, Cognome, Nome) VALUES (@p0, @p1, @p2)", 1, "ROSSI", "MARIO");
+                    Exec(c, "INSERT INTO Pazienti (Id, Cognome, Nome) VALUES (@p0, @p1, @p2)", 2, "BIANCHI", "ANNA");
                 }
                 PrintSchema(mode, open(esistente));
             })) return;
@@ -86,7 +91,12 @@ namespace DbSyncExample
                     }
                     catch (Exception ex) { Console.WriteLine("   visita del paziente 99 rifiutata dalla chiave esterna: " + ex.Message.Split('\n')[0]); }
                 }
-            })) return;
+            }))
+            {
+                Console.WriteLine("   schema a quel punto:");
+                PrintSchema(mode, open(esistente));
+                return;
+            }
 
             Step("di nuovo con il modello V2 (niente da cambiare):", () =>
             {
@@ -104,6 +114,8 @@ namespace DbSyncExample
             catch (Exception ex)
             {
                 Console.WriteLine("   fermo: " + ex.GetType().Name + ": " + ex.Message.Split('\n')[0] + (ex.InnerException != null ? " (" + ex.InnerException.Message.Split('\n')[0] + ")" : ""));
+                if (ex.Message.Contains("open DataReader"))
+                    Console.WriteLine("   (limite del codice: DbBuilder.DeleteColumns tiene aperto il reader delle colonne mentre esegue DROP COLUMN sulla stessa connessione; SqlClient senza MARS lo rifiuta)");
                 return false;
             }
         }
@@ -123,7 +135,7 @@ namespace DbSyncExample
                 foreach (var t in cols) Console.WriteLine("   " + t.Key + "(" + string.Join(", ", t.Value) + ")");
                 string fk = mode == DbMode.Compact35
                     ? "SELECT CONSTRAINT_NAME, CONSTRAINT_TABLE_NAME, UNIQUE_CONSTRAINT_TABLE_NAME FROM INFORMATION_SCHEMA.REFERENTIAL_CONSTRAINTS"
-                    : "SELECT name, OBJECT_NAME(parent_object_id), OBJECT_NAME(referenced_object_id) FROM sys.foreign_keys";
+                    : "SELECT f.name, p.name, r.name FROM sys.foreign_keys f JOIN sys.objects p ON p.object_id = f.parent_object_id JOIN sys.objects r ON r.object_id = f.referenced_object_id";
                 List<string> keys;
                 try { keys = Rows(c, fk); }
                 catch (Exception ex) { Console.WriteLine("   chiavi esterne non leggibili: " + ex.Message.Split('\n')[0]); return; }

@@ -1,7 +1,8 @@
 // Stand-in for the SQL Server instance (not SQL Server): runs the statements of a session on
 // SQLite (Mono.Data.Sqlite over the system libsqlite3), one SQLite file per database, and turns
 // the rows it reads back into typed result sets. Also the few system procedures and views the
-// callers use (sp_databases, sp_tables, extended properties, information_schema, sys.databases).
+// callers use (sp_databases, sp_tables, extended properties, information_schema, sys.databases,
+// sys.objects and sys.foreign_keys with OBJECT_ID) and foreign keys added by rebuilding the table.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -59,9 +60,12 @@ namespace SqlServerStandIn
             inTran = false;
             textColumns = null;
             Run("PRAGMA busy_timeout = 10000");
+            Run("PRAGMA foreign_keys = ON");
             {
                 Run("CREATE TEMP TABLE sys_databases (name nvarchar(128), database_id int, create_date datetime, compatibility_level tinyint, state_desc nvarchar(60))");
                 Run("CREATE TEMP TABLE sys_master_files (database_id int, file_id int, type tinyint, type_desc nvarchar(60), name nvarchar(128), physical_name nvarchar(260), size int, is_read_only bit)");
+                Run("CREATE TEMP TABLE sys_objects (object_id INTEGER PRIMARY KEY, name nvarchar(128) COLLATE NOCASE, type char(2))");
+                Run("CREATE TEMP TABLE sys_foreign_keys (name nvarchar(128) COLLATE NOCASE, object_id int, parent_object_id int, referenced_object_id int)");
             }
             if (!master)
                 Run("CREATE TABLE IF NOT EXISTS __extended_properties (objtype nvarchar(128) COLLATE NOCASE, objname nvarchar(128) COLLATE NOCASE, name nvarchar(128) COLLATE NOCASE, value nvarchar)");
@@ -152,11 +156,20 @@ namespace SqlServerStandIn
             if (kw == "CREATE" && second == "DATABASE") { server.Create(t[2].Text); results.Add(new Result()); return; }
             if (kw == "DROP" && second == "DATABASE") { server.Drop(t[2].Text); results.Add(new Result()); return; }
             if (kw == "ALTER" && second == "DATABASE") { results.Add(new Result()); return; }
+            if (kw == "ALTER" && second == "TABLE" && t.Count > 4 && t[3].Is("ADD") && t[4].Is("CONSTRAINT"))
+            {
+                // SQLite adds no constraint with ALTER TABLE: the table is rebuilt with it
+                try { SqliteSchema.Rebuild(conn, t[2].Text, Translator.ToSqlite(t.Skip(4).ToList(), IsText, rowcount)); }
+                catch (SqliteException e) { throw Translate(e); }
+                results.Add(new Result()); return;
+            }
 
             var triggers = new List<string>();
             string sqlite = Translator.ToSqlite(t, IsText, rowcount, triggers);
             if (sqlite.IndexOf("sys_databases", StringComparison.OrdinalIgnoreCase) >= 0 || sqlite.IndexOf("sys_master_files", StringComparison.OrdinalIgnoreCase) >= 0)
                 RefreshSysTables();
+            if (sqlite.IndexOf("sys_objects", StringComparison.OrdinalIgnoreCase) >= 0 || sqlite.IndexOf("sys_foreign_keys", StringComparison.OrdinalIgnoreCase) >= 0)
+                RefreshSysObjects();
             var r = Query(sqlite, prms);
             foreach (var tr in triggers) Run(tr);
             if (kw == "CREATE" || kw == "ALTER" || kw == "DROP") textColumns = null;
@@ -239,6 +252,7 @@ namespace SqlServerStandIn
             if (mm.Success) return new SqlError(207, "Invalid column name '" + mm.Groups[1].Value + "'.");
             if (m.Contains("UNIQUE constraint failed")) return new SqlError(2627, "Violation of PRIMARY KEY or UNIQUE KEY constraint. Cannot insert duplicate key. (" + m.Replace("\r", " ").Replace("\n", " ") + ")");
             if (m.Contains("NOT NULL constraint failed")) return new SqlError(515, "Cannot insert the value NULL into column. (" + m.Replace("\r", " ").Replace("\n", " ") + ")");
+            if (m.Contains("FOREIGN KEY constraint failed") || m.Contains("existing rows of")) return new SqlError(547, "The statement conflicted with a FOREIGN KEY constraint. (" + m.Replace("\r", " ").Replace("\n", " ") + ")");
             if (m.Contains("already exists")) return new SqlError(2714, "There is already an object named in the database. (" + m.Replace("\r", " ").Replace("\n", " ") + ")");
             return new SqlError(102, "Incorrect syntax or statement the stand-in cannot run: " + m.Replace("\r", " ").Replace("\n", " "));
         }
@@ -379,6 +393,21 @@ namespace SqlServerStandIn
                     c.ExecuteNonQuery();
                 }
             }
+        }
+
+        /// <summary>sys.objects (the tables and their foreign keys) and sys.foreign_keys, from the
+        /// constraints written in each table's definition; OBJECT_ID reads sys.objects.</summary>
+        void RefreshSysObjects()
+        {
+            Run("DELETE FROM sys_objects"); Run("DELETE FROM sys_foreign_keys");
+            Run("INSERT INTO sys_objects (name, type) SELECT name, 'U' FROM main.sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite%' AND substr(name,1,2) <> '__'");
+            foreach (var row in SqliteSchema.Rows(conn, "SELECT name, sql FROM main.sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite%'"))
+                foreach (Match m in SqliteSchema.ForeignKeyRx.Matches(row[1].ToString()))
+                {
+                    SqliteSchema.Run(conn, "INSERT INTO sys_objects (name, type) VALUES (@v0, 'F')", SqliteSchema.Unquote(m.Groups[1].Value));
+                    SqliteSchema.Run(conn, "INSERT INTO sys_foreign_keys SELECT @v0, last_insert_rowid(), (SELECT object_id FROM sys_objects WHERE name = @v1 AND type = 'U'), " +
+                        "(SELECT object_id FROM sys_objects WHERE name = @v2 AND type = 'U')", SqliteSchema.Unquote(m.Groups[1].Value), row[0], SqliteSchema.Unquote(m.Groups[2].Value));
+                }
         }
 
         /// <summary>EXEC name args: the system procedures the callers use.</summary>

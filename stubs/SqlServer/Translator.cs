@@ -284,6 +284,12 @@ namespace SqlServerStandIn
                                 }
                                 i = e;
                             }
+                            else if (call && w == "OBJECT_ID")
+                            {
+                                int e = Close(t, i + 1);
+                                outText = "(SELECT object_id FROM sys_objects WHERE name = " + ToSqlite(t.GetRange(i + 2, e - i - 2), isTextColumn, rowcount) + ")";
+                                i = e;
+                            }
                             else if (w == "INFORMATION_SCHEMA" && i + 2 < t.Count && t[i + 1].IsSym(".")) { outText = "information_schema_" + t[i + 2].Text.ToLowerInvariant(); i += 2; }
                             else if (w == "SYS" && i + 2 < t.Count && t[i + 1].IsSym(".")) { outText = "sys_" + t[i + 2].Text.ToLowerInvariant(); i += 2; }
                             else if (call && w == "FN_LISTEXTENDEDPROPERTY")
@@ -305,14 +311,14 @@ namespace SqlServerStandIn
             return sb.ToString();
         }
 
-        static int Close(List<Tok> t, int open)
+        public static int Close(List<Tok> t, int open)
         {
             int d = 0;
             for (int i = open; i < t.Count; i++) { if (t[i].IsSym("(")) d++; if (t[i].IsSym(")") && --d == 0) return i; }
             return t.Count - 1;
         }
 
-        static List<List<Tok>> Args(List<Tok> t, int from, int to)
+        public static List<List<Tok>> Args(List<Tok> t, int from, int to)
         {
             var r = new List<List<Tok>> { new List<Tok>() }; int d = 0;
             for (int i = from; i < to; i++)

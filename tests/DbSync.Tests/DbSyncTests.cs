@@ -1,5 +1,8 @@
 using System;
 using System.Collections.Generic;
+using System.Data;
+using System.Data.Common;
+using System.Data.SqlClient;
 using System.Data.Linq;
 using System.Data.Linq.Mapping;
 using System.Data.SqlServerCe;
@@ -33,7 +36,7 @@ namespace DbSync.Tests
     {
         public class Ospedale : DataContext
         {
-            public Ospedale(SqlCeConnection c) : base(c) { }
+            public Ospedale(IDbConnection c) : base(c) { }
             public Table<Reparto> Reparti { get { return GetTable<Reparto>(); } }
             public Table<Medico> Medici { get { return GetTable<Medico>(); } }
         }
@@ -109,10 +112,10 @@ namespace DbSync.Tests
         static List<string> Query(string cs, string sql, params object[] values)
         {
             var r = new List<string>();
-            using (var c = new SqlCeConnection(cs))
+            using (var c = cs.EndsWith(".sdf") ? new SqlCeConnection(cs) : (DbConnection)new SqlConnection(cs))
             {
                 c.Open();
-                var cmd = new SqlCeCommand(sql, c);
+                var cmd = c.CreateCommand(); cmd.CommandText = sql;
                 for (int i = 0; i < values.Length; i++) { var p = cmd.CreateParameter(); p.ParameterName = "@p" + i; p.Value = values[i]; cmd.Parameters.Add(p); }
                 using (var rd = cmd.ExecuteReader())
                     while (rd.Read()) r.Add(string.Join("|", Enumerable.Range(0, rd.FieldCount).Select(i => Convert.ToString(rd.GetValue(i)))));
@@ -139,6 +142,24 @@ namespace DbSync.Tests
             Assert.Equal("Id,Nome,Posti", Columns(cs, "Reparti"));
             Assert.Equal("Id,RepartoId,CodiceFiscale,Attivo,Assunzione,Stipendio,Chiave,Matricola", Columns(cs, "Medici"));
             Assert.Equal("FK_Medici_Reparti|Medici", ForeignKeys(cs));
+        }
+
+        [Fact] // SYNC-1 in SqlServer mode: SqlClient, and the constraint found again through sys.foreign_keys
+        public void CreatesAMissingSqlServerDatabaseAndFindsItsForeignKeyOnTheNextRun()
+        {
+            var server = new SqlServerStandIn.Server(Path.Combine(dir, "sqlserver"));
+            server.Start(0);
+            try
+            {
+                string cs = "Data Source=127.0.0.1," + server.Port + ";User Id=sa;Password=x;Pooling=false;Initial Catalog=Ospedale";
+                new SyncDB(new V2.Ospedale(new SqlConnection(cs)), DbMode.SqlServer).Execute();
+                new SyncDB(new V2.Ospedale(new SqlConnection(cs)), DbMode.SqlServer).Execute();
+
+                Assert.Equal("Id,RepartoId,CodiceFiscale,Attivo,Assunzione,Stipendio,Chiave,Matricola", Columns(cs, "Medici"));
+                Assert.Equal(new[] { "FK_Medici_Reparti|Medici|Reparti" }, Query(cs, "SELECT f.name, p.name, r.name FROM sys.foreign_keys f JOIN sys.objects p ON p.object_id = f.parent_object_id JOIN sys.objects r ON r.object_id = f.referenced_object_id"));
+                Assert.Equal(547, Assert.Throws<SqlException>(() => Query(cs, "INSERT INTO Medici (Id, RepartoId, Attivo, Stipendio, Chiave, Matricola) VALUES (1, 99, 1, 0, @p0, 7)", Guid.NewGuid())).Number);
+            }
+            finally { server.Stop(); }
         }
 
         [Fact] // SYNC-2
