@@ -1,4 +1,4 @@
-Imports ELBERIA.nuovaPrescrizione
+Imports nuovaPrescrizione
 Public Class Record_Esami
     Inherits ELBERIA.SerializableData
     Implements INetRecord

@@ -1,5 +1,3 @@
-Imports System.Globalization
-
 ''' <summary>
 ''' Base of SerializableData: turns values into SQL literals for the statements the records build.
 ''' Shared members only, so nothing of it is serialized with a record. Empty dates (1 Jan 1800 or
@@ -46,20 +44,21 @@ Public Class ValidateData
     ''' Date and time as '2021-03-05T14:30:00.000' (read the same way by SQL Server in any language).
     ''' </summary>
     Public Shared Function SQLDateTime(ByVal value As Object) As String
-        If isNull(value) Then Return "NULL"
-        Dim d As Date = CDate(value)
-        If d <= dataNulla Then Return "NULL"
-        Return "'" & d.ToString("yyyy-MM-dd\THH:mm:ss.fff", CultureInfo.InvariantCulture) & "'"
+        Return SQLDateFormatted(value, "yyyy-MM-dd\THH:mm:ss.fff")
     End Function
 
     ''' <summary>
     ''' Date only, as '20210305'.
     ''' </summary>
     Public Shared Function SQLDate(ByVal value As Object) As String
+        Return SQLDateFormatted(value, "yyyyMMdd")
+    End Function
+
+    Private Shared Function SQLDateFormatted(ByVal value As Object, ByVal format As String) As String
         If isNull(value) Then Return "NULL"
         Dim d As Date = CDate(value)
         If d <= dataNulla Then Return "NULL"
-        Return "'" & d.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & "'"
+        Return "'" & d.ToString(format, CultureInfo.InvariantCulture) & "'"
     End Function
 
     ''' <summary>

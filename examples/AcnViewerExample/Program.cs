@@ -10,8 +10,6 @@ using System.Data.SqlServerCe;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
-using System.Net;
-using System.Net.Sockets;
 using System.Text;
 using System.Windows.Forms;
 using System.Xml;
@@ -45,14 +43,12 @@ namespace AcnViewerExample
             }
 
             // Gruppo: il catalogo ACN2009Db sul SQL Server (lo stand-in, su una porta libera).
-            int port = FreePort();
-            string data = Path.Combine(Path.GetTempPath(), "acnviewer-sqlserver-" + port);
-            var server = Process.Start(new ProcessStartInfo("mono", "\"" + Path.Combine(dir, "SqlServerStandIn.exe") + "\" --port " + port + " --data \"" + data + "\" --load \"ACN2009Db=" + Path.Combine(dir, "ACN2009Db.sql") + "\"")
-            { UseShellExecute = false, RedirectStandardOutput = true });
+            var server = new SqlServerStandIn.Server(Path.Combine(Path.GetTempPath(), "acnviewer-sqlserver-" + Guid.NewGuid().ToString("N")));
+            server.Load("ACN2009Db", Path.Combine(dir, "ACN2009Db.sql"));
+            server.Start(0);
+            int port = server.Port;
             try
             {
-                string line;
-                while ((line = server.StandardOutput.ReadLine()) != null && !line.Contains("listening")) { }
                 using (var conn = new SqlConnection("Data Source=127.0.0.1," + port + ";Initial Catalog=ACN2009Db;User Id=cgmop;Password=YOUR_PASSWORD"))
                 {
                     conn.Open();
@@ -70,9 +66,8 @@ namespace AcnViewerExample
             }
             finally
             {
-                server.Kill();
-                server.WaitForExit();
-                Directory.Delete(data, true);
+                server.Stop();
+                Directory.Delete(server.DataDir, true);
             }
         }
 
@@ -108,15 +103,6 @@ namespace AcnViewerExample
                 cmd.Parameters.Add(p);
             }
             cmd.ExecuteNonQuery();
-        }
-
-        static int FreePort()
-        {
-            var l = new TcpListener(IPAddress.Loopback, 0);
-            l.Start();
-            int port = ((IPEndPoint)l.LocalEndpoint).Port;
-            l.Stop();
-            return port;
         }
 
         static AcnViewerControl.AcnViewerControl viewer;

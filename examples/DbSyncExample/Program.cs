@@ -9,10 +9,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Data.SqlClient;
 using System.Data.SqlServerCe;
-using System.Diagnostics;
 using System.IO;
-using System.Net;
-using System.Net.Sockets;
 using valvivex.Support.DbSync;
 
 namespace DbSyncExample
@@ -33,20 +30,16 @@ namespace DbSyncExample
 
             Console.WriteLine();
             Console.WriteLine("=== SqlServer ===");
-            int port = FreePort();
-            var server = Process.Start(new ProcessStartInfo("mono", "\"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SqlServerStandIn.exe") + "\" --port " + port + " --data \"" + Path.Combine(work, "sqlserver") + "\"")
-            { UseShellExecute = false, RedirectStandardOutput = true });
+            var server = new SqlServerStandIn.Server(Path.Combine(work, "sqlserver"));
+            server.Start(0);
             try
             {
-                string line;
-                while ((line = server.StandardOutput.ReadLine()) != null && !line.Contains("listening")) { }
-                string login = "Data Source=127.0.0.1," + port + ";User Id=sa;Password=YOUR_PASSWORD;Initial Catalog=";
+                string login = "Data Source=127.0.0.1," + server.Port + ";User Id=sa;Password=YOUR_PASSWORD;Initial Catalog=";
                 Run(DbMode.SqlServer, login + "AmbulatorioNuovo", v => login + "AmbulatorioEsistente" + v, cs => new SqlConnection(cs), "V1", "V1b");
             }
             finally
             {
-                server.Kill();
-                server.WaitForExit();
+                server.Stop();
             }
             return 0;
         }
@@ -170,15 +163,6 @@ namespace DbSyncExample
                     r.Add(string.Join("|", f));
                 }
             return r;
-        }
-
-        static int FreePort()
-        {
-            var l = new TcpListener(IPAddress.Loopback, 0);
-            l.Start();
-            int port = ((IPEndPoint)l.LocalEndpoint).Port;
-            l.Stop();
-            return port;
         }
     }
 }

@@ -2,11 +2,8 @@ using System;
 using System.Data;
 using System.Data.SqlClient;
 using System.Data.SqlServerCe;
-using System.Diagnostics;
 using System.IO;
 using System.Linq;
-using System.Net;
-using System.Net.Sockets;
 using System.Text;
 
 namespace AcnViewer.Tests
@@ -22,7 +19,7 @@ namespace AcnViewer.Tests
         public readonly string Root = Path.Combine(Path.GetTempPath(), "acnviewer-tests-" + Guid.NewGuid().ToString("N"));
         public readonly string Sdf;
         public readonly string ServerName;
-        readonly Process server;
+        readonly SqlServerStandIn.Server server;
 
         public AcnViewerFixture()
         {
@@ -44,12 +41,10 @@ namespace AcnViewer.Tests
                 Exec(c, "INSERT INTO DocumentBlobs (ContentId, Content) VALUES (@id, @content)", "ACN-1", Encoding.UTF8.GetBytes(Ricetta));
             }
 
-            int port = FreePort();
-            server = Process.Start(new ProcessStartInfo("mono", "\"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SqlServerStandIn.exe") + "\" --port " + port + " --data \"" + Path.Combine(Root, "sqlserver") + "\" --load \"ACN2009Db=" + script + "\"")
-            { UseShellExecute = false, RedirectStandardOutput = true });
-            string line;
-            while ((line = server.StandardOutput.ReadLine()) != null && !line.Contains("listening")) { }
-            ServerName = "127.0.0.1," + port;
+            server = new SqlServerStandIn.Server(Path.Combine(Root, "sqlserver"));
+            server.Load("ACN2009Db", script);
+            server.Start(0);
+            ServerName = "127.0.0.1," + server.Port;
             using (var c = new SqlConnection("Data Source=" + ServerName + ";Initial Catalog=ACN2009Db;User Id=cgmop;Password=YOUR_PASSWORD"))
             {
                 c.Open();
@@ -81,19 +76,9 @@ namespace AcnViewer.Tests
             cmd.ExecuteNonQuery();
         }
 
-        static int FreePort()
-        {
-            var l = new TcpListener(IPAddress.Loopback, 0);
-            l.Start();
-            int port = ((IPEndPoint)l.LocalEndpoint).Port;
-            l.Stop();
-            return port;
-        }
-
         public void Dispose()
         {
-            server.Kill();
-            server.WaitForExit();
+            server.Stop();
             Directory.Delete(Root, true);
         }
     }

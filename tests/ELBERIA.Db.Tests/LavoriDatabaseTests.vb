@@ -52,9 +52,9 @@ Public Class LavoriDatabaseTests
         Assert.Equal("OK", Record_Assistito_Anagrafica.EliminaPaziente(riletto, GB.MyDB, "AUT"))
         Assert.Equal("NF", New Record_Assistito_Anagrafica().Read(p.id_assistito, GB.MyDB))
         Assert.Equal("NF", New Record_Allergie().ReadByGuid(allergia.rowguid, GB.MyDB))
-        Dim dt As DataTable = Nothing
-        Assert.Equal("OK", GB.MyDB.GetDataTable(dt, "SELECT tabella FROM seltaren_cancellazioni WHERE rowguid_cancellato = " & ValidateData.SQLGuid(allergia.rowguid)))
-        Assert.Equal("seltaren_allergie", dt.Rows(0)("tabella"))
+        Dim cmd As New SqlClient.SqlCommand("SELECT tabella FROM seltaren_cancellazioni WHERE rowguid_cancellato = @g", GB.MyDB.Db)
+        cmd.Parameters.AddWithValue("@g", allergia.rowguid)
+        Assert.Equal("seltaren_allergie", cmd.ExecuteScalar())
     End Sub
 
     <Fact>

@@ -21,8 +21,5 @@ namespace valvivex.Integra.Gateway
 
         [OperationContract(IsOneWay = true, Action = "onsendandwaitactionreply")]
         void OnSendActionAndWait(Message response);
-
-        [OperationContract(IsOneWay = true, Action = "*")]
-        void OnUnhandledSendActionAndWait(Message response);
     }
 }

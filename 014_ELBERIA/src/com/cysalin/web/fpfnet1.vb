@@ -1,10 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports System.ComponentModel
-Imports System.Web.Services
-Imports System.Web.Services.Protocols
-
 Namespace com.cysalin.web
 
     ''' <summary>

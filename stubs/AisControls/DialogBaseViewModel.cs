@@ -1,5 +1,4 @@
-// Stand-in for the maker's control library (valvivex.AIS.Windows.Controls), which is not in the repo: the
-// view-model base the dialog models derive from, in plain C# (no WPF), with the members the view models call.
+// Stand-in for the maker's control library (valvivex.AIS.Windows.Controls): the dialog view-model base, in plain C# (no WPF).
 using System.Collections.Generic;
 using System.ComponentModel;
 
