@@ -15,6 +15,11 @@ namespace valvivex.Integra.Connector
         /// </summary>
         private readonly IStudioBridge _studioBridge;
 
+        protected StudioBridge(IStudioBridge studioBridge)
+        {
+            _studioBridge = studioBridge;
+        }
+
         /// <summary>
         /// This property is write-only. The value goes straight to the inner bridge.
         /// </summary>

@@ -314,6 +314,7 @@ namespace valvivex.ServiceModel.Channels.VirtualChannel
         /// </summary>
         private void InnerChannel_OnDataReceived(object sender, Protocol.DataReceivedEventArgs e)
         {
+            LastReadedData = e.Data;
             sync.Set();
             var response = ReadMessage(e.Data);
             if (response != null)

@@ -86,5 +86,6 @@ namespace VChannelLib
         [DispId(0x60030005), MethodImpl(MethodImplOptions.InternalCall)]
         [return: MarshalAs(UnmanagedType.BStr)]
         public virtual extern string ReadData([In] int nTimeOut, [MarshalAs(UnmanagedType.BStr), In] string sDefault = "");
+        public virtual extern event __VChannelData_OnReceivedDataEventHandler OnReceivedData;
     }
 }

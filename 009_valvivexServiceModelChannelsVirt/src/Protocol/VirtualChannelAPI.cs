@@ -139,20 +139,21 @@ namespace valvivex.ServiceModel.Channels.VirtualChannel.Protocol
         }
 
         /// <summary>
-        /// The timeout uses only the TimeSpan's Milliseconds component, so 2 seconds gives 0 and
-        /// 1.5 seconds gives 500.
+        /// Reads chunks until none is left and returns their payloads (without the 8-byte header)
+        /// decoded as UTF-16. The timeout uses only the TimeSpan's Milliseconds component, so 2
+        /// seconds gives 0 and 1.5 seconds gives 500.
         /// </summary>
         public string Read(TimeSpan timeout)
         {
-            var buffer = new byte[1024];
+            var buffer = new byte[1608];
             uint readedBytes = 0;
             var sb = new StringBuilder();
             var bigsb = new StringBuilder();
 
             do
             {
-                WtsApi32.WTSVirtualChannelRead(_handle, (uint) timeout.Milliseconds, buffer, 2, ref readedBytes);
-                bigsb.Append(sb);
+                WtsApi32.WTSVirtualChannelRead(_handle, (uint) timeout.Milliseconds, buffer, (uint) buffer.Length, ref readedBytes);
+                bigsb.Append(Encoding.Unicode.GetString(buffer, 8, Math.Max(0, (int) readedBytes - 8)));
             } while (readedBytes != 0);
 
             return bigsb.ToString();

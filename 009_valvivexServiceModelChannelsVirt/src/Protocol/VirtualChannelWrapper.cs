@@ -12,6 +12,13 @@ namespace valvivex.ServiceModel.Channels.VirtualChannel.Protocol
         private readonly string _channelName;
         private VChannelDataClass _vchannel;
 
+        public VirtualChannelWrapper(string channelName)
+        {
+            _channelName = channelName;
+            _vchannel = new VChannelDataClass();
+            _vchannel.OnReceivedData += VchannelOnReceivedData;
+        }
+
         private void VchannelOnReceivedData(string sDataReceived)
         {
             var args = new DataReceivedEventArgs();
@@ -28,7 +35,7 @@ namespace valvivex.ServiceModel.Channels.VirtualChannel.Protocol
         #region IVirtualChannel Members
 
         /// <summary>
-        /// Uses _vchannel, which no code in this class ever assigns.
+        /// Uses _vchannel, created by the constructor.
         /// </summary>
         public void Open()
         {
