@@ -1,13 +1,11 @@
 // Esempio di AcnViewerControl: un form che lo ospita (sotto Xvfb) e ne mostra i documenti ACN2009
 // di un medico nelle due modalita' (postazione singola: file SQL CE; gruppo: SQL Server), con i
-// filtri, l'anteprima di un documento e l'errore di invio al SAC; salva le schermate con
-// "import -window root" (imagemagick).
-//   xvfb-run -a mono AcnViewerExample.exe [cartella schermate]
+// filtri, l'anteprima di un documento e l'errore di invio al SAC; stampa cio' che il controllo elenca.
+//   xvfb-run -a mono AcnViewerExample.exe
 // I documenti vengono da documenti.xml; il SQL Server e' lo stand-in di stubs/SqlServer.
 using System;
 using System.Data.SqlClient;
 using System.Data.SqlServerCe;
-using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Text;
@@ -20,12 +18,10 @@ namespace AcnViewerExample
     {
         const string Medico = "VRDGPP60C10H501K";
         static string dir = AppDomain.CurrentDomain.BaseDirectory;
-        static string shots;
 
         [STAThread]
         static int Main(string[] args)
         {
-            shots = args.Length > 0 ? args[0] : Path.GetTempPath();
             string appData = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData);
 
             // Postazione singola: il file dell'archivio dove ACN2009 lo tiene.
@@ -143,7 +139,6 @@ namespace AcnViewerExample
             PrintGrid(grid);
             Select(grid, 0);
             PrintPreview();
-            Screenshot("acnviewer-postazione.png");
 
             Console.WriteLine();
             Console.WriteLine("== Filtri azzerati, Paziente contiene 'rossi' ==");
@@ -167,7 +162,6 @@ namespace AcnViewerExample
             viewer.SetUser("acnadmin");
             Pause();
             PrintGrid(grid);
-            Screenshot("acnviewer-gruppo.png");
         }
 
         static void Select(DataGridView grid, int row)
@@ -208,19 +202,6 @@ namespace AcnViewerExample
             Console.WriteLine(html);
             var error = Find<RichTextBox>("richTextBoxDocumentError");
             if (!string.IsNullOrEmpty(error.Text)) Console.WriteLine("-- errore mostrato:\n" + error.Text);
-        }
-
-        static void Screenshot(string name)
-        {
-            string path = Path.Combine(shots, name);
-            Pause();
-            try
-            {
-                using (var p = Process.Start(new ProcessStartInfo("import", "-window root \"" + path + "\"") { UseShellExecute = false }))
-                    p.WaitForExit();
-                Console.WriteLine("-- schermata: " + path);
-            }
-            catch (Exception ex) { Console.WriteLine("-- schermata non salvata (" + ex.Message + ")"); }
         }
     }
 }

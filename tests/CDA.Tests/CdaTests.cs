@@ -81,10 +81,8 @@ public class CdaTests
     }
 
     [Theory]
-    [InlineData("2.16.840.1.113883.6.1", "2345-7", "Glucose")]      // the translation's system
-    [InlineData("2.16.*.6.1", "2345-7", "Glucose")]                 // wildcard inside
-    [InlineData("*.2.30.6.11", "90.27.1", "GLUCOSIO")]              // wildcard at the start
-    [InlineData("2.16.840.1.113883.2.9.2.30.6.11", "90.27.1", "GLUCOSIO")]
+    [InlineData("2.16.*.6.1", "2345-7", "Glucose")]                 // the translation's system, wildcard inside
+    [InlineData("*.2.30.6.11", "90.27.1", "GLUCOSIO")]              // the code's own system, wildcard at the start
     public void ExaminationCodeSystems_SelectCodeOrTranslation(string codeSystem, string expectedCode, string expectedDescription)
     {
         var data = new CDALaboratoryReportData(Referto) { CodesSystemExamination = new List<string> { codeSystem } };

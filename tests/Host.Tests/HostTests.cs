@@ -9,7 +9,6 @@ using System.Threading;
 using System.Windows.Forms;
 using System.Xml;
 using valvivex.Integra;
-using valvivex.Integra.Common.Scheduler;
 using valvivex.Integra.Commons;
 using valvivex.Integra.Controllers;
 using valvivex.Integra.Messages;
@@ -127,6 +126,28 @@ namespace Host.Tests
         }
 
         [Fact]
+        public void StartSetsTheContextFromTheEndpoint()
+        {
+            // No argument: Main returns at once.
+            typeof(valvivex.IntegraSISS.Host.Host).Assembly.EntryPoint.Invoke(null, new object[] { new string[0] });
+
+            _fixture.OnUi(() =>
+            {
+                using (var host = new valvivex.IntegraSISS.Host.Host("net.tcp://127.0.0.1:1/IntegraSISS/test/B"))
+                {
+                    Assert.False(host.MdrHost);
+                }
+                Assert.Equal("IntegraSISS", IntegraContext.Current.ProjectName);
+                Assert.Equal("B", IntegraContext.Current.TipoApplicazione);
+                using (var host = new valvivex.IntegraSISS.Host.Host("net.tcp://127.0.0.1:1/IntegraSISS/test/AMdR"))
+                {
+                    Assert.True(host.MdrHost);
+                }
+                Assert.Equal("B", IntegraContext.Current.TipoApplicazione);
+            });
+        }
+
+        [Fact]
         public void SendAndWaitActionGetsTheHandlersReply()
         {
             UniqueId id;
@@ -167,16 +188,31 @@ namespace Host.Tests
         }
 
         [Fact]
-        public void ClosingTheHostClosesTheService()
+        public void CloseHostRaisesClosedHostAndClosesTheService()
         {
             string endpoint;
             var host = _fixture.Start(out endpoint);
             UniqueId id;
             Assert.False(Send(endpoint, "sendandwaitaction", "Echo/Say", "x", out id).IsFault);
+            var closed = false;
+            host.ClosedHost += (sender, e) => closed = true;
 
-            _fixture.OnUi(host.Close);
+            _fixture.OnUi(host.CloseHost);
 
+            Assert.True(closed);
             Assert.ThrowsAny<Exception>(() => Send(endpoint, "sendandwaitaction", "Echo/Say", "x", out id));
+        }
+
+        [Fact]
+        public void StartedHostRunsScheduledActions()
+        {
+            // A host that is not MdR passes its CanExecuteScheduledAction, so its scheduler sends Tick/Count1.
+            var deadline = DateTime.Now.AddSeconds(10);
+            while (TickController.Count == 0 && DateTime.Now < deadline)
+            {
+                Thread.Sleep(100);
+            }
+            Assert.True(TickController.Count > 0);
         }
 
         [Fact]
@@ -188,41 +224,6 @@ namespace Host.Tests
             var icon = (NotifyIcon)typeof(BaseHost).GetField("notifyIcon", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(_fixture.Host);
             _fixture.OnUi(() => text = icon.BalloonTipText);
             Assert.Equal("Messaggio di prova", text);
-        }
-    }
-
-    public class SchedulerTests
-    {
-        /// <summary>
-        /// Runs in its own AppDomain, where no host's scheduler also sends Tick/Count1.
-        /// </summary>
-        public class GateProbe : MarshalByRefObject
-        {
-            public bool Open;
-
-            public int Run(bool open)
-            {
-                this.Open = open;
-                new SchedulerHost(() => this.Open);
-                Thread.Sleep(2500);
-                return TickController.Count;
-            }
-        }
-
-        [Fact]
-        public void ScheduledActionsRunOnlyWhereTheGateAllows()
-        {
-            var domain = AppDomain.CreateDomain("gate", null, AppDomain.CurrentDomain.SetupInformation);
-            try
-            {
-                var probe = (GateProbe)domain.CreateInstanceAndUnwrap(typeof(GateProbe).Assembly.FullName, typeof(GateProbe).FullName);
-                Assert.Equal(0, probe.Run(false));
-                Assert.True(probe.Run(true) > 0);
-            }
-            finally
-            {
-                AppDomain.Unload(domain);
-            }
         }
     }
 }

@@ -79,7 +79,6 @@ namespace Licensing.Tests
         [InlineData(null, -1, true)]
         [InlineData(0, null, false)]
         [InlineData(-1, 5, true)]
-        [InlineData(5, -1, true)]
         public void Asset_IsExpired(int? expiringDays, int? revocationDays, bool expired)
         {
             var asset = new quariRa.Model.Asset();

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
-using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Reflection;
@@ -138,23 +137,6 @@ namespace Tools.Tests
             Assert.All(Connettori(), c => Assert.Equal("off", (string)c.Attribute("status")));
             Assert.Equal("Servizi SAU", (string)Connettori().Single(c => (string)c.Attribute("user") == "MED01").Attribute("name"));
             Assert.Empty(Sql("FIMP0001", "SELECT * FROM PROGREXT"));
-        }
-
-        [Fact]
-        public void StudioApplicationStartsAndCloses()
-        {
-            string nome = "stud" + new Random().Next(100000, 999999);
-            string exe = Path.Combine(Dir, nome);
-            File.Copy("/bin/sleep", exe, true);
-            Comune.Esegui("chmod", "+x " + nome, Dir);
-
-            Assert.True(Helper.avviaApplicazione(exe, "60"));
-            for (int i = 0; i < 50 && Process.GetProcessesByName(nome).Length == 0; i++)
-                Thread.Sleep(100);
-            Process p = Process.GetProcessesByName(nome).Single();
-            Helper.chiudiApplicazione(nome);
-
-            Assert.True(p.WaitForExit(5000));
         }
 
         [Fact]

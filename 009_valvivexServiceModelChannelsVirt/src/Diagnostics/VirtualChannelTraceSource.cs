@@ -20,9 +20,10 @@ namespace valvivex.ServiceModel.Channels.VirtualChannel.Diagnostics
             // Room for the base attributes plus the two extra names.
             var result = new string[attributes.Length + 2];
             System.Array.Copy(attributes, result, attributes.Length);
-            // The two names go in the two slots after the base attributes.
-            result[attributes.Length] = "propagateActivity";
-            result[attributes.Length + 1] = "logKnownPii";
+            // This writes over the last base attribute and leaves the final slot null; with an
+            // empty base array the index is -1 and throws.
+            result[attributes.Length - 1] = "propagateActivity";
+            result[attributes.Length] = "logKnownPii";
             return result;
         }
     }

@@ -153,8 +153,8 @@ namespace valvivex.Integra.DAL.JALNENOR.DALC
         }
 
         /// <summary>
-        /// Tries three matches in order: document id, a 15-digit electronic prescription number,
-        /// then the SSN prescription number; if none hits a new result is built.
+        /// Tries three matches in order: document id, the header's prescription id as a 15-digit
+        /// number, then the same id as 15 or 17 characters; if none hits a new result is built.
         /// </summary>
         private Record_Esami_Esiti SearchEsame(CDAItems examinationDataComp,CDAItems HDRitems)
         {
@@ -208,14 +208,14 @@ namespace valvivex.Integra.DAL.JALNENOR.DALC
 
 
 
-                // This step is entered when the electronic number is present, but the parts are
-                // taken from the SSN number.
+                // This step is entered when the prescription id is present and the steps above found
+                // nothing.
                 if (efound.rc != "OK" && !string.IsNullOrEmpty(numRe))
                 {
                     string numRe1 = "";
                     string numRe2 = "";
-                    // For 17 characters digits are taken from offsets 1 and 8; for 15 from 0 and
-                    // 6; other lengths leave both parts empty and skip the query.
+                    // For 17 characters digits are taken from offsets 1 and 7; for 15 from 0 and
+                    // 5; other lengths leave both parts empty and skip the query.
                     if (numRest.Length == 17)
                     {
                         numRe1 = numRest.Substring(1, 5);

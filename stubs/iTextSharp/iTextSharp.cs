@@ -1,5 +1,6 @@
-// Members of the maker's build of iTextSharp that the public package (iTextSharp.LGPLv2.Core) lacks or spells
-// otherwise, written on top of the package under the namespace the files import.
+// Stand-in for the maker's renamed iTextSharp build (valvivex.iTextSharp, not served): the members 016 calls that the
+// public package (iTextSharp.LGPLv2.Core) lacks or spells otherwise, written on top of the package under the namespace
+// 016's files import.
 using System.Collections;
 using System.util;
 using ITextPdf = global::iTextSharp.text.pdf;

@@ -1,5 +1,6 @@
-// Members of the maker's build of BouncyCastle that the public package (BouncyCastle.Cryptography 2.x, brought by
-// iTextSharp.LGPLv2.Core) lacks, written on top of it under the namespaces the files import.
+// Stand-in for the maker's renamed BouncyCastle build (valvivex.Org.BouncyCastle, not served): the members 016 calls
+// that the public package (BouncyCastle.Cryptography 2.x, brought by iTextSharp.LGPLv2.Core) lacks, written on top of
+// it under the namespaces 016's files import.
 using System;
 using System.Collections;
 using System.Collections.Generic;
