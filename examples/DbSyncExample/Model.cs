@@ -1,7 +1,6 @@
 // Due versioni del modello LINQ to SQL di un piccolo ambulatorio, come le genera SqlMetal: la V1 e' lo
 // schema di un database gia' in uso; la V2 aggiunge Pazienti.DataNascita, toglie Pazienti.Telefono e
-// aggiunge la tabella Visite con la chiave esterna verso Pazienti. La V1b e' la V1 senza Telefono:
-// la V2 non le toglie colonne.
+// aggiunge la tabella Visite con la chiave esterna verso Pazienti.
 using System;
 using System.Data.Linq;
 using System.Data.Linq.Mapping;
@@ -21,23 +20,6 @@ namespace DbSyncExample.V1
         [Column(CanBeNull = false)] public string Cognome;
         [Column] public string Nome;
         [Column] public string Telefono;
-    }
-}
-
-namespace DbSyncExample.V1b
-{
-    public class Ambulatorio : DataContext
-    {
-        public Ambulatorio(string connection) : base(connection) { }
-        public Table<Paziente> Pazienti { get { return GetTable<Paziente>(); } }
-    }
-
-    [Table(Name = "Pazienti")]
-    public class Paziente
-    {
-        [Column(IsPrimaryKey = true, CanBeNull = false)] public int Id;
-        [Column(CanBeNull = false)] public string Cognome;
-        [Column] public string Nome;
     }
 }
 

@@ -1,6 +1,7 @@
 // Stand-in for the SQL Server instance (not SQL Server): listens on 127.0.0.1, answers each
-// client's TDS messages on its own thread and keeps each database as one SQLite file in the
-// data folder.
+// client's TDS messages on its own thread (with MARS, each of the connection's SMP sessions on its
+// own thread, over the connection's one engine session) and keeps each database as one SQLite
+// file in the data folder.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -68,66 +69,132 @@ namespace SqlServerStandIn
                     TcpClient c;
                     try { c = listener.AcceptTcpClient(); } catch { return; }
                     var w = new Thread(() => Serve(c)) { IsBackground = true };
+                    lock (served) served[c] = w;
                     w.Start();
                 }
             }) { IsBackground = true };
             th.Start();
         }
 
-        public void Stop() { if (listener != null) listener.Stop(); }
+        readonly Dictionary<TcpClient, Thread> served = new Dictionary<TcpClient, Thread>();
+
+        /// <summary>Stops listening and ends the connections still open (a client's pool keeps them),
+        /// waiting for their threads: none is left blocked for the process's exit to abort.</summary>
+        public void Stop()
+        {
+            if (listener != null) listener.Stop();
+            List<KeyValuePair<TcpClient, Thread>> open;
+            lock (served) open = served.ToList();
+            foreach (var kv in open) kv.Key.Close();
+            foreach (var kv in open) kv.Value.Join(10000);
+        }
+
+        /// <summary>What the sessions of one client connection share: its engine session (database
+        /// context and transaction, as a MARS connection's sessions share them on SQL Server) and
+        /// the packet size agreed at login.</summary>
+        class Connection
+        {
+            public Session Session;
+            public int PacketSize = 4096;
+            public bool Mars;
+        }
 
         void Serve(TcpClient client)
         {
-            using (client)
-            using (var session = new Session(this))
+            try
             {
-                client.NoDelay = true;
-                var tds = new TdsStream(client.GetStream());
-                try
+                using (client)
+                using (var session = new Session(this))
                 {
-                    while (true)
+                    client.NoDelay = true;
+                    var net = client.GetStream();
+                    var conn = new Connection { Session = session };
+                    // With MARS agreed at PRELOGIN, SqlClient switches to SMP once the login is
+                    // done: each session gets its own TDS stream over the one engine session.
+                    if (ServeTds(new TdsStream(net), conn))
+                        new SmpConnection(net, s => ServeTds(new TdsStream(s) { PacketSize = conn.PacketSize }, conn)).Run();
+                }
+            }
+            catch (Exception e) when (!(e is IOException || e is ObjectDisposedException || e is ThreadAbortException))
+            {
+                Console.Error.WriteLine("SQL Server stand-in: connection dropped: " + e.Message);
+            }
+            catch (Exception) { }
+            finally { lock (served) served.Remove(client); }
+        }
+
+        /// <summary>Answers one TDS stream's messages until it ends; true after a login on a connection
+        /// whose PRELOGIN agreed on MARS, which then switches to SMP.</summary>
+        bool ServeTds(TdsStream tds, Connection conn)
+        {
+            var session = conn.Session;
+            while (true)
+            {
+                byte[] msg;
+                int type = tds.ReadMessage(out msg);
+                if (type < 0) return false;
+                if (type == 0x12)
+                {
+                    conn.Mars = MarsRequested(msg);
+                    tds.WriteMessage(0x04, Prelogin(conn.Mars));
+                    continue;
+                }
+                var w = new TokenWriter();
+                bool ok = true;
+                // The engine session is one per connection: its requests run one at a time, and
+                // each reply goes out after the lock, so a session whose client is not reading
+                // does not hold up the others.
+                lock (conn)
+                {
+                    if (tds.Reset && session.LoginDatabase != null) session.Reset();
+                    switch (type)
                     {
-                        byte[] msg;
-                        int type = tds.ReadMessage(out msg);
-                        if (type < 0) return;
-                        if (tds.Reset && session.LoginDatabase != null) session.Reset();
-                        var w = new TokenWriter();
-                        switch (type)
-                        {
-                            case 0x12: tds.WriteMessage(0x04, Prelogin()); continue;
-                            case 0x10: if (!Login(msg, session, w, tds)) { tds.WriteMessage(0x04, w.Buf.ToArray()); return; } break;
-                            case 0x01:
-                                {
-                                    var r = new TdsReader(msg); r.SkipAllHeaders();
-                                    string sql = Encoding.Unicode.GetString(msg, r.Pos, msg.Length - r.Pos);
-                                    Reply(w, () => session.ExecuteBatch(sql, null), false);
-                                    break;
-                                }
-                            case 0x03: Rpc(msg, session, w); break;
-                            case 0x0E: TransactionManager(msg, session, w); break;
-                            case 0x06: w.Done(0xFD, TokenWriter.DoneAttn, 0); break;
-                            default: w.Error(40000, 20, "Unsupported TDS message type " + type, Name); w.Done(0xFD, TokenWriter.DoneError, 0); break;
-                        }
-                        tds.WriteMessage(0x04, w.Buf.ToArray());
+                        case 0x10:
+                            ok = Login(msg, session, w, conn);
+                            tds.PacketSize = conn.PacketSize;
+                            break;
+                        case 0x01:
+                            {
+                                var r = new TdsReader(msg); r.SkipAllHeaders();
+                                string sql = Encoding.Unicode.GetString(msg, r.Pos, msg.Length - r.Pos);
+                                Reply(w, () => session.ExecuteBatch(sql, null), false);
+                                break;
+                            }
+                        case 0x03: Rpc(msg, session, w); break;
+                        case 0x0E: TransactionManager(msg, session, w); break;
+                        case 0x06: w.Done(0xFD, TokenWriter.DoneAttn, 0); break;
+                        default: w.Error(40000, 20, "Unsupported TDS message type " + type, Name); w.Done(0xFD, TokenWriter.DoneError, 0); break;
                     }
                 }
-                catch (IOException) { }
-                catch (ObjectDisposedException) { }
+                tds.WriteMessage(0x04, w.Buf.ToArray());
+                if (!ok) return false;
+                if (type == 0x10 && conn.Mars) return true;
             }
         }
 
-        static byte[] Prelogin()
+        /// <summary>The client's PRELOGIN MARS option (token 4): 1 when it asks for MARS.</summary>
+        static bool MarsRequested(byte[] p)
         {
-            // VERSION, ENCRYPTION = NOT_SUP, INSTOPT, MARS, terminator
+            for (int i = 0; i + 4 < p.Length && p[i] != 0xFF; i += 5)
+            {
+                int off = (p[i + 1] << 8) | p[i + 2], len = (p[i + 3] << 8) | p[i + 4];
+                if (p[i] == 4 && len >= 1 && off < p.Length) return p[off] == 1;
+            }
+            return false;
+        }
+
+        static byte[] Prelogin(bool mars)
+        {
+            // VERSION, ENCRYPTION = NOT_SUP, INSTOPT, MARS (as the client asked), terminator
             var b = new List<byte>();
             int off = 4 * 5 + 1;
             Action<int, int> opt = (tok, len) => { b.Add((byte)tok); b.Add((byte)(off >> 8)); b.Add((byte)off); b.Add((byte)(len >> 8)); b.Add((byte)len); off += len; };
             opt(0, 6); opt(1, 1); opt(2, 1); opt(4, 1); b.Add(0xFF);
-            b.AddRange(new byte[] { 15, 0, 0x07, 0xD0, 0, 0 }); b.Add(2); b.Add(0); b.Add(0);
+            b.AddRange(new byte[] { 15, 0, 0x07, 0xD0, 0, 0 }); b.Add(2); b.Add(0); b.Add((byte)(mars ? 1 : 0));
             return b.ToArray();
         }
 
-        bool Login(byte[] p, Session s, TokenWriter w, TdsStream tds)
+        bool Login(byte[] p, Session s, TokenWriter w, Connection conn)
         {
             int packet = BitConverter.ToInt32(p, 8);
             string db = TdsReader.LoginField(p, 68);
@@ -137,8 +204,8 @@ namespace SqlServerStandIn
             catch (SqlError e) { w.Error(e.Number, 11, e.Message, Name); w.Done(0xFD, TokenWriter.DoneError, 0); return false; }
             w.EnvChange(1, s.Database, "master");
             w.EnvChangeCollation();
-            if (packet >= 512 && packet <= 32767) tds.PacketSize = packet;
-            w.EnvChange(4, tds.PacketSize.ToString(), "4096");
+            if (packet >= 512 && packet <= 32767) conn.PacketSize = packet;
+            w.EnvChange(4, conn.PacketSize.ToString(), "4096");
             w.LoginAck();
             w.Done(0xFD, 0, 0);
             return true;

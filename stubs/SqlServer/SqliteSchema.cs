@@ -38,6 +38,34 @@ namespace SqlServerStandIn
 
         static readonly Regex CreateNameRx = new Regex(@"^\s*CREATE\s+TABLE\s+(""[^""]+""|\[[^\]]+\]|[^\s(]+)", RegexOptions.IgnoreCase);
 
+        static readonly Regex TableConstraintRx = new Regex(@"^\s*(CONSTRAINT|PRIMARY|UNIQUE|FOREIGN|CHECK)\b", RegexOptions.IgnoreCase);
+
+        /// <summary>Where an addition goes in a table's definition: a table constraint at the end, a
+        /// column after the last column definition, before the first table constraint (SQLite takes
+        /// no column after a constraint). Commas are counted outside quotes and parentheses.</summary>
+        static int InsertionPoint(string sql, bool constraint)
+        {
+            int close = sql.LastIndexOf(')');
+            if (constraint) return close;
+            int open = sql.IndexOf('('), depth = 0, start = open + 1;
+            char quote = '\0';
+            for (int i = open + 1; i <= close; i++)
+            {
+                char ch = i == close ? ',' : sql[i]; // the last element ends at the closing parenthesis
+                if (quote != '\0') { if (ch == quote) quote = '\0'; continue; }
+                if (ch == '\'' || ch == '"' || ch == '`') quote = ch;
+                else if (ch == '[') quote = ']';
+                else if (ch == '(') depth++;
+                else if (ch == ')') depth--;
+                else if (ch == ',' && depth == 0)
+                {
+                    if (TableConstraintRx.IsMatch(sql.Substring(start, i - start))) return start - 1;
+                    start = i + 1;
+                }
+            }
+            return close;
+        }
+
         /// <summary>SQLite's way to change a table's definition: a new table with the definition,
         /// the rows copied, the old table dropped and the new one renamed, in one transaction with
         /// foreign keys checked at the end.</summary>
@@ -47,9 +75,9 @@ namespace SqlServerStandIn
             if (def.Count == 0) throw new SqliteException("The specified table does not exist. [ " + table + " ]");
             table = def[0][0].ToString();
             string sql = def[0][1].ToString();
-            int close = sql.LastIndexOf(')');
+            int at = InsertionPoint(sql, TableConstraintRx.IsMatch(addition));
             string temp = "__rebuild_" + table;
-            string created = CreateNameRx.Replace(sql.Substring(0, close), "CREATE TABLE " + QuoteName(temp)) + ", " + addition + sql.Substring(close);
+            string created = CreateNameRx.Replace(sql.Substring(0, at), "CREATE TABLE " + QuoteName(temp)) + ", " + addition + sql.Substring(at);
             string columns = string.Join(", ", Rows(conn, "SELECT name FROM pragma_table_info(@v0)", table).Select(r => QuoteName(r[0].ToString())));
             var indexes = Rows(conn, "SELECT sql FROM main.sqlite_master WHERE type = 'index' AND tbl_name = @v0 AND sql IS NOT NULL", table);
             Run(conn, "PRAGMA foreign_keys = OFF");

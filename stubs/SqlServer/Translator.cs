@@ -136,7 +136,7 @@ namespace SqlServerStandIn
                     if (w == "SET" && first == "UPDATE" && !setSeen) { cont = true; setSeen = true; }
                     else if (w == "SELECT" && (prev.Is("UNION") || prev.Is("ALL") || prev.Is("EXCEPT") || prev.Is("INTERSECT") || prev.Is("AS") || (first == "INSERT" && !valuesSeen))) cont = true;
                     else if (first == "BEGIN" || first == "COMMIT" || first == "ROLLBACK") cont = r.Count == 1 && (w == "TRAN" || w == "TRANSACTION");
-                    else if (w == "SET" && first == "ALTER") cont = true;
+                    else if ((w == "SET" || w == "DROP") && first == "ALTER") cont = true;
                     else if ((first == "CREATE" || first == "ALTER" || first == "DROP") && (w == "SELECT" && prev.Is("AS"))) cont = true;
                     if (!cont) break;
                 }

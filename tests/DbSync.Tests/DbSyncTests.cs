@@ -18,7 +18,7 @@ namespace DbSync.Tests
     {
         public class Ospedale : DataContext
         {
-            public Ospedale(SqlCeConnection c) : base(c) { }
+            public Ospedale(IDbConnection c) : base(c) { }
             public Table<Reparto> Reparti { get { return GetTable<Reparto>(); } }
         }
 
@@ -28,6 +28,25 @@ namespace DbSync.Tests
             [Column(IsPrimaryKey = true)] public int Id;
             [Column] public string Nome;
             [Column] public string Piano;
+        }
+    }
+
+    // V1 with a NOT NULL column more on Reparti.
+    namespace V1Letti
+    {
+        public class Ospedale : DataContext
+        {
+            public Ospedale(IDbConnection c) : base(c) { }
+            public Table<Reparto> Reparti { get { return GetTable<Reparto>(); } }
+        }
+
+        [Table(Name = "Reparti")]
+        public class Reparto
+        {
+            [Column(IsPrimaryKey = true)] public int Id;
+            [Column] public string Nome;
+            [Column] public string Piano;
+            [Column] public int Letti;
         }
     }
 
@@ -177,6 +196,51 @@ namespace DbSync.Tests
             // A second run finds the constraint by its name and adds nothing.
             new SyncDB(new V2.Ospedale(new SqlCeConnection(cs)), DbMode.Compact35).Execute();
             Assert.Equal("FK_Medici_Reparti|Medici", ForeignKeys(cs));
+        }
+
+        [Fact] // SYNC-2 in SqlServer mode: DbBuilder drops Piano with its column reader still open, which SqlClient runs over MARS
+        public void AlignsAnExistingSqlServerDatabaseDroppingAColumnOverMars()
+        {
+            var server = new SqlServerStandIn.Server(Path.Combine(dir, "sqlserver"));
+            server.Start(0);
+            try
+            {
+                string login = "Data Source=127.0.0.1," + server.Port + ";User Id=sa;Password=x;Pooling=false;";
+                string cs = login + "MultipleActiveResultSets=True;Initial Catalog=Ospedale";
+                new SyncDB(new V1.Ospedale(new SqlConnection(cs)), DbMode.SqlServer).Execute();
+                Query(cs, "INSERT INTO Reparti (Id, Nome, Piano) VALUES (@p0, @p1, @p2)", 1, "Cardiologia", "2");
+
+                // Without MARS, SqlClient refuses the DROP while the reader is open.
+                string single = login + "Initial Catalog=Ospedale";
+                Assert.Contains("open DataReader", Assert.Throws<InvalidOperationException>(() => new SyncDB(new V2.Ospedale(new SqlConnection(single)), DbMode.SqlServer).Execute()).Message);
+                Assert.Equal("Id,Nome,Piano,Posti", Columns(cs, "Reparti"));
+
+                new SyncDB(new V2.Ospedale(new SqlConnection(cs)), DbMode.SqlServer).Execute();
+                Assert.Equal("Id,Nome,Posti", Columns(cs, "Reparti"));
+                Assert.Equal("Id,RepartoId,CodiceFiscale,Attivo,Assunzione,Stipendio,Chiave,Matricola", Columns(cs, "Medici"));
+                Assert.Equal(new[] { "1|Cardiologia|" }, Query(cs, "SELECT * FROM Reparti"));
+                new SyncDB(new V2.Ospedale(new SqlConnection(cs)), DbMode.SqlServer).Execute();
+                Assert.Equal(new[] { "FK_Medici_Reparti|Medici|Reparti" }, Query(cs, "SELECT f.name, p.name, r.name FROM sys.foreign_keys f JOIN sys.objects p ON p.object_id = f.parent_object_id JOIN sys.objects r ON r.object_id = f.referenced_object_id"));
+            }
+            finally { server.Stop(); }
+        }
+
+        [Fact] // SYNC-2, Compact35: a NOT NULL column goes into an empty table (after its columns, before LINQ's key constraint), not into one with rows
+        public void AddsANotNullColumnToAnEmptyCompactTableOnly()
+        {
+            string vuota = Sdf("vuota"), piena = Sdf("piena");
+            new SyncDB(new V1.Ospedale(new SqlCeConnection(vuota)), DbMode.Compact35).Execute();
+            new SyncDB(new V1Letti.Ospedale(new SqlCeConnection(vuota)), DbMode.Compact35).Execute();
+            Assert.Equal("Id,Nome,Piano,Letti", Columns(vuota, "Reparti"));
+            Assert.Equal(new[] { "NO" }, Query(vuota, "SELECT IS_NULLABLE FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = 'Reparti' AND COLUMN_NAME = 'Letti'"));
+            Query(vuota, "INSERT INTO Reparti (Id, Nome, Letti) VALUES (1, 'Cardiologia', 12)");
+            Assert.ThrowsAny<Exception>(() => Query(vuota, "INSERT INTO Reparti (Id, Nome, Letti) VALUES (1, 'Doppione', 3)"));
+
+            new SyncDB(new V1.Ospedale(new SqlCeConnection(piena)), DbMode.Compact35).Execute();
+            Query(piena, "INSERT INTO Reparti (Id, Nome) VALUES (1, 'Cardiologia')");
+            Assert.ThrowsAny<Exception>(() => new SyncDB(new V1Letti.Ospedale(new SqlCeConnection(piena)), DbMode.Compact35).Execute());
+            Assert.Equal("Id,Nome,Piano", Columns(piena, "Reparti"));
+            Assert.Equal(new[] { "1|Cardiologia|" }, Query(piena, "SELECT * FROM Reparti"));
         }
 
         [Fact]
