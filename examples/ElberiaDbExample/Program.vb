@@ -30,7 +30,7 @@ Module Program
         riletto.Read(trovato.id_assistito, GB.MyDB)
         Console.WriteLine("ELB-3 riletto: " & riletto.rc & " residenza " & riletto.residenza_comune)
 
-        ' ELB-4: due tipi di scheda clinica (allergia, diario)
+        ' ELB-4: due tipi di scheda clinica (allergia, diario) e una fattura con una riga
         Dim allergia As New Record_Allergie
         allergia.codice = riletto.rowguid
         allergia.descrizione = "PENICILLINA"
@@ -44,14 +44,34 @@ Module Program
         Dim diario2 As New Record_Diario
         diario2.ReadByGuid(diario.rowguid, GB.MyDB)
         Console.WriteLine("ELB-4 rilette: allergia " & allergia2.rc & " " & allergia2.descrizione & "; diario " & diario2.rc & " " & diario2.documento_rtf)
+        Dim fattura As New Record_Fattura(GB.MyDB)
+        fattura.codice = riletto.rowguid
+        fattura.intestazione = "ROSSI MARIO"
+        fattura.totale_fattura = 80
+        Console.WriteLine("ELB-4 fattura: " & fattura.Insert(GB.MyDB) & " numero " & fattura.numero & "/" & fattura.anno)
+        Dim riga As New Record_Fattura_Dettaglio
+        riga.codice = fattura.rowguid
+        riga.prestazione = "VISITA DI CONTROLLO"
+        riga.tariffa = 80
+        Console.WriteLine("ELB-4 riga della fattura: " & riga.Insert(GB.MyDB))
+        Dim fattura2 As New Record_Fattura(GB.MyDB)
+        fattura2.ReadByGuid(fattura.rowguid, GB.MyDB)
+        Dim riga2 As New Record_Fattura_Dettaglio
+        riga2.ReadByGuid(riga.rowguid, GB.MyDB)
+        Console.WriteLine("ELB-4 fattura riletta: " & fattura2.rc & " n. " & fattura2.numero & " " & fattura2.intestazione & "; riga " & riga2.rc & " " & riga2.prestazione & " " & riga2.tariffa & " euro, della fattura: " & (riga2.codice = fattura2.rowguid))
 
-        ' ELB-5: ricetta con i farmaci e un'esenzione
+        ' ELB-5: ricetta con i farmaci e un'esenzione, applicabile secondo il catalogo (tab_esenzioni)
         Dim esenzione As New Record_Esenzione
         esenzione.codice = riletto.rowguid
         esenzione.esenzione = "013"
         esenzione.codice_ssn = "013"
         esenzione.scadenza = New Date(2030, 12, 31)
+        esenzione.valida = True
         Console.WriteLine("ELB-5 esenzione: " & esenzione.Insert(GB.MyDB))
+        Dim catalogo As New Record_tab_esenzioni
+        catalogo.nome = "DIABETE MELLITO"
+        catalogo.ssn = "013"
+        Console.WriteLine("ELB-5 esenzione nel catalogo: " & catalogo.Insert(GB.MyDB))
         Dim ricetta As New Record_Ricette
         ricetta.codice = riletto.rowguid
         ricetta.data = Today
@@ -68,6 +88,7 @@ Module Program
         Dim farmaci = Record_Ricette.listaFarmaciPrescrizione(ricetta.rowguid, GB.MyDB)
         Dim esenzioni = Record_Esenzione.get_lista_esenzioni_paziente(riletto.rowguid, GB.MyDB)
         Console.WriteLine("ELB-5 riletti: " & farmaci.Count & " farmaco (" & String.Join(", ", farmaci.Values.Select(Function(f) f.nome & " x" & f.pezzi)) & "), " & esenzioni.Count & " esenzione (" & String.Join(", ", esenzioni.Values.Select(Function(e) e.esenzione & " scade " & e.scadenza.ToString("dd/MM/yyyy"))) & ")")
+        Console.WriteLine("ELB-5 esenzioni applicabili: " & String.Join(", ", riletto.esenzioni_applicabili.Keys) & "; non valide " & riletto.esenzioni_non_valide.Count)
 
         ' ELB-6: esiti di laboratorio
         Dim esito As New Record_Esami_Esiti
@@ -90,11 +111,22 @@ Module Program
         Dim allergia3 As New Record_Allergie
         Console.WriteLine("ELB-3 dopo l'eliminazione: paziente " & dopo.Read(trovato.id_assistito, GB.MyDB) & ", allergia " & allergia3.ReadByGuid(allergia.rowguid, GB.MyDB))
 
-        ' ELB-7: ricerca nel prontuario (riga scritta con i parametri di insert_with_binaries)
+        ' ELB-7: ricerca nel prontuario (riga scritta con i parametri di insert_with_binaries), prodotto scritto con Record_Prontuario
         Console.WriteLine("ELB-7 inserimento frm_tab17: " & GB.MyTB.insert_with_binaries("frm_tab17", New String() {"rowguid", "codice", "descrizione", "elemento_attivo", "numero_massi_pezzi"}, New Object() {Guid.NewGuid, "PT", "PIANO TERAPEUTICO", "S", 6}))
         Dim prescrivibilita As New frm_tab17_prescrivibilita
         prescrivibilita.ReadByCodice("PT", GB.MyTB)
         Console.WriteLine("ELB-7 ricerca per codice: " & prescrivibilita.rc & " " & prescrivibilita.descrizione & ", attivo " & prescrivibilita.attivo & ", massimo pezzi " & prescrivibilita.numero_massimo_pezzi)
+        Dim prodotto As New Record_Prontuario
+        prodotto.codice_prodotto = "012345678"
+        prodotto.descrizione = "FARMACO DI PROVA 10 MG"
+        prodotto.prezzo_1_in_euro = 4.5
+        Console.WriteLine("ELB-7 Record_Prontuario inserimento: " & prodotto.Insert(GB.MyTB))
+        prodotto.classe_1 = "A"
+        prodotto.prezzo_1_in_euro = 5.25
+        Console.WriteLine("ELB-7 Record_Prontuario aggiornamento: " & prodotto.Update(GB.MyTB))
+        Dim prodotto2 As New Record_Prontuario
+        prodotto2.ReadByGuid(prodotto.rowguid, GB.MyTB)
+        Console.WriteLine("ELB-7 riletto: " & prodotto2.rc & " " & prodotto2.descrizione & ", classe " & prodotto2.classe_1 & ", " & prodotto2.prezzo_1_in_euro & " euro")
 
         ' ELB-8: utente principale creato all'apertura di un archivio senza utenti, poi un utente con livello di abilitazione
         Console.WriteLine("ELB-8 createDefaultUser: " & GB.MyDB.createDefaultUser().ToString & ", titolare dell'archivio " & GB.MyDB.Titolare.titolare_archivio & ", utenti " & Record_Utenti.getListaUtenti(GB.MyDB).Count)

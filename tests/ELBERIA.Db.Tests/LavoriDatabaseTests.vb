@@ -72,13 +72,33 @@ Public Class LavoriDatabaseTests
         Dim d As New Record_Diario
         Assert.Equal("OK", d.ReadByGuid(diario.rowguid, GB.MyDB))
         Assert.Equal("Controllo pressione", d.documento_rtf)
+        ' una fattura con una riga
+        Dim fattura As New Record_Fattura(GB.MyDB) With {.codice = p.rowguid, .intestazione = "VERDI GIUSEPPE"}
+        Assert.Equal("OK", fattura.Insert(GB.MyDB))
+        Dim riga As New Record_Fattura_Dettaglio With {.codice = fattura.rowguid, .prestazione = "CERTIFICATO", .tariffa = 50.5, .soggetta_iva = "S", .aliquota_iva = 22}
+        Assert.Equal("OK", riga.Insert(GB.MyDB))
+        Dim f As New Record_Fattura(GB.MyDB)
+        Assert.Equal("OK", f.ReadByGuid(fattura.rowguid, GB.MyDB))
+        Assert.Equal("VERDI GIUSEPPE", f.intestazione)
+        Dim r As New Record_Fattura_Dettaglio
+        Assert.Equal("OK", r.ReadByGuid(riga.rowguid, GB.MyDB))
+        Assert.Equal(fattura.rowguid, r.codice)
+        Assert.Equal("CERTIFICATO", r.prestazione)
+        Assert.Equal(50.5, r.tariffa)
+        Assert.Equal("S", r.soggetta_iva)
+        Assert.Equal(22.0, r.aliquota_iva)
     End Sub
 
     <Fact>
     Public Sub ELB5_ricetta_con_i_farmaci_e_un_esenzione()
         Dim p = NuovoPaziente("GLLMRA60C03H501K")
-        Dim esenzione As New Record_Esenzione With {.codice = p.rowguid, .esenzione = "013", .codice_ssn = "013", .scadenza = New Date(2030, 12, 31)}
+        Dim esenzione As New Record_Esenzione With {.codice = p.rowguid, .esenzione = "013", .codice_ssn = "013", .scadenza = New Date(2030, 12, 31), .valida = True}
         Assert.Equal("OK", esenzione.Insert(GB.MyDB))
+        ' il catalogo delle esenzioni rende applicabile l'esenzione del paziente
+        Dim catalogo As New Record_tab_esenzioni With {.nome = "DIABETE MELLITO", .ssn = "013"}
+        Assert.Equal("OK", catalogo.Insert(GB.MyDB))
+        Assert.Equal({"013"}, p.esenzioni_applicabili.Keys.ToArray())
+        Assert.Empty(p.esenzioni_non_valide)
         Dim ricetta As New Record_Ricette With {.codice = p.rowguid, .data = Today, .esenzione_numero_patologia = "013"}
         Assert.Equal("OK", ricetta.Insert(GB.MyDB))
         For i As Integer = 1 To 2
@@ -128,6 +148,17 @@ Public Class LavoriDatabaseTests
         Dim attivi = frm_tab17_prescrivibilita.ElencoCodiciPrescrivibilita()
         Assert.True(attivi.ContainsKey("DP"))
         Assert.False(attivi.ContainsKey("XX"))
+        ' un prodotto scritto e aggiornato con Record_Prontuario
+        Dim prodotto As New Record_Prontuario With {.codice_prodotto = "034567890", .descrizione = "PRODOTTO DI PROVA", .prezzo_1_in_euro = 3.1}
+        Assert.Equal("OK", prodotto.Insert(GB.MyTB))
+        prodotto.prezzo_1_in_euro = 3.75
+        prodotto.classe_1 = "A"
+        Assert.Equal("OK", prodotto.Update(GB.MyTB))
+        Dim letto As New Record_Prontuario
+        Assert.Equal("OK", letto.ReadByGuid(prodotto.rowguid, GB.MyTB))
+        Assert.Equal("PRODOTTO DI PROVA", letto.descrizione)
+        Assert.Equal(3.75, letto.prezzo_1_in_euro)
+        Assert.Equal("A", letto.classe_1)
     End Sub
 
     <Fact>

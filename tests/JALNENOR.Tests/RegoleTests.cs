@@ -37,9 +37,20 @@ namespace JALNENOR.Tests
         [InlineData("3", "5", "alto", "")]
         [InlineData("3", "5", "", "")]
         [InlineData(null, null, "6", "")]
+        [InlineData("3.5", "5.1", "4.75", "")]
         public void DAL7_getAbnormalFlag(string min, string max, string valore, string atteso)
         {
-            Assert.Equal(atteso, Utils.getAbnormalFlag(Range(min, max), valore));
+            // the program's own locale: the HL7 values keep their '.'
+            var cultura = System.Threading.Thread.CurrentThread.CurrentCulture;
+            System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("it-IT");
+            try
+            {
+                Assert.Equal(atteso, Utils.getAbnormalFlag(Range(min, max), valore));
+            }
+            finally
+            {
+                System.Threading.Thread.CurrentThread.CurrentCulture = cultura;
+            }
         }
 
         [Fact]

@@ -380,6 +380,7 @@ CREATE TABLE seltaren_annotazioni (
 GO
 CREATE TABLE seltaren_attivita (
     rowguid uniqueidentifier NOT NULL DEFAULT NEWID() PRIMARY KEY,
+    oggetto varchar(max) NULL,
     data_inizio datetime NULL,
     data_scadenza datetime NULL,
     data_promemoria datetime NULL,
@@ -558,6 +559,7 @@ CREATE TABLE seltaren_esami_dettaglio (
     id uniqueidentifier NULL,
     pezzi int NULL,
     progressivo int NULL,
+    data datetime NULL,
     tipo varchar(max) NULL,
     codice_dm96 varchar(max) NULL,
     codice_reg varchar(max) NULL,
@@ -666,6 +668,7 @@ CREATE TABLE seltaren_esami_temp_config_lab (
     ordine_stampa varchar(max) NULL,
     data_prescrizione datetime NULL,
     tipo_accesso varchar(max) NULL,
+    da_eseguire_entro int NULL,
     categoria_statistica varchar(max) NULL,
     categoria_statistica_codice varchar(max) NULL,
     inserimento_data datetime NULL,
@@ -727,6 +730,19 @@ CREATE TABLE seltaren_fatture (
 GO
 CREATE TABLE seltaren_fatture_dettaglio (
     rowguid uniqueidentifier NOT NULL DEFAULT NEWID() PRIMARY KEY,
+    codice uniqueidentifier NULL,
+    prestazione varchar(max) NULL,
+    tariffa float NULL,
+    soggetta_ritenuta varchar(max) NULL,
+    soggetta_iva varchar(max) NULL,
+    quota_imponibile float NULL,
+    imponibile_ritenuta float NULL,
+    aliquota_ritenuta float NULL,
+    ritenuta float NULL,
+    imponibile_iva float NULL,
+    aliquota_iva float NULL,
+    iva float NULL,
+    rigo_codice varchar(max) NULL,
     inserimento_data datetime NULL,
     inserimento_medico varchar(max) NULL,
     aggiornamento_data datetime NULL,
@@ -1131,6 +1147,16 @@ CREATE TABLE seltaren_promemoria (
 GO
 CREATE TABLE seltaren_protocolli (
     rowguid uniqueidentifier NOT NULL DEFAULT NEWID() PRIMARY KEY,
+    data_creazione datetime NULL,
+    data_scadenza datetime NULL,
+    data_invio datetime NULL,
+    elenco int NULL,
+    tipo varchar(max) NULL,
+    titolo varchar(max) NULL,
+    primo_invio varchar(max) NULL,
+    stato varchar(max) NULL,
+    codice_1 varchar(max) NULL,
+    codice_2 varchar(max) NULL,
     inserimento_data datetime NULL,
     inserimento_medico varchar(max) NULL,
     aggiornamento_data datetime NULL,
@@ -1677,6 +1703,55 @@ CREATE TABLE tab_erogabilita (
     inserimento_medico varchar(max) NULL
 )
 GO
+CREATE TABLE tab_esenzioni (
+    rowguid uniqueidentifier NOT NULL DEFAULT NEWID() PRIMARY KEY,
+    nome varchar(max) NULL,
+    codici varchar(max) NULL,
+    nota_cuf varchar(max) NULL,
+    descrizione varchar(max) NULL,
+    ssn varchar(max) NULL,
+    stampa_farmaci varchar(max) NULL,
+    stampa_esami varchar(max) NULL,
+    tipo_esenzione varchar(max) NULL,
+    valida varchar(max) NULL,
+    classe varchar(max) NULL,
+    icd9 varchar(max) NULL,
+    alias varchar(max) NULL,
+    totale varchar(max) NULL,
+    status varchar(max) NULL,
+    biffatura_r varchar(max) NULL,
+    codice_regione varchar(max) NULL,
+    personalizzata varchar(max) NULL,
+    bloccata varchar(max) NULL,
+    max_pezzi int NULL,
+    sesso int NULL,
+    aperta_farmaci varchar(max) NULL,
+    aperta_prestazioni varchar(max) NULL,
+    inizio_validita datetime NULL,
+    fine_validita datetime NULL,
+    aggiornamento_data datetime NULL,
+    aggiornamento_medico varchar(max) NULL,
+    inserimento_data datetime NULL,
+    inserimento_medico varchar(max) NULL,
+    codice_banca_dati varchar(max) NULL,
+    cim varchar(max) NULL
+)
+GO
+CREATE TABLE tab_esenzioni_prestazioni (
+    rowguid uniqueidentifier NOT NULL DEFAULT NEWID() PRIMARY KEY,
+    guid_paziente uniqueidentifier NULL,
+    ssn varchar(max) NULL,
+    dm96 varchar(max) NULL,
+    tipo varchar(max) NULL,
+    attivo varchar(max) NULL,
+    personalizzata varchar(max) NULL,
+    codice_regione varchar(max) NULL,
+    aggiornamento_data datetime NULL,
+    aggiornamento_medico varchar(max) NULL,
+    inserimento_data datetime NULL,
+    inserimento_medico varchar(max) NULL
+)
+GO
 CREATE TABLE tab_icd9_1 (
     rowguid uniqueidentifier NOT NULL DEFAULT NEWID() PRIMARY KEY,
     descrizione varchar(max) NULL,
@@ -1695,7 +1770,9 @@ CREATE TABLE tab_icd9_2 (
     icd_2 varchar(max) NULL,
     nota varchar(max) NULL,
     aggiornamento_data datetime NULL,
-    aggiornamento_medico varchar(max) NULL
+    aggiornamento_medico varchar(max) NULL,
+    inserimento_data datetime NULL,
+    inserimento_medico varchar(max) NULL
 )
 GO
 CREATE TABLE tab_icd9_3 (
@@ -1706,7 +1783,9 @@ CREATE TABLE tab_icd9_3 (
     icd_3 varchar(max) NULL,
     nota varchar(max) NULL,
     aggiornamento_data datetime NULL,
-    aggiornamento_medico varchar(max) NULL
+    aggiornamento_medico varchar(max) NULL,
+    inserimento_data datetime NULL,
+    inserimento_medico varchar(max) NULL
 )
 GO
 CREATE TABLE tab_icd9_4 (
@@ -1718,7 +1797,9 @@ CREATE TABLE tab_icd9_4 (
     icd_4 varchar(max) NULL,
     nota varchar(max) NULL,
     aggiornamento_data datetime NULL,
-    aggiornamento_medico varchar(max) NULL
+    aggiornamento_medico varchar(max) NULL,
+    inserimento_data datetime NULL,
+    inserimento_medico varchar(max) NULL
 )
 GO
 CREATE TABLE tab_interventi (
@@ -1726,7 +1807,9 @@ CREATE TABLE tab_interventi (
     drg varchar(max) NULL,
     intervento varchar(max) NULL,
     aggiornamento_data datetime NULL,
-    aggiornamento_medico varchar(max) NULL
+    aggiornamento_medico varchar(max) NULL,
+    inserimento_data datetime NULL,
+    inserimento_medico varchar(max) NULL
 )
 GO
 CREATE TABLE tab_nosologie (
@@ -1810,7 +1893,9 @@ CREATE TABLE tab_prestazioni_extra (
     tipo varchar(max) NULL,
     tariffa float NULL,
     aggiornamento_data datetime NULL,
-    aggiornamento_medico varchar(max) NULL
+    aggiornamento_medico varchar(max) NULL,
+    inserimento_data datetime NULL,
+    inserimento_medico varchar(max) NULL
 )
 GO
 CREATE TABLE tab_rigo_unico (
@@ -1818,7 +1903,9 @@ CREATE TABLE tab_rigo_unico (
     rigo_codice varchar(max) NULL,
     rigo_descrizione varchar(max) NULL,
     aggiornamento_data datetime NULL,
-    aggiornamento_medico varchar(max) NULL
+    aggiornamento_medico varchar(max) NULL,
+    inserimento_data datetime NULL,
+    inserimento_medico varchar(max) NULL
 )
 GO
 CREATE TABLE tab_valori_normali (
@@ -1841,7 +1928,11 @@ CREATE TABLE tab_valori_normali (
     valore_binario_false varchar(max) NULL,
     valore_normale_binario_maschio varchar(max) NULL,
     valore_normale_binario_femmine varchar(max) NULL,
-    codice_eta varchar(max) NULL
+    codice_eta varchar(max) NULL,
+    aggiornamento_data datetime NULL,
+    aggiornamento_medico varchar(max) NULL,
+    inserimento_data datetime NULL,
+    inserimento_medico varchar(max) NULL
 )
 GO
 CREATE TABLE tab_voci_fatture (
@@ -1856,7 +1947,9 @@ CREATE TABLE tab_voci_fatture (
     rigo_codice varchar(max) NULL,
     rigo_descrizione varchar(max) NULL,
     aggiornamento_data datetime NULL,
-    aggiornamento_medico varchar(max) NULL
+    aggiornamento_medico varchar(max) NULL,
+    inserimento_data datetime NULL,
+    inserimento_medico varchar(max) NULL
 )
 GO
 CREATE TABLE tab_istat (

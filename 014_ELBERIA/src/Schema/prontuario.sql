@@ -1,6 +1,6 @@
--- Prontuario (database "prontuario"): marcatore frm_fildb, tabelle frm_* lette dalle ricerche
--- e record di configurazione alla versione corrente (13), nella forma T-SQL piu' semplice che
--- SQL Server accetta.
+-- Prontuario (database "prontuario"): marcatore frm_fildb, tabelle frm_* lette dalle ricerche,
+-- tab_fildb e seltaren_cancellazioni scritte da Record_Prontuario e record di configurazione alla
+-- versione corrente (13), nella forma T-SQL piu' semplice che SQL Server accetta.
 CREATE TABLE seltaren_config (
     rowguid uniqueidentifier NOT NULL DEFAULT NEWID(),
     codice int NOT NULL PRIMARY KEY,
@@ -39,6 +39,47 @@ CREATE TABLE frm_fildb (
     prezzo_massimo_rimborso_euro float NULL,
     aggiornamento_data datetime NULL,
     aggiornamento_medico varchar(max) NULL,
+    token_postazione varchar(max) NULL,
+    ultima_sincronizzazione datetime NULL
+)
+GO
+CREATE TABLE tab_fildb (
+    rowguid uniqueidentifier NOT NULL DEFAULT NEWID() PRIMARY KEY,
+    codice_prodotto varchar(max) NULL,
+    descrizione varchar(max) NULL,
+    prezzo_1_in_euro float NULL,
+    atc_gmp varchar(max) NULL,
+    principio_attivo varchar(max) NULL,
+    commercio varchar(max) NULL,
+    regime_ssn_1 varchar(max) NULL,
+    regime_ssn_desc varchar(max) NULL,
+    classe_1 varchar(max) NULL,
+    tipo_ricetta_1 varchar(max) NULL,
+    tipo_ricetta_desc varchar(max) NULL,
+    prescrivibilita_1 varchar(max) NULL,
+    prescrivibilita_desc varchar(max) NULL,
+    note_sulla_prescrizione_1 varchar(max) NULL,
+    note_sulla_prescrizione_desc varchar(max) NULL,
+    tipo_prodotto varchar(max) NULL,
+    tipo_prodotto_desc varchar(max) NULL,
+    note varchar(max) NULL,
+    prezzo_massimo_rimborso_euro float NULL,
+    aggiornamento_data datetime NULL,
+    aggiornamento_medico varchar(max) NULL,
+    token_postazione varchar(max) NULL,
+    ultima_sincronizzazione datetime NULL
+)
+GO
+CREATE TABLE seltaren_cancellazioni (
+    rowguid uniqueidentifier NOT NULL DEFAULT NEWID() PRIMARY KEY,
+    tabella varchar(max) NULL,
+    rowguid_cancellato uniqueidentifier NULL,
+    inserimento_data datetime NULL,
+    inserimento_medico varchar(max) NULL,
+    tipo_cancellazione varchar(max) NULL,
+    aggiornamento_data datetime NULL,
+    aggiornamento_medico varchar(max) NULL,
+    ultima_sincronizzazione datetime NULL,
     token_postazione varchar(max) NULL
 )
 GO

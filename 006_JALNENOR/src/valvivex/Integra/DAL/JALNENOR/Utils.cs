@@ -346,12 +346,12 @@ namespace valvivex.Integra.DAL.JALNENOR
                     double dValoreCDAMin = 0; ;
                     double dValoreCDAMax = 0; ;
 
-                    if (double.TryParse(valore_esito, out dValoreEsito))
+                    if (double.TryParse(valore_esito, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out dValoreEsito))
                     {
                         // A missing or non-numeric limit leaves that side open. For example, with
                         // max "5" and no min, 6 is flagged and -100 is not.
-                        if (!double.TryParse(valore_min, out dValoreCDAMin)) dValoreCDAMin = Double.MinValue;
-                        if (!double.TryParse(valore_max, out dValoreCDAMax)) dValoreCDAMax = Double.MaxValue;
+                        if (!double.TryParse(valore_min, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out dValoreCDAMin)) dValoreCDAMin = Double.MinValue;
+                        if (!double.TryParse(valore_max, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out dValoreCDAMax)) dValoreCDAMax = Double.MaxValue;
 
                         if (dValoreEsito < dValoreCDAMin || dValoreEsito > dValoreCDAMax)
                         {
