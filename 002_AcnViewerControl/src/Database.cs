@@ -38,7 +38,7 @@ namespace AcnViewerControl
                 // type.
                 if (String.IsNullOrEmpty(dbTypeACN) ||  dbTypeACN == Consts.dbTypeSqlCE)
                 {
-                    string[] files = System.IO.Directory.GetFiles(Consts.ACN2009AppDataPath, Consts.ACN2009SqlCEFilename, SearchOption.AllDirectories);
+                    string[] files = System.IO.Directory.Exists(Consts.ACN2009AppDataPath) ? System.IO.Directory.GetFiles(Consts.ACN2009AppDataPath, Consts.ACN2009SqlCEFilename, SearchOption.AllDirectories) : null;
                     if (files != null && files.Length > 0)
                         sqlCEPath = files[0];
                 }

@@ -12,6 +12,8 @@ namespace AcnViewerControl
         internal static void GetACNDatabaseConfig(out string dbTypeACN, out string serverNameACN)
         {
             dbTypeACN = serverNameACN = null;
+            if (!System.IO.Directory.Exists(Consts.ACN2009AppDataPath))
+                return;
             string[] files = System.IO.Directory.GetFiles(Consts.ACN2009AppDataPath, Consts.ACN2009UserSettingFilename, SearchOption.AllDirectories);
             if (files.Length > 0)
             {
