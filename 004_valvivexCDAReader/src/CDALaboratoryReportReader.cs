@@ -519,9 +519,8 @@ namespace valvivex.CDA.Reader
                     PrivateCatalogs.CDAElements.ClinicalDocument_component_structuredBody_component_section_component_section_entry_act_entryRelationship_organizer_component
                 );
 				IEnumerable<XElement> entryRelationship_organizer_component_All = entryRelationship_Root.XPathSelectElements(xPath);
-				// Exactly one organizer component still counts as simple. Only two or more
-				// components make the examination composite.
-				return entryRelationship_organizer_component_All.Count() > 1;
+				// One or more organizer components make the examination composite.
+				return entryRelationship_organizer_component_All.Count() > 0;
 			}
 
 			#region TryGetExamination
