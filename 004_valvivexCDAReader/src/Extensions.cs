@@ -25,7 +25,11 @@ namespace valvivex.CDA.Reader
             int day = Convert.ToInt32(dateTime.Substring(6, 2));
 
             // Days that match the pattern but do not exist in the month, such as day 31 in April,
-            // make this constructor throw instead of returning false.
+            // are rejected here so that this constructor does not throw.
+            if (month < 1 || day < 1 || day > DateTime.DaysInMonth(year, month))
+            {
+                return false;
+            }
             localDateTime = new DateTime(year, month, day);
 
             //Se data e ora
