@@ -14,16 +14,17 @@ namespace valvivex.Integra.Connector
 
         /// <summary>
         /// This blocks the caller for at most timeout milliseconds (default 30000), then returns
-        /// whether or not the section was found. The search thread keeps its own loop.
+        /// whether or not the section was found. The search thread stops polling once the caller returns.
         /// </summary>
         public void AsyncSearch(int processId, HandleType type, string name, int timeout = 30000)
         {
             var signal = new AutoResetEvent(false);
+            var stop = new ManualResetEvent(false);
 
             var t = new Thread(() => 
             {
                 var found = false;
-                while (!found)
+                while (!found && !stop.WaitOne(0))
                 {
                     found = Worker(processId, type, name);
                     if (found)
@@ -42,6 +43,7 @@ namespace valvivex.Integra.Connector
             t.Start();
 
             signal.WaitOne(timeout);
+            stop.Set();
         }
 
         private bool Worker(int processId, HandleType type, string name)
