@@ -349,17 +349,32 @@ namespace valvivex.Integra.Connector
             // State. The send runs on a pool thread while the caller blocks until the event is
             // set.
             var state = new State<string, TResponse>() { Input = action };
+            Exception error = null;
             ThreadPool.QueueUserWorkItem(new WaitCallback(s =>
             {
                 var state2 = (State<string, TResponse>)s;
-                // The sender starts from default(TResponse); the value the caller passed in
-                // response is never forwarded.
-                TResponse output = state2.Output;
-                Sender.SendActionAndWaitResponse<TResponse>(state2.Input, ref output);
-                state2.Output = output;
-                state2.EventWaitHandle.Set();
+                try
+                {
+                    // The sender starts from default(TResponse); the value the caller passed in
+                    // response is never forwarded.
+                    TResponse output = state2.Output;
+                    Sender.SendActionAndWaitResponse<TResponse>(state2.Input, ref output);
+                    state2.Output = output;
+                }
+                catch (Exception ex)
+                {
+                    error = ex;
+                }
+                finally
+                {
+                    state2.EventWaitHandle.Set();
+                }
             }), state);
             state.EventWaitHandle.WaitOne();
+            if (error != null)
+            {
+                throw error;
+            }
             response = state.Output;
         }
 
@@ -372,15 +387,30 @@ namespace valvivex.Integra.Connector
         public void SendActionAndWaitResponse<TResponse>(string action, object body, ref TResponse response)
         {
             var state = new State<object, TResponse>() { Input = body };
+            Exception error = null;
             ThreadPool.QueueUserWorkItem(new WaitCallback(s =>
             {
                 var state2 = (State<object, TResponse>)s;
-                TResponse output = state2.Output;
-                Sender.SendActionAndWaitResponse<TResponse>(action, state2.Input, ref output);
-                state2.Output = output;
-                state2.EventWaitHandle.Set();
+                try
+                {
+                    TResponse output = state2.Output;
+                    Sender.SendActionAndWaitResponse<TResponse>(action, state2.Input, ref output);
+                    state2.Output = output;
+                }
+                catch (Exception ex)
+                {
+                    error = ex;
+                }
+                finally
+                {
+                    state2.EventWaitHandle.Set();
+                }
             }), state);
             state.EventWaitHandle.WaitOne();
+            if (error != null)
+            {
+                throw error;
+            }
             response = state.Output;
         }
 
@@ -393,15 +423,30 @@ namespace valvivex.Integra.Connector
         public void SendActionAndWaitResponse(string action, XmlReader reader, ref string response)
         {
             var state = new State<XmlReader, string>() { Input = reader };
+            Exception error = null;
             ThreadPool.QueueUserWorkItem(new WaitCallback(s =>
             {
                 var state2 = (State<XmlReader, string>)s;
-                string output = state2.Output;
-                Sender.SendActionAndWaitResponse(action, state2.Input, ref output);
-                state2.Output = output;
-                state2.EventWaitHandle.Set();
+                try
+                {
+                    string output = state2.Output;
+                    Sender.SendActionAndWaitResponse(action, state2.Input, ref output);
+                    state2.Output = output;
+                }
+                catch (Exception ex)
+                {
+                    error = ex;
+                }
+                finally
+                {
+                    state2.EventWaitHandle.Set();
+                }
             }), state);
             state.EventWaitHandle.WaitOne();
+            if (error != null)
+            {
+                throw error;
+            }
             response = state.Output;
         }
 
