@@ -368,6 +368,7 @@ namespace valvivex.Integra.Connector
 
             IIntegraGatewayWCFChannel proxy = null;
             DuplexChannelFactory<IIntegraGatewayWCFChannel> factory = null;
+            bool replied = false;
 
             try
             {
@@ -378,8 +379,8 @@ namespace valvivex.Integra.Connector
                 proxy.SendAction(msgIn);
 
                 // Waits at most 60 seconds. A timeout raises nothing: execution continues and
-                // returns the current Response.
-                manualResetEvents[messageId].WaitOne(TimeSpan.FromSeconds(60));
+                // returns null.
+                replied = manualResetEvents[messageId].WaitOne(TimeSpan.FromSeconds(60));
 
 
                 proxy.Close();
@@ -404,7 +405,7 @@ namespace valvivex.Integra.Connector
 
             // Response is the shared field last written by the callback. It is not looked up by
             // messageId.
-            return this.Response;
+            return replied ? this.Response : null;
         }
 
         /// <summary>
