@@ -35,7 +35,8 @@ namespace valvivex.Integra.Connector.Utility
             using (ManagementObjectCollection objects = searcher.Get())
             {
                 foreach (ManagementObject obj in objects)
-                    commandLineArgs = CommandLineToArgs((String)obj["CommandLine"]);
+                    if (obj["CommandLine"] != null)
+                        commandLineArgs = CommandLineToArgs((String)obj["CommandLine"]);
             }
 
             return commandLineArgs;
