@@ -210,18 +210,18 @@ namespace valvivex.Integra.DAL.JALNENOR
             oConn.Password_Assistiti = objSecurity.decode((string)Microsoft.Win32.Registry.GetValue(strRegistry, "master_pwd", ""), true);
             oConn.DataSource_Assistiti = (string)Microsoft.Win32.Registry.GetValue(strRegistry, "master_path", "");
             oConn.InitialCatalog_Assistiti = (string)Microsoft.Win32.Registry.GetValue(strRegistry, "master_name", "");
-            oGB.MyDB.Archivio_Rete = (string)Microsoft.Win32.Registry.GetValue(strRegistry, "master_rete", "");
-            // The stored file name is set to "master", so the next call with any real file name
-            // reloads it.
-            last_file_connessione = "master";
-            if (!inizializzaConnessioneMedicinaDiRete()) return false;
-            objSecurity = null;
             // Only the patient database is reopened here; the drug list keeps the connection from
             // the file.
             if (isConnectionChanged(oConn))
             {
                 if (!ConnectPazienti(oConn)) return false;
             }
+            oGB.MyDB.Archivio_Rete = (string)Microsoft.Win32.Registry.GetValue(strRegistry, "master_rete", "");
+            // The stored file name is set to "master", so the next call with any real file name
+            // reloads it.
+            last_file_connessione = "master";
+            if (!inizializzaConnessioneMedicinaDiRete()) return false;
+            objSecurity = null;
             return true;
         }
 
