@@ -30,11 +30,11 @@ namespace valvivex.ServiceModel.Channels.VirtualChannel.Description
                 reader.ReadStartElement();
                 while (reader.Read())
                 {
-                    if (reader.LocalName == "Body")
+                    if (reader.NodeType == XmlNodeType.Element && reader.LocalName == "Body" && !reader.IsEmptyElement)
                     {
-                        // Moves from the Body start tag onto its first child, which WriteNode then
-                        // copies together with its subtree.
-                        if (reader.Read())
+                        // Moves from the Body start tag onto its first content child, skipping
+                        // whitespace, which WriteNode then copies together with its subtree.
+                        if (reader.Read() && reader.MoveToContent() != XmlNodeType.EndElement)
                         {
                             writer.WriteNode(reader, false);
                         }
