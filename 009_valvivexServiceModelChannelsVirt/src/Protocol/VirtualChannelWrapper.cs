@@ -50,11 +50,11 @@ namespace valvivex.ServiceModel.Channels.VirtualChannel.Protocol
         }
 
         /// <summary>
-        /// Only the Milliseconds component of the timeout is passed on.
+        /// The whole timeout is passed on in milliseconds.
         /// </summary>
         public string Read(System.TimeSpan timeout)
         {
-            return _vchannel.ReadData(timeout.Milliseconds, "");
+            return _vchannel.ReadData((int)timeout.TotalMilliseconds, "");
         }
 
         public bool Write(string input)
