@@ -121,6 +121,11 @@ namespace valvivex.ServiceModel.Channels.VirtualChannel
 
         protected override void OnAbort()
         {
+            if (_vchannel != null)
+            {
+                _vchannel.OnDataReceived -= InnerChannel_OnDataReceived;
+                _vchannel.Close();
+            }
             InnerChannel = null;
         }
 
@@ -269,7 +274,7 @@ namespace valvivex.ServiceModel.Channels.VirtualChannel
 
         /// <summary>
         /// Builds a componentRequest envelope with header/component(progID, release) and the
-        /// message as escaped text in body; on failure it gives an empty string.
+        /// message as escaped text in body; on failure the error is traced and rethrown.
         /// </summary>
         protected string WriteMessage(Message message)
         {
@@ -304,7 +309,7 @@ namespace valvivex.ServiceModel.Channels.VirtualChannel
             catch (Exception ex)
             {
                 TraceSource.TraceEvent(System.Diagnostics.TraceEventType.Error, 0, ex.ToString());
-                return "";
+                throw;
             }
         }
 
