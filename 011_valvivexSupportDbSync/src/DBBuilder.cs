@@ -147,16 +147,19 @@ namespace valvivex.Support.DbSync
 
         private void DeleteColumns(MetaTable modelTable)
         {
-            // The reader stays open while the DROP statements run on the same connection.
+            // The column names are read first and the reader closed before the DROP statements run.
+            List<string> dbColumns = new List<string>();
             using (DbDataReader reader = ExecuteReader("SELECT column_name FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME=@p0", modelTable.TableName))
             {
                 while (reader.Read())
+                    dbColumns.Add(reader[0].ToString());
+            }
+            foreach (string column in dbColumns)
+            {
+                if (!CheckColumnExistsOnMeta(modelTable, column))
                 {
-                    if (!CheckColumnExistsOnMeta(modelTable, reader[0].ToString()))
-                    {
-                        string query = string.Format("ALTER TABLE {0} DROP COLUMN {1}", modelTable.TableName, reader[0]);
-                        ExecuteStatement(query);
-                    }
+                    string query = string.Format("ALTER TABLE {0} DROP COLUMN {1}", modelTable.TableName, column);
+                    ExecuteStatement(query);
                 }
             }
         }
@@ -191,11 +194,11 @@ namespace valvivex.Support.DbSync
 
                             if (assoc.IsForeignKey)
                             {
-                                // The constraint name checked here is the association's own
-                                // MappedName, while the one created below is the other member's
-                                // MappedName; if they differ, the existing constraint is not found
-                                // and the add is tried again.
-                                if (!CheckForeignKeyExistsOnDb(member.MappedName, item.TableName))
+                                // The constraint is named after the other member's MappedName, or
+                                // the association's own MappedName when there is no other member;
+                                // the same name is checked and created.
+                                string constraintName = assoc.OtherMember != null ? assoc.OtherMember.MappedName : member.MappedName;
+                                if (!CheckForeignKeyExistsOnDb(constraintName, item.TableName))
                                 {
                                     string[] thisKey = BuildKey(assoc.ThisKey);
                                     string[] otherKey = BuildKey(assoc.OtherKey);
@@ -205,7 +208,7 @@ namespace valvivex.Support.DbSync
                                     // are joined in member order.
                                     string cstrScript = string.Format("ALTER TABLE {0} ADD CONSTRAINT {1} FOREIGN KEY ({2}) REFERENCES {3}({4})",
                                     item.TableName,
-                                    assoc.OtherMember.MappedName,
+                                    constraintName,
                                     ScriptHelper.ConcatWithComma(thisKey),
                                     GetPhisicTableName(metaModel, assoc.OtherType.Name),
                                     ScriptHelper.ConcatWithComma(otherKey));
