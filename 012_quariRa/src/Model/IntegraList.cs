@@ -9,7 +9,7 @@ namespace quariRa.Model
     //The DataContract.Namespace should be defined correctly to follow the Integra Network, like this example:
     // [DataContract( Namespace="http://schemas.datacontract.org/2004/07/Drarefen.Integra.Model")]
     
-    [DataContract(Namespace = Consts.IntegraModelNamespace)]
+    [CollectionDataContract(Namespace = Consts.IntegraModelNamespace)]
     public class IntegraList<T> : List<T>
     {
         public static IntegraList<T> CreateFromXml(string xml)
