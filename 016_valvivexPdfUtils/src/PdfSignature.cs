@@ -46,7 +46,9 @@ namespace valvivex.Pdf.Utils
                     Country = subjectFields?.GetField("C"),
                     Unit = subjectFields?.GetField("OU"),
                     Date = pkcs7.SignDate,
-					State = pkcs7.Verify() && pkcs7.SigningCertificate.IsValidNow ? SignatureState.Signed : SignatureState.NotValid
+					State = pkcs7.Verify() && pkcs7.SigningCertificate.IsValidNow
+						&& new X509Chain { ChainPolicy = { RevocationMode = X509RevocationMode.NoCheck } }.Build(new X509Certificate2(pkcs7.SigningCertificate.GetEncoded()))
+						? SignatureState.Signed : SignatureState.NotValid
 				});
 			}
 

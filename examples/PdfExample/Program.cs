@@ -1,6 +1,7 @@
 // Example for 016 Pdf.Utils: turns the HTML file named on the command line into a PDF (wkhtmltopdf through the
 // processor), attaches the HTML file to it and lists the attachments back, signs it (PAdES, SHA-256) with a
-// certificate made for the run, then reads and verifies the signature. The files go to the output folder.
+// certificate made for the run, then reads and verifies the signature,
+// with that certificate trusted as a root of this user. The files go to the output folder.
 // The host's part: wkhtmltopdf.exe (stubs/wkhtmltopdf) is laid where an install puts it, under
 // %ProgramFiles(x86)%\VALVIVEX, which Mono leaves empty, so the processor searches VALVIVEX in the working folder;
 // %APPDATA% (Mono: XDG_CONFIG_HOME) points into the output folder, where the processor copies it.
@@ -43,7 +44,13 @@ static class Program
         byte[] signed = service.Sign(withAttachment, cert, HashAlgorithm.SHA256, CertificationLevel.NotCertified, true);
         Save(outDir, "referto-firmato.pdf", signed);
 
+        // Signed needs a chain to a trusted root: the run's certificate is trusted by this user while it is read.
+        var roots = new X509Store(StoreName.Root, StoreLocation.CurrentUser);
+        roots.Open(OpenFlags.ReadWrite);
+        roots.Add(new X509Certificate2(cert.RawData));
         var signature = service.GetSignature(signed);
+        roots.Remove(new X509Certificate2(cert.RawData));
+        roots.Close();
         Console.WriteLine("Firma: {0}", signature);
         foreach (var a in service.GetAttachments(signed))
             Console.WriteLine("Allegato nel firmato: {0} ({1} byte)", a.Name, a.Content.Length);

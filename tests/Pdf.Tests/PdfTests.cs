@@ -90,7 +90,20 @@ public class PdfTests
     {
         byte[] signed = service.Sign(service.Attach(MakePdf(), new byte[] { 7 }, "a.bin"), ValidCert.Value, HashAlgorithm.SHA512, CertificationLevel.CertifiedNoChangesAllowed, true);
 
-        var signature = service.GetSignature(signed);
+        // the signer's certificate is trusted as a root of this user, so its chain builds
+        var roots = new X509Store(StoreName.Root, StoreLocation.CurrentUser);
+        roots.Open(OpenFlags.ReadWrite);
+        roots.Add(new X509Certificate2(ValidCert.Value.RawData));
+        valvivex.Pdf.Utils.Model.PdfSignature signature;
+        try
+        {
+            signature = service.GetSignature(signed);
+        }
+        finally
+        {
+            roots.Remove(new X509Certificate2(ValidCert.Value.RawData));
+            roots.Close();
+        }
         Assert.Equal(SignatureState.Signed, signature.State);
         Assert.Equal("ROSSI MARIO", signature.Signer);
         Assert.Equal("Laboratorio Analisi Esempio", signature.Organization);
@@ -109,6 +122,10 @@ public class PdfTests
         byte[] altered = service.Sign(MakePdf(), ValidCert.Value, HashAlgorithm.SHA256, CertificationLevel.NotCertified, false);
         altered[10] ^= 0x01; // a byte of the header's binary comment, inside the signed range
         Assert.Equal(SignatureState.NotValid, service.GetSignature(altered).State);
+
+        // a certificate of its own making, in date but trusted by no root
+        byte[] untrusted = service.Sign(MakePdf(), ValidCert.Value, HashAlgorithm.SHA256, CertificationLevel.NotCertified, false);
+        Assert.Equal(SignatureState.NotValid, service.GetSignature(untrusted).State);
     }
 
     [Fact]
