@@ -105,11 +105,21 @@ namespace valvivex.Pdf.Utils.Processors
                 }
             };
             process.Start();
-            process.WaitForExit(180000);
+            int result;
+            try
+            {
+                if (!process.WaitForExit(180000))
+                {
+                    process.Kill();
+                    process.WaitForExit();
+                }
 
-            var result = process.ExitCode;
-
-			process.Close();
+                result = process.ExitCode;
+            }
+            finally
+            {
+                process.Close();
+            }
 
             return result;
         }
