@@ -54,9 +54,9 @@ namespace fwIntegraRule
                     Percorso = GetPathbyRegistry(KEY_PATH_PROGRAM + KEY_PROGRAM, SUB_KEY_REGISTRY_PATH);
                     if (!string.IsNullOrEmpty(Percorso))
                     {
-                        // GetDirectoryName is applied to a folder here, so a stored value like
-                        // C:\App\CCB yields C:\App unless it ends with a backslash.
-                        retPercorso = Path.GetDirectoryName(Percorso);
+                        // GetDirectoryName is applied to the ini path inside the folder, so a stored
+                        // value like C:\App\CCB yields C:\App\CCB with or without a trailing backslash.
+                        retPercorso = Path.GetDirectoryName(Path.Combine(Percorso, "ccbasic.ini"));
                         trovato = true;
                     }
                         }
@@ -67,7 +67,7 @@ namespace fwIntegraRule
 
                     if (!string.IsNullOrEmpty(Percorso))
                     {
-                        retPercorso = Path.GetDirectoryName(Percorso);
+                        retPercorso = Path.GetDirectoryName(Path.Combine(Percorso, "ccbasic.ini"));
                         trovato = true;
                     }
                 }
@@ -76,7 +76,7 @@ namespace fwIntegraRule
                     Percorso = GetPathbyRegistry(KEY_PATH_PROGRAM + KEY_PROGRAM_OLD, SUB_KEY_REGISTRY_PATH);
                     if (!string.IsNullOrEmpty(Percorso))
                     {
-                        retPercorso = Path.GetDirectoryName(Percorso);
+                        retPercorso = Path.GetDirectoryName(Path.Combine(Percorso, "ccbasic.ini"));
                         trovato = true;
                     }
                 }
@@ -87,7 +87,7 @@ namespace fwIntegraRule
 
                     if (!string.IsNullOrEmpty(Percorso))
                     {
-                        retPercorso = Path.GetDirectoryName(Percorso);
+                        retPercorso = Path.GetDirectoryName(Path.Combine(Percorso, "ccbasic.ini"));
                         trovato = true;
                     }
                 }
