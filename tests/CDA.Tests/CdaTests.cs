@@ -78,6 +78,16 @@ public class CdaTests
         Assert.Null(analytes[1].GetByKey(PublicCatalogs.ExaminationFields.LowValueObservationRange));
 
         Assert.False(data.ReadExamination(out exam, out analytes, out code, out msg));
+
+        // an organizer with a single component is composed too: its one analyte is read
+        var single = Load();
+        single.Descendants(V3 + "organizer").Single().Elements(V3 + "component").Last().Remove();
+        data = new CDALaboratoryReportData(single);
+        data.ReadExamination(out exam, out analytes, out code, out msg);
+        Assert.True(data.ReadExamination(out exam, out analytes, out code, out msg));
+        Assert.Null(msg);
+        Assert.Equal("90.62.2", Value(exam, PublicCatalogs.ExaminationFields.Code));
+        Assert.Equal(new[] { "6690-2" }, analytes.Select(a => Value(a, PublicCatalogs.ExaminationFields.Code)));
     }
 
     [Theory]
@@ -187,6 +197,7 @@ public class CdaTests
     [InlineData("2026120109")]
     [InlineData("20261301")]
     [InlineData("18991201")]
+    [InlineData("20260431")]    // the pattern takes day 31, April has 30
     public void TryToLocalDateTime_RefusesMalformedTimestamps(string hl7)
     {
         DateTime local;

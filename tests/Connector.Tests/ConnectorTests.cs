@@ -99,6 +99,11 @@ namespace Connector.Tests
             Assert.Equal("INTBASE_00001", ex.Code);
             Assert.Equal("[INTBASE_00001] Errore nell'invio del messaggio all'applicazione host.", ex.Message);
             Assert.IsType<System.Net.Sockets.SocketException>(ex.InnerException);
+
+            // the agent sends on a pool thread: the same error reaches its caller
+            string response = null;
+            var agent = new RemoteHostAgent(new Uri("net.tcp://127.0.0.1:" + GatewayFixture.FreePort() + "/IntegraSISS/test/ABC"));
+            Assert.Equal("INTBASE_00001", Assert.Throws<IntegraException>(() => agent.SendActionAndWaitResponse("App/Echo", ref response)).Code);
         }
 
         [Fact]

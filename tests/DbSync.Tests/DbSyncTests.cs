@@ -112,6 +112,36 @@ namespace DbSync.Tests
         }
     }
 
+    // V2's association without names: each side is mapped under its member's name.
+    namespace V2Anonima
+    {
+        public class Ospedale : DataContext
+        {
+            public Ospedale(IDbConnection c) : base(c) { }
+            public Table<Reparto> Reparti { get { return GetTable<Reparto>(); } }
+            public Table<Medico> Medici { get { return GetTable<Medico>(); } }
+        }
+
+        [Table(Name = "Reparti")]
+        public class Reparto
+        {
+            [Column(IsPrimaryKey = true)] public int Id;
+            private EntitySet<Medico> _medici = new EntitySet<Medico>();
+            [Association(Storage = "_medici", ThisKey = "Id", OtherKey = "RepartoId")]
+            public EntitySet<Medico> Medici { get { return _medici; } set { _medici.Assign(value); } }
+        }
+
+        [Table(Name = "Medici")]
+        public class Medico
+        {
+            [Column(IsPrimaryKey = true)] public int Id;
+            [Column] public int RepartoId;
+            private EntityRef<Reparto> _reparto;
+            [Association(Storage = "_reparto", ThisKey = "RepartoId", OtherKey = "Id", IsForeignKey = true)]
+            public Reparto Reparto { get { return _reparto.Entity; } set { _reparto.Entity = value; } }
+        }
+    }
+
     [Table(Name = "Documenti")]
     public class Documento
     {
@@ -268,6 +298,13 @@ namespace DbSync.Tests
             new SyncDB(new V2.Ospedale(new SqlCeConnection(cs)), DbMode.Compact35).Execute();
             Assert.Equal("FK_Medici_Reparti|Medici", ForeignKeys(cs));
             Assert.ThrowsAny<Exception>(() => Query(cs, "INSERT INTO Medici (Id, RepartoId, Attivo, Stipendio, Chiave, Matricola) VALUES (2, 99, 1, 0, @p0, 8)", Guid.NewGuid()));
+
+            // an association without names: the constraint is checked under the name it was added with
+            string anonima = Sdf("anonima");
+            new SyncDB(new V1.Ospedale(new SqlCeConnection(anonima)), DbMode.Compact35).Execute();
+            new SyncDB(new V2Anonima.Ospedale(new SqlCeConnection(anonima)), DbMode.Compact35).Execute();
+            new SyncDB(new V2Anonima.Ospedale(new SqlCeConnection(anonima)), DbMode.Compact35).Execute();
+            Assert.Equal("Medici|Medici", ForeignKeys(anonima));
         }
     }
 }

@@ -57,6 +57,30 @@ namespace JALNENOR.Tests
         }
 
         [Fact]
+        public void DAL1_ConnectMaster_opens_the_patient_database_named_under_the_holder_key()
+        {
+            string chiave = "HKEY_LOCAL_MACHINE\\SOFTWARE\\VALVIVEX\\JALNENOR\\Config\\" + Utils.oGB.obj_Titolare.Codice_Utente;
+            Registry.SetValue(chiave, "master_user", "sa");
+            Registry.SetValue(chiave, "master_pwd", "standin");
+            Registry.SetValue(chiave, "master_path", Utils.oGB.MyDB.DataSource);
+            Registry.SetValue(chiave, "master_name", "assistiti");
+            Registry.SetValue(chiave, "master_rete", "");
+            // the first master connection: no patient connection is open yet
+            Utils.oGB.MyDB.close();
+            Utils.oGB.MyDB = null;
+            try
+            {
+                Assert.True(Utils.ConnectMaster());
+                Assert.Equal("assistiti", Utils.oGB.MyDB.InitialCatalog);
+                Assert.Equal("N", Global.obj_Parametri.Rete);
+            }
+            finally
+            {
+                Utils.ConnectCurrentDb();
+            }
+        }
+
+        [Fact]
         public void DAL1_missing_connection_file_raises_INTDFDDAL_02000()
         {
             const string chiave = "HKEY_LOCAL_MACHINE\\SOFTWARE\\VALVIVEX\\JALNENOR\\Config";

@@ -47,10 +47,11 @@ namespace Tools.Tests
         }
 
         [Theory]
-        [InlineData("P", "Profim(UDP)", true)]
-        [InlineData("I", "Infantia(UDP)", false)]
-        [InlineData("C", "CCBasic(UDP)", true)]
-        public void AccessoryRuleFollowsItsCode(string code, string rule, bool installed)
+        [InlineData("P", "Profim(UDP)", true, "")]
+        [InlineData("I", "Infantia(UDP)", false, "")]
+        [InlineData("C", "CCBasic(UDP)", true, "/")]
+        [InlineData("C", "CCBasic(UDP)", true, "")]
+        public void AccessoryRuleFollowsItsCode(string code, string rule, bool installed, string separator)
         {
             string dir = Comune.NuovaCartella();
             string app = Path.Combine(dir, "app");
@@ -63,8 +64,8 @@ namespace Tools.Tests
             }
             if (code == "C")
             {
-                // InstallLocation ends with a separator: PathCCB takes its directory name.
-                Comune.ValoreRegistro(reg, @"SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\{8F762F07-6FB9-4F69-BF5A-C4479A023AAB}", "InstallLocation", app + "/");
+                // InstallLocation with or without a closing separator names the install folder.
+                Comune.ValoreRegistro(reg, @"SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\{8F762F07-6FB9-4F69-BF5A-C4479A023AAB}", "InstallLocation", app + separator);
                 File.WriteAllText(Path.Combine(app, "ccbasic.ini"), "");
                 File.WriteAllText(Path.Combine(app, "CCBasic.exe"), "");
             }
