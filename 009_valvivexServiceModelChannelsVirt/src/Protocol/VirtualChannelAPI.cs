@@ -147,7 +147,6 @@ namespace valvivex.ServiceModel.Channels.VirtualChannel.Protocol
         {
             var buffer = new byte[1608];
             uint readedBytes = 0;
-            var sb = new StringBuilder();
             var bigsb = new StringBuilder();
 
             do
