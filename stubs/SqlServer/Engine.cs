@@ -208,7 +208,7 @@ namespace SqlServerStandIn
                         }
                     using (var rd = cmd.ExecuteReader())
                     {
-                        if (rd.FieldCount == 0) { var n = rd.RecordsAffected; return new Result { Count = n }; }
+                        if (rd.FieldCount == 0) return new Result { Count = rd.RecordsAffected };
                         var rows = new List<object[]>();
                         var decl = new string[rd.FieldCount];
                         while (rd.Read())
@@ -245,16 +245,16 @@ namespace SqlServerStandIn
 
         static SqlError Translate(SqliteException e)
         {
-            var m = e.Message;
-            var mm = Regex.Match(m, @"no such table: (?:main\.)?(\S+)");
-            if (mm.Success) return new SqlError(208, "Invalid object name '" + mm.Groups[1].Value + "'.");
-            mm = Regex.Match(m, @"(?:no such column|has no column named):? (\S+)");
-            if (mm.Success) return new SqlError(207, "Invalid column name '" + mm.Groups[1].Value + "'.");
-            if (m.Contains("UNIQUE constraint failed")) return new SqlError(2627, "Violation of PRIMARY KEY or UNIQUE KEY constraint. Cannot insert duplicate key. (" + m.Replace("\r", " ").Replace("\n", " ") + ")");
-            if (m.Contains("NOT NULL constraint failed")) return new SqlError(515, "Cannot insert the value NULL into column. (" + m.Replace("\r", " ").Replace("\n", " ") + ")");
-            if (m.Contains("FOREIGN KEY constraint failed") || m.Contains("existing rows of")) return new SqlError(547, "The statement conflicted with a FOREIGN KEY constraint. (" + m.Replace("\r", " ").Replace("\n", " ") + ")");
-            if (m.Contains("already exists")) return new SqlError(2714, "There is already an object named in the database. (" + m.Replace("\r", " ").Replace("\n", " ") + ")");
-            return new SqlError(102, "Incorrect syntax or statement the stand-in cannot run: " + m.Replace("\r", " ").Replace("\n", " "));
+            var message = e.Message;
+            var match = Regex.Match(message, @"no such table: (?:main\.)?(\S+)");
+            if (match.Success) return new SqlError(208, "Invalid object name '" + match.Groups[1].Value + "'.");
+            match = Regex.Match(message, @"(?:no such column|has no column named):? (\S+)");
+            if (match.Success) return new SqlError(207, "Invalid column name '" + match.Groups[1].Value + "'.");
+            if (message.Contains("UNIQUE constraint failed")) return new SqlError(2627, "Violation of PRIMARY KEY or UNIQUE KEY constraint. Cannot insert duplicate key. (" + message.Replace("\r", " ").Replace("\n", " ") + ")");
+            if (message.Contains("NOT NULL constraint failed")) return new SqlError(515, "Cannot insert the value NULL into column. (" + message.Replace("\r", " ").Replace("\n", " ") + ")");
+            if (message.Contains("FOREIGN KEY constraint failed") || message.Contains("existing rows of")) return new SqlError(547, "The statement conflicted with a FOREIGN KEY constraint. (" + message.Replace("\r", " ").Replace("\n", " ") + ")");
+            if (message.Contains("already exists")) return new SqlError(2714, "There is already an object named in the database. (" + message.Replace("\r", " ").Replace("\n", " ") + ")");
+            return new SqlError(102, "Incorrect syntax or statement the stand-in cannot run: " + message.Replace("\r", " ").Replace("\n", " "));
         }
 
         /// <summary>The column's type comes from its declared T-SQL type; an expression's from its values.</summary>
@@ -420,7 +420,7 @@ namespace SqlServerStandIn
             if (proc.StartsWith("sys.")) proc = proc.Substring(4);
             if (proc.StartsWith("dbo.")) proc = proc.Substring(4);
             var args = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
-            var pos = new List<object>();
+            var positional = new List<object>();
             while (p < t.Count)
             {
                 if (t[p].IsSym(",")) { p++; continue; }
@@ -428,15 +428,15 @@ namespace SqlServerStandIn
                 if (t[p].Kind == TokKind.Var && p + 1 < t.Count && t[p + 1].IsSym("=")) { key = t[p].Text; p += 2; }
                 var k = t[p++];
                 object v = k.Kind == TokKind.Str ? k.Text : k.Kind == TokKind.Num ? (object)double.Parse(k.Text, CultureInfo.InvariantCulture) : k.Is("NULL") ? null : k.Kind == TokKind.Var && prms != null && prms.ContainsKey(k.Text) ? prms[k.Text] : (object)k.Text;
-                if (key != null) args[key] = v; else pos.Add(v);
+                if (key != null) args[key] = v; else positional.Add(v);
             }
-            Func<string, int, string> arg = (n, i) => args.ContainsKey(n) ? Convert.ToString(args[n]) : i < pos.Count ? Convert.ToString(pos[i]) : null;
+            Func<string, int, string> arg = (n, i) => args.ContainsKey(n) ? Convert.ToString(args[n]) : i < positional.Count ? Convert.ToString(positional[i]) : null;
             switch (proc)
             {
                 case "sp_databases":
                     {
                         var cols = new List<Column> { new Column { Name = "DATABASE_NAME", Type = ColType.NVarChar }, new Column { Name = "DATABASE_SIZE", Type = ColType.Int }, new Column { Name = "REMARKS", Type = ColType.NVarChar } };
-                        var rows = server.List().Select(n => new object[] { n, (long)((new FileInfo(server.PathOf(n)).Length + 1023) / 1024), null }).ToList();
+                        var rows = server.List().Select(n => new object[] { n, (new FileInfo(server.PathOf(n)).Length + 1023) / 1024, null }).ToList();
                         return new Result { Cols = cols, Rows = rows };
                     }
                 case "sp_tables":

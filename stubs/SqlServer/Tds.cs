@@ -25,9 +25,9 @@ namespace SqlServerStandIn
             }
         }
 
-        /// <summary>Returns the message type and its payload (all packets joined), or -1 at end of stream.</summary>
         public bool Reset;
 
+        /// <summary>Returns the message type and its payload (all packets joined), or -1 at end of stream.</summary>
         public int ReadMessage(out byte[] payload)
         {
             var ms = new MemoryStream();
@@ -231,7 +231,7 @@ namespace SqlServerStandIn
 
         public void SkipAllHeaders()
         {
-            if (b.Length >= 4) { int total = (int)U32(); Pos = total; }
+            if (b.Length >= 4) Pos = (int)U32();
         }
 
         /// <summary>Reads one RPC parameter: its name and its value as a .NET object.</summary>

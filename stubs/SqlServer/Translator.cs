@@ -269,7 +269,7 @@ namespace SqlServerStandIn
                                 else if (w == "DATEADD")
                                 {
                                     string unit = raw[0][0].Text.ToLowerInvariant();
-                                    string mod = unit.StartsWith("d") ? "days" : unit.StartsWith("mi") || unit == "n" ? "minutes" : unit.StartsWith("m") ? "months" : unit.StartsWith("y") ? "years" : unit.StartsWith("h") ? "hours" : unit.StartsWith("s") ? "seconds" : unit.StartsWith("w") ? "days" : "days";
+                                    string mod = unit.StartsWith("d") ? "days" : unit.StartsWith("mi") || unit == "n" ? "minutes" : unit.StartsWith("m") ? "months" : unit.StartsWith("y") ? "years" : unit.StartsWith("h") ? "hours" : unit.StartsWith("s") ? "seconds" : "days";
                                     string amount = unit.StartsWith("w") ? "(" + args[1] + ")*7" : args[1];
                                     outText = "strftime('%Y-%m-%d %H:%M:%f'," + args[2] + ",(" + amount + ")||' " + mod + "')";
                                 }
@@ -387,7 +387,7 @@ namespace SqlServerStandIn
                 {
                     int e = id + 1 < c.Count && c[id + 1].IsSym("(") ? Close(c, id + 1) : id;
                     c.RemoveRange(id, e - id + 1);
-                    int nn = c.FindIndex(x => x.Is("NOT")); if (nn >= 0 && nn + 1 < c.Count && c[nn + 1].Is("NULL")) c.RemoveRange(nn, 2);
+                    int notNull = c.FindIndex(x => x.Is("NOT")); if (notNull >= 0 && notNull + 1 < c.Count && c[notNull + 1].Is("NULL")) c.RemoveRange(notNull, 2);
                     string col = "\"" + c[0].Text + "\"";
                     if (triggers != null) triggers.Add("CREATE TRIGGER \"" + table + "_identity\" AFTER INSERT ON \"" + table + "\" FOR EACH ROW WHEN NEW." + col +
                         " IS NULL BEGIN UPDATE \"" + table + "\" SET " + col + " = (SELECT IFNULL(MAX(" + col + "),0)+1 FROM \"" + table + "\") WHERE rowid = NEW.rowid; END");
