@@ -146,30 +146,30 @@ namespace ADODB
 
         public void AddNew(object FieldList, object Values)
         {
-            object[] n = (object[])FieldList;
-            object[] v = (object[])Values;
-            string[] p = new string[n.Length];
-            for (int i = 0; i < n.Length; i++)
-                p[i] = "@p" + i;
-            Write("INSERT INTO " + table + " (" + string.Join(", ", n) + ") VALUES (" + string.Join(", ", p) + ")", v, null);
+            object[] fieldNames = (object[])FieldList;
+            object[] values = (object[])Values;
+            string[] placeholders = new string[fieldNames.Length];
+            for (int i = 0; i < fieldNames.Length; i++)
+                placeholders[i] = "@p" + i;
+            Write("INSERT INTO " + table + " (" + string.Join(", ", fieldNames) + ") VALUES (" + string.Join(", ", placeholders) + ")", values, null);
         }
 
         public void Update(object Fields, object Values)
         {
-            object[] n = (object[])Fields;
-            object[] v = (object[])Values;
-            string[] p = new string[n.Length];
-            for (int i = 0; i < n.Length; i++)
-                p[i] = n[i] + " = @p" + i;
-            Write("UPDATE " + table + " SET " + string.Join(", ", p) + " WHERE rowid = @rowid", v, rows[pos][0]);
+            object[] fieldNames = (object[])Fields;
+            object[] values = (object[])Values;
+            string[] assignments = new string[fieldNames.Length];
+            for (int i = 0; i < fieldNames.Length; i++)
+                assignments[i] = fieldNames[i] + " = @p" + i;
+            Write("UPDATE " + table + " SET " + string.Join(", ", assignments) + " WHERE rowid = @rowid", values, rows[pos][0]);
         }
 
-        private void Write(string sql, object[] v, object rowid)
+        private void Write(string sql, object[] values, object rowid)
         {
             using (SqliteCommand cmd = new SqliteCommand(sql, db))
             {
-                for (int i = 0; i < v.Length; i++)
-                    cmd.Parameters.AddWithValue("@p" + i, v[i]);
+                for (int i = 0; i < values.Length; i++)
+                    cmd.Parameters.AddWithValue("@p" + i, values[i]);
                 if (rowid != null)
                     cmd.Parameters.AddWithValue("@rowid", rowid);
                 cmd.ExecuteNonQuery();

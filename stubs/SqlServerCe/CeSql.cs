@@ -30,8 +30,8 @@ namespace System.Data.SqlServerCe
             {
                 int e = id + 1 < c.Count && c[id + 1].IsSym("(") ? Close(c, id + 1) : id;
                 c.RemoveRange(id, e - id + 1);
-                int te = c.Count > 2 && c[2].IsSym("(") ? Close(c, 2) : 1;
-                c.RemoveRange(1, te);
+                int typeEnd = c.Count > 2 && c[2].IsSym("(") ? Close(c, 2) : 1;
+                c.RemoveRange(1, typeEnd);
                 c.Insert(1, new Tok(Kind.Word, "INTEGER", true));
             }
             string type = c[1].Text.ToLowerInvariant();
