@@ -212,13 +212,13 @@ Public Class Security
         End If
     End Sub
     Public Sub generateKey(ByRef k1 As String, ByRef k2 As String)
-        Dim aes As New RC2CryptoServiceProvider
+        Dim rc2 As New RC2CryptoServiceProvider
         Dim key1() As Byte
         Dim key2() As Byte
-        aes.GenerateKey()
-        aes.GenerateIV()
-        key1 = aes.Key
-        key2 = aes.IV
+        rc2.GenerateKey()
+        rc2.GenerateIV()
+        key1 = rc2.Key
+        key2 = rc2.IV
         Dim p As Integer = 0
         Dim j As Integer = 0
         Dim temp() As Char
@@ -301,31 +301,31 @@ Public Class Security
         Try
             'verifica hex
             Dim hexCharacters As New List(Of Char) From {"0", "1", "2", "3", "4", "5", "6", "7", "8", "9", "A", "B", "C", "D", "E", "F"}
-            Dim acceptedCharList As Char()
-            acceptedCharList = encrypted.ToUpper().Distinct().ToArray()
-            For Each temp As Char In acceptedCharList
+            Dim inputChars As Char()
+            inputChars = encrypted.ToUpper().Distinct().ToArray()
+            For Each temp As Char In inputChars
                 If Not hexCharacters.Contains(temp) Then
                     Return encrypted
                 End If
             Next
 
-            Dim kq() As Byte
-            ReDim kq(Len(encrypted) / 2 - 1)
+            Dim encryptedBytes() As Byte
+            ReDim encryptedBytes(Len(encrypted) / 2 - 1)
             Dim q As Integer
             q = 0
             For i As Integer = 0 To encrypted.Length - 2 Step 2
                 Dim temp As Integer
                 temp = Uri.FromHex(Mid(encrypted, i + 1, 1)) * 16
                 temp = temp + Uri.FromHex(Mid(encrypted, i + 2, 1))
-                kq(q) = temp
+                encryptedBytes(q) = temp
                 q = q + 1
             Next
 
-            Dim chipper As New RC2CryptoServiceProvider
-            Dim decryptor As ICryptoTransform = chipper.CreateDecryptor(_key1, _key2)
-            Dim msDecrypt As New MemoryStream(kq)
+            Dim rc2 As New RC2CryptoServiceProvider
+            Dim decryptor As ICryptoTransform = rc2.CreateDecryptor(_key1, _key2)
+            Dim msDecrypt As New MemoryStream(encryptedBytes)
             Dim csDecrypt As New CryptoStream(msDecrypt, decryptor, CryptoStreamMode.Read)
-            Dim fromEncrypt(kq.Length - 1) As Byte
+            Dim fromEncrypt(encryptedBytes.Length - 1) As Byte
             csDecrypt.Read(fromEncrypt, 0, fromEncrypt.Length)
             Dim quanto As Integer
             For quanto = 0 To fromEncrypt.Length - 1
@@ -338,9 +338,7 @@ Public Class Security
             For l As Integer = 0 To quanto
                 temp2(l) = Chr(fromEncrypt(l))
             Next
-            Dim temptemp As String
-            temptemp = New String(temp2)
-            Return Trim(temptemp)
+            Return Trim(New String(temp2))
         Catch ex As Exception
             'NON era criptato, restituisco il testo in ingresso
             Return encrypted
