@@ -61,8 +61,7 @@ Public Class Record_tab_aggiornamento_banche_dati
     End Class
 
     Public Function clone(ByVal DB As SQL) As Record_tab_aggiornamento_banche_dati
-        Dim radio As Record_tab_aggiornamento_banche_dati = shallowCopy()
-        Return radio
+        Return shallowCopy()
     End Function
 
     Public Sub New()

@@ -1183,8 +1183,7 @@ Public Class SQL
     Public Function FileList(ByVal filename As String) As String
         ' Single quotes are doubled so the path can sit inside a T-SQL literal. Only the statement
         ' text is returned; it is not executed here.
-        Dim rc As String = "RESTORE FILELISTONLY FROM DISK = '" & Replace(filename, "'", "''") & "' "
-        Return rc
+        Return "RESTORE FILELISTONLY FROM DISK = '" & Replace(filename, "'", "''") & "' "
     End Function
 
     Public Sub Salva_Archivio_Rete()
