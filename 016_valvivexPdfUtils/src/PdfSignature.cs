@@ -1,4 +1,4 @@
-using GenPdf = valvivex.Org.BouncyCastle.Asn1.X509;
+using Asn1X509 = valvivex.Org.BouncyCastle.Asn1.X509;
 using PdfModule = valvivex.Pdf.Utils.Model;
 using valvivex.Org.BouncyCastle.X509;
 using valvivex.Org.BouncyCastle.X509.Store;
@@ -36,7 +36,7 @@ namespace valvivex.Pdf.Utils
 			{
 				PdfPKCS7 pkcs7 = af.VerifySignature((string)signatureName);
 				PdfPKCS7.X509Name subjectFields = PdfPKCS7.GetSubjectFields(pkcs7.SigningCertificate);
-				string organization = pkcs7?.SigningCertificate?.SubjectDN?.GetValueList(GenPdf.X509Name.O)?.OfType<string>()?.FirstOrDefault();
+				string organization = pkcs7?.SigningCertificate?.SubjectDN?.GetValueList(Asn1X509.X509Name.O)?.OfType<string>()?.FirstOrDefault();
 
 				signatures.Add(new PdfModule.PdfSignature
 				{
