@@ -21,7 +21,7 @@ namespace valvivex.Integra.Connector.Utility
             // Follows InnerException only and returns the first match. With no match it returns
             // the original exception, so callers must test the result's type. A null exc returns
             // null.
-            var tmpExc = exc;
+            var original = exc;
             var found = false;
 
             while (exc != null)
@@ -37,7 +37,7 @@ namespace valvivex.Integra.Connector.Utility
                 }
             }
 
-            return found ? exc : tmpExc;
+            return found ? exc : original;
         }
 
         /// <summary>
