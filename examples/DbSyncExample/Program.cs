@@ -1,8 +1,6 @@
 // Esempio di valvivex.Support.DbSync: consegna a SyncDB il modello LINQ to SQL (Model.cs, in questo
 // stesso assembly) e allinea un database nuovo e uno esistente, in modalita' Compact35 (file .sdf,
-// stand-in di stubs/SqlServerCe) e SqlServer (stand-in di stubs/SqlServer, avviato qui). DbBuilder toglie
-// le colonne in piu' tenendo aperto il reader delle colonne sulla stessa connessione: in SqlServer la
-// stringa di connessione chiede MARS (MultipleActiveResultSets=True), che lo stand-in serve.
+// stand-in di stubs/SqlServerCe) e SqlServer (stand-in di stubs/SqlServer, avviato qui).
 //   mono DbSyncExample.exe
 using System;
 using System.Collections.Generic;
@@ -34,7 +32,7 @@ namespace DbSyncExample
             server.Start(0);
             try
             {
-                string login = "Data Source=127.0.0.1," + server.Port + ";User Id=sa;Password=YOUR_PASSWORD;MultipleActiveResultSets=True;Initial Catalog=";
+                string login = "Data Source=127.0.0.1," + server.Port + ";User Id=sa;Password=YOUR_PASSWORD;Initial Catalog=";
                 Run(DbMode.SqlServer, login + "AmbulatorioNuovo", v => login + "AmbulatorioEsistente" + v, cs => new SqlConnection(cs), "V1");
             }
             finally
@@ -107,8 +105,6 @@ namespace DbSyncExample
             catch (Exception ex)
             {
                 Console.WriteLine("   fermo: " + ex.GetType().Name + ": " + ex.Message.Split('\n')[0] + (ex.InnerException != null ? " (" + ex.InnerException.Message.Split('\n')[0] + ")" : ""));
-                if (ex.Message.Contains("open DataReader"))
-                    Console.WriteLine("   (DbBuilder.DeleteColumns tiene aperto il reader delle colonne mentre esegue DROP COLUMN sulla stessa connessione: senza MultipleActiveResultSets=True SqlClient lo rifiuta)");
                 return false;
             }
         }

@@ -228,7 +228,7 @@ namespace DbSync.Tests
             Assert.Equal("FK_Medici_Reparti|Medici", ForeignKeys(cs));
         }
 
-        [Fact] // SYNC-2 in SqlServer mode: DbBuilder drops Piano with its column reader still open, which SqlClient runs over MARS
+        [Fact] // SYNC-2 in SqlServer mode: DbBuilder drops Piano on a connection that asks for MARS
         public void AlignsAnExistingSqlServerDatabaseDroppingAColumnOverMars()
         {
             var server = new SqlServerStandIn.Server(Path.Combine(dir, "sqlserver"));
