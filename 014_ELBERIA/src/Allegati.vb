@@ -13,7 +13,7 @@ Public Class Allegati
         Dim estensione As String = ""
         ' LastIndexOf is 0-based and Mid is 1-based, so Mid starts at the dot and the extension
         ' keeps it. A name whose only dot is at index 0 gets no extension.
-        If posizione > 0 Then estensione = Mid(inpFile, posizione + 1)
+        If posizione > 0 AndAlso posizione > inpFile.LastIndexOfAny(New Char() {"\"c, "/"c}) Then estensione = Mid(inpFile, posizione + 1)
         Return anno & "\" & mese & "\" & nome & estensione
     End Function
 
