@@ -320,8 +320,8 @@ Public Class DS_Immunizzazioni
             descrizione = ""
             tipo = ""
         Else
-            codice_regionale = r(0)("codiceReg")
-            descrizione = r(0)("descrizione")
+            codice_regionale = If(r(0).Table.Columns.Contains("codiceReg"), r(0)("codiceReg") & "", "")
+            descrizione = If(r(0).Table.Columns.Contains("descrizione"), r(0)("descrizione") & "", "")
             tipo = eTrim(r(0)("tipo"), 0)
         End If
 
