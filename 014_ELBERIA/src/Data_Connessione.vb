@@ -34,7 +34,11 @@ Public Class Data_Connessione
 
     Public Overloads Function Save(ByVal fileName As String) As String
         Me.code()
-        Return MyBase.Save(fileName, Nothing, True)
+        Try
+            Return MyBase.Save(fileName, Nothing, True)
+        Finally
+            Me.decode()
+        End Try
     End Function
 
     Public Overloads Function Load(ByVal fileName As String, ByVal newType As System.Type, ByRef errorMessage As String) As Data_Connessione
