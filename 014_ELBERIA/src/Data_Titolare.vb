@@ -384,10 +384,10 @@ Public Class Data_Titolare
         ' "410".
         Dim codice_regione As String = CInt(regione).ToString.PadLeft(3, "0")
         Dim verifica As Boolean = False
-        ' Only a six-character ASL code is matched directly. Any other length falls back to the
+        ' A six-character ASL code is matched by its two-digit region, right-padded. Any other length falls back to the
         ' region code in the parameters, right-padded, so "01" becomes "010".
         If Me.Codice_ASL.Length = 6 Then
-            verifica = Me.Codice_ASL.StartsWith(codice_regione)
+            verifica = Me.Regione2.PadRight(3, "0") = codice_regione
         Else
             verifica = obj_Parametri.Codice_Regione.PadRight(3, "0") = codice_regione
         End If
