@@ -161,10 +161,10 @@ Public Class manutenzione
                         End If
                     Case 105
                         Dim sql As String = "UPDATE seltaren_tags SET applicabile_in_prescrizione = 'False', aggiornamento_data = getdate() WHERE (attributi IS NULL) OR (DATALENGTH(attributi) = 0)"
-                        GB.MyDB.ExecCommand(sql)
+                        db.ExecCommand(sql)
 
                         sql = "UPDATE seltaren_categorie_statistiche SET applicabile_in_prescrizione = 'False', aggiornamento_data = getdate() WHERE (attributi IS NULL) OR (DATALENGTH(attributi) = 0)"
-                        GB.MyDB.ExecCommand(sql)
+                        db.ExecCommand(sql)
 
                         ' --- Inserisco la categoria statistica standard per PAI
                         ' primo - controlla se c'era già il PAI Lombardo
