@@ -120,7 +120,7 @@ Public Class Record_Agenda
         End If
         ' The stored key is rebuilt from date and start hour, while the WHERE matches the current
         ' rowguid. Moving an appointment to another date or hour therefore gives the row a new
-        ' rowguid in the table, and this object keeps the old one.
+        ' rowguid in the table, and this object takes the new one once the update succeeds.
         strSQL = "UPDATE seltaren_agenda set " _
                     & "rowguid = '{" & SQL.vguid(Format(data, "dd/MM/yyyy") & ora_inizio.ToString & "0").ToString & "}'" _
                     & ",data = " & ValidateData.SQLDateTime(data) _
@@ -136,9 +136,11 @@ Public Class Record_Agenda
                     & ",token_postazione = ''" _
                     & strCommandIns _
                     & " WHERE rowguid = '{" & rowguid.ToString & "}'"
-        ' This returns before decode runs, so with a networked archive the fields stay encoded
-        ' after the script is returned.
+        ' With a networked archive the fields are decoded again before the script is returned.
         If return_script = True Then
+            If DB.Archivio_Rete <> "" Then
+                decode()
+            End If
             Return strSQL & ";"
         End If
         rc = DB.ExecCommand(strSQL)
@@ -147,6 +149,9 @@ Public Class Record_Agenda
             decode()
         End If
         scrivi_log(aggiornamento_data, TableName, rowguid, strSQL, rc, loggable, GB.log_updates, GB.log_updates_file, DB)
+        If rc = "OK" Then
+            rowguid = SQL.vguid(Format(data, "dd/MM/yyyy") & ora_inizio.ToString & "0")
+        End If
         Return rc
     End Function
     Public Function Delete(ByRef DB As SQL, Optional ByVal tipo_canc As String = "AUT") As String Implements INetRecord.Delete
