@@ -156,6 +156,9 @@ Public Class Record_Allegati
         ' Script mode returns the statement with a trailing semicolon. It does not execute or log
         ' it.
         If return_script Then
+            If DB.Archivio_Rete <> "" Then
+                decode()
+            End If
             Return strSQL & ";"
         End If
         rc = DB.ExecCommand(strSQL)
@@ -194,11 +197,6 @@ Public Class Record_Allegati
         If rc <> "OK" Then
             Return rc
         End If
-        ' The file is removed only after the row is gone, so a failed delete leaves the file in
-        ' place.
-        If del_file Then
-            File.Delete(path_name)
-        End If
         ' A tombstone row records the deleted rowguid, table and deletion type. The returned
         ' status is this insert's.
         strSQL = "INSERT seltaren_cancellazioni " &
@@ -213,6 +211,11 @@ Public Class Record_Allegati
         ' The report references are cleared only if no other attachment still points to
         ' codice_referto. This call's status does not change the value returned.
         rimuoviRiferimentiAlReferto(codice_referto, DB)
+        ' The file is removed only after the row is gone, so a failed delete leaves the file in
+        ' place.
+        If del_file Then
+            File.Delete(path_name)
+        End If
         Return rc
 
     End Function
@@ -300,7 +303,7 @@ Public Class Record_Allegati
             End If
             tipo = Dw.getStringValue(riga, "tipo", True)
             oggetto = Dw.getStringValue(riga, "oggetto", True)
-            path_name = Allegati.localizeFileName(Dw.getStringValue(riga, "path_name", True))
+            path_name = Dw.getStringValue(riga, "path_name", True)
             codice_referto = Dw.getStringValue(riga, "codice_referto", True)
             id_documento = Dw.getStringValue(riga, "id_documento", True)
             original_path_name = Dw.getStringValue(riga, "original_path_name", True)
@@ -317,6 +320,7 @@ Public Class Record_Allegati
             If DB.Archivio_Rete <> "" Then
                 decode()
             End If
+            path_name = Allegati.localizeFileName(path_name)
             rc = "OK"
         Else
             rc = "NF"
@@ -337,6 +341,9 @@ Public Class Record_Allegati
     Public Shared Function rimuoviRiferimentiAlReferto(ByVal codice_referto As String, ByRef DB As SQL) As String
         Dim status As String = ""
         Dim list_allegati As List(Of Record_Allegati) = ReadByCodiceReferto(codice_referto, DB, status)
+        If status <> "OK" Then
+            Return status
+        End If
         If list_allegati.Count = 0 Then
             Dim strsql As String = "UPDATE seltaren_esami_esiti SET codice_referto_sole = '', pdf_sole = 'N', aggiornamento_data = getdate(), aggiornamento_medico = " & ValidateData.SQLString(GB.UtenteAttivo.codice_fiscale, 0, True) & " WHERE codice_referto_sole = " & ValidateData.SQLString(codice_referto, 0, True)
             status = DB.ExecCommand(strsql)
