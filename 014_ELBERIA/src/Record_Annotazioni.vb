@@ -3,7 +3,7 @@ Imports System.Xml.Serialization
 Public Class Record_Annotazioni
     Inherits SerializableData
     Implements INetRecord
-    Public Const TableName As String = "seltaren_allegati"
+    Public Const TableName As String = "seltaren_annotazioni"
     Public Property rowguid As System.Guid Implements INetRecord.rowguid
     Public Property oggetto As String
     Public Property nota As String
@@ -104,6 +104,7 @@ Public Class Record_Annotazioni
         ' cleared on every update.
         Dim strSQL As String = "UPDATE seltaren_annotazioni set oggetto = " & ValidateData.sqlString(oggetto, 0, True) & ",nota = " & ValidateData.sqlString(nota, 0, True) & ",colore = " & ValidateData.sqlInteger(colore) & ",[top] = " & ValidateData.sqlInteger(top) & ",[left] = " & ValidateData.sqlInteger(left) & ",width = " & ValidateData.sqlInteger(width) & ",height = " & ValidateData.sqlInteger(height) & ",inserimento_data = " & ValidateData.SQLDateTime(inserimento_data) & ",inserimento_medico = " & ValidateData.sqlString(inserimento_medico, 0, True) & ",aggiornamento_data = " & ValidateData.SQLDateTime(aggiornamento_data) & ",aggiornamento_medico = " & ValidateData.sqlString(aggiornamento_medico, 0, True) & ",token_postazione = ''" & str1 & " WHERE rowguid = '{" & rowguid.ToString & "}'"
         If return_script Then
+            If DB.Archivio_Rete <> "" Then Me.decode()
             Return strSQL & ";"
         End If
         rc = DB.execCommand(strSQL)
