@@ -567,8 +567,8 @@ Imports System.Linq
     Me.aggiornamento_medico = DB.CodiceFiscaleUtente
     Me.aggiornamento_data = Now
 
-    ' The save itself is never logged here, because loggable is passed to InsertNet as False.
-    Me.rc = Me.InsertNet(DB, False, setIdentityInsertON)
+    ' The save is logged according to loggable, which is passed on to InsertNet.
+    Me.rc = Me.InsertNet(DB, loggable, setIdentityInsertON)
     If Me.rc <> "OK" Then Return Me.rc
 
     ' InsertNet has already re-read on success, so this reads the same row a second time.
@@ -1088,11 +1088,12 @@ Imports System.Linq
   End Function
 
   ''' <summary>
-  ''' Only the three dictionaries are dropped, so the next read of them reloads. _esenzioni stays
-  ''' cached until ricarica_esenzioni runs again. The match is on rowguid, not id_assistito.
+  ''' The full list and the three dictionaries are dropped, so the next read of any of them
+  ''' reloads. The match is on rowguid, not id_assistito.
   ''' </summary>
   Private Sub eventsPool_esenzioniAggiornateEvn(ByVal codicePaziente As Guid) Handles eventsPool.esenzioniPazienteAggiornateEvn
     If codicePaziente = Me.rowguid Then
+      Me._esenzioni = Nothing
       Me._esenzioni_applicabili = Nothing
       Me._esenzioni_scadute = Nothing
       Me._esenzioni_non_valide = Nothing
@@ -1277,11 +1278,12 @@ Imports System.Linq
           ElseIf TypeOf record Is Record_Allegati Then
             esito = CType(record, Record_Allegati).Delete(DB, deletion_type, True, deleteFileAllegati)
           Else
-            ' Records without a dedicated delete method are removed through GB.MyDB, not through
-            ' the DB passed in. Ricette and Esami go through DeletePrescrizione, and Allegati
+            ' Records without a dedicated delete method are removed through the DB passed in.
+            ' Ricette and Esami go through DeletePrescrizione, and Allegati
             ' pass the flag that decides whether the attached files are removed too.
-            esito = record.Delete(GB.MyDB, deletion_type)
+            esito = record.Delete(DB, deletion_type)
           End If
+          If esito <> "OK" Then Return esito
         Else
           Return esito
         End If
