@@ -178,9 +178,12 @@ Public Class Record_Attivita : Inherits SerializableData : Implements INetRecord
         & ",aggiornamento_medico = " & SQLString(aggiornamento_medico) _
         & ",token_postazione = ''" & sql0 _
         & " WHERE rowguid = '{" & rowguid.ToString() & "}'"
-        ' With return_script True this returns before the decode below, so documento_rtf is still
-        ' encoded in the object.
+        ' With return_script True this returns before the decode below, so documento_rtf is
+        ' decoded here first.
         If return_script Then
+            If DB.Archivio_Rete <> "" Then
+                decode()
+            End If
             Return sql & ";"
         End If
 
