@@ -383,6 +383,7 @@ Public Class Record_Categorie_Statistiche
         Else
             [Global].LogApplicativo.Error("get_categorie_statistiche_prescrivibili_paziente" & vbNewLine & rc)
             retval = Nothing
+            Return retval
         End If
 
         'Lista di tutte le categorie definite nella tabella delle categorie
