@@ -85,6 +85,7 @@ Public Class Record_Certificati
         ' --------------------------------------------------------
         Dim stm As String
 
+        If documento_rtf.Length > Val(dimensione) Then Return "TG"
         ' An empty creator becomes the current user. InsertNet skips this, so values that come
         ' from another archive are kept.
         If inserimento_medico = "" Then inserimento_medico = DB.codicefiscaleutente
@@ -112,6 +113,7 @@ Public Class Record_Certificati
         ' --------------------------------------------------------
         Dim stm As String
 
+        If documento_rtf.Length > Val(dimensione) Then Return "TG"
         stm = "INSERT seltaren_certificati "
         stm &= "(rowguid,inserimento_data,inserimento_medico) "
         stm &= "VALUES("
@@ -177,7 +179,10 @@ Public Class Record_Certificati
         ' token_postazione is cleared on every update.
         stm &= ",token_postazione = ''" & strMySync
         stm &= " WHERE rowguid = '{" & rowguid.ToString & "}'"
-        If return_script = True Then Return stm & ";"
+        If return_script = True Then
+            If DB.Archivio_Rete <> "" Then decode()
+            Return stm & ";"
+        End If
         rc = DB.ExecCommand(stm)
         If DB.Archivio_Rete <> "" Then decode()
         ' The update is logged whatever the outcome, together with its return code.
