@@ -177,6 +177,8 @@ Public Class Record_Coda_Stampa
         ' FromBase64String and zip.unzip.
         stm &= ",prescrizione = " & ValidateData.SQLString(Convert.ToBase64String(zip.af(prescrizione.SaveToMemoryString())))
         stm &= ",recana = " & ValidateData.SQLString(Convert.ToBase64String(zip.af(recAna.SaveToMemoryString())))
+        prescrizione.paziente = recAna
+        recAna = Nothing
         stm &= ",stato = " & ValidateData.SQLInteger(CInt(stato))
         stm &= ",stampa = " & ValidateData.SqlBool(stampa)
         stm &= ",inserimento_data = " & ValidateData.SqlDateTime(inserimento_data)
