@@ -51,6 +51,7 @@ Public Class Record_Config
             .tabelle_sincronizzate = tabelle_sincronizzate
             .titolare_archivio = titolare_archivio
             .forza_download_record_postazione = forza_download_record_postazione
+            .aggiornamento_forzato = aggiornamento_forzato
         End With
     End Function
 
@@ -146,7 +147,7 @@ Public Class Record_Config
         If myView.Count > 0 Then
             With myView
                 rowguid = .Item(0)("rowguid")
-                codice = .getIntegerValue(0, "codice")
+                Me.codice = .getIntegerValue(0, "codice")
                 Me.versione = .getIntegerValue(0, "versione")
                 Me.controllo_accessi = .getStringValue(0, "controllo_accessi", True)
                 Me.ultima_sincronizzazione = .getDateTimeValue(0, "ultima_sincronizzazione")
