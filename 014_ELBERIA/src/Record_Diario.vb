@@ -52,6 +52,10 @@ Public Class Record_Diario
         If inserimento_medico = "" Then
             inserimento_medico = DB.CodiceFiscaleUtente()
         End If
+        If documento_rtf.Length > Val(dimensione) Then
+            rc = "TG"
+            Return rc
+        End If
         Dim strsql As String
         strsql = "INSERT seltaren_diario (rowguid,inserimento_data,inserimento_medico)" _
                     & " VALUES('{" & rowguid.ToString & "}'," _
@@ -70,6 +74,10 @@ Public Class Record_Diario
     ''' inserimento_medico.
     ''' </summary>
     Public Function InsertNet(ByRef DB As SQL, ByVal dimensione As String, Optional ByVal loggable As Boolean = True) As String
+        If documento_rtf.Length > Val(dimensione) Then
+            rc = "TG"
+            Return rc
+        End If
         Dim strsql As String
         strsql = "INSERT seltaren_diario (rowguid,inserimento_data,inserimento_medico)" _
                     & " VALUES('{" & rowguid.ToString & "}'," _
@@ -113,9 +121,10 @@ Public Class Record_Diario
 	& ",token_postazione = ''" _
 	& strsql_sinc _
             & " WHERE rowguid = '{" & rowguid.ToString & "}'"
-        ' Returns without running, decoding or logging. With a networked archive the document
-        ' stays encoded on the object.
+        ' Returns without running or logging. With a networked archive the document is decoded
+        ' first.
         If return_script Then
+            If DB.Archivio_Rete <> "" Then decode()
             Return strsql & ";"
         End If
         rc = DB.ExecCommand(strsql)
