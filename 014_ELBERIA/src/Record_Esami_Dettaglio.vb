@@ -55,9 +55,7 @@ Public Class Record_Esami_Dettaglio
     ''' must be paired with one decode, or the fields are encoded twice.
     ''' </summary>
     Public Sub code() Implements INetRecord.code
-        ' tipo is not encoded but replaced, and decode does not touch it, so after a networked
-        ' save tipo keeps this value.
-        tipo = "la"
+        ' tipo is not encoded, and decode does not touch it.
         codice_dm96 = mySec.code(codice_dm96, False)
         codice_reg = mySec.code(codice_reg, False)
         nome = mySec.code(nome, False)
@@ -100,6 +98,8 @@ Public Class Record_Esami_Dettaglio
         ' culture. Day and month are both 01, so the result is the same in any culture.
         ultima_sincronizzazione = "01/01/1800"
         meta_dati = New MetaDatiPrescrizione
+        decreto_appropriatezza = New nuovaPrescrizione.Appropriatezza
+        criteri_erogabilita = New nuovaPrescrizione.criteri_erogabilita
         ' Stays "NF" until a database call stores its own result code here.
         rc = "NF"
         tipo_accesso = DFDenums.enTipoAccesso.Non_Specificato
@@ -233,6 +233,7 @@ Public Class Record_Esami_Dettaglio
         ' In script mode no command runs and nothing is logged. The statement is returned with a
         ' trailing ";".
         If return_script Then
+            If DB.Archivio_Rete <> "" Then decode()
             Return strSQL & ";"
         Else
             rc = DB.ExecCommand(strSQL)
@@ -381,8 +382,9 @@ Public Class Record_Esami_Dettaglio
             End If
             strCriteri = Dw.getStringValue(riga, "criteri_erogabilita", True)
             If strCriteri <> "" Then
-                ' A parse failure here keeps whatever criteri_erogabilita held before this load.
+                ' The object is created before parsing, so a parse failure leaves an empty one.
                 Try
+                    criteri_erogabilita = New nuovaPrescrizione.criteri_erogabilita
                     criteri_erogabilita = CType(criteri_erogabilita.LoadFromMemoryString(Dw.getStringValue(riga, "criteri_erogabilita", True), criteri_erogabilita.GetType()), nuovaPrescrizione.criteri_erogabilita)
                 Catch ex As Exception
                 End Try
