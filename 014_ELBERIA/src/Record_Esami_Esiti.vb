@@ -244,9 +244,9 @@ Public Class Record_Esami_Esiti
         Return rc
     End Function
     ''' <summary>
-    ''' With return_script the statement is returned without running it. Two things still happen in
-    ''' that mode: a long text is already written to seltaren_testi, and on a networked archive the
-    ''' fields stay encoded because decode runs only after execution.
+    ''' With return_script the statement is returned without running it. A long text is still
+    ''' written to seltaren_testi in that mode, and on a networked archive the fields are decoded
+    ''' before the statement is returned.
     ''' </summary>
     Public Function UpdateNet(ByRef DB As SQL, Optional ByVal return_script As Boolean = False, Optional ByVal loggable As Boolean = True) As String
         Dim oldu As String = ""
@@ -266,6 +266,7 @@ Public Class Record_Esami_Esiti
             Else
                 rc = oTes.Insert(DB, True)
             End If
+            If rc <> "OK" Then Return rc
             ' From here on nota_esito holds the marker until the record is read again.
             If Mid(nota_esito, 1, 4) = "<t>A" Then nota_esito = "[ANALITI-LUNGO]" Else nota_esito = "[ESITO-LUNGO]"
         End If
@@ -303,6 +304,7 @@ Public Class Record_Esami_Esiti
             oldu + _
             " WHERE rowguid = '{" + rowguid.ToString + "}' "
         If return_script Then
+            If DB.Archivio_Rete <> "" Then decode()
             Return cmd + ";"
         End If
         rc = DB.ExecCommand(cmd)
@@ -364,7 +366,7 @@ Public Class Record_Esami_Esiti
                         End If
                         r.Delete(DB, "MAN")
                         If r.rc <> "OK" Then
-                            rc = "Non è stato possibile eliminare l'allegato " & r.oggetto + vbCrLf + rc
+                            rc = "Non è stato possibile eliminare l'allegato " & r.oggetto + vbCrLf + r.rc
                             Return rc
                         End If
                     Catch ex As Exception
