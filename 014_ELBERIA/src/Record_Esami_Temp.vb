@@ -434,6 +434,7 @@ Public Class Record_Esami_Temp
                     " WHERE rowguid = '{" & rowguid.ToString & "}'"
 
         If return_script = True Then
+            If DB.Archivio_Rete <> "" Then decode()
             Return strSQL & ";"
         Else
             rc = DB.ExecCommand(strSQL)
@@ -633,12 +634,12 @@ Public Class Record_Esami_Temp
 
             Dim stringaDecreto As String = Dw.getStringValue(riga, "decreto_appropriatezza", True)
             If stringaDecreto <> "" Then
-                ' A decree that fails to parse is ignored, and the previous decree object is kept.
+                ' A decree that fails to parse is ignored, and a fresh default decree object is used.
                 Try
                     decreto_appropriatezza = CType(Me.decreto_appropriatezza.LoadFromMemoryString(Dw.getStringValue(riga, "decreto_appropriatezza", True), Me.decreto_appropriatezza.GetType), nuovaPrescrizione.Appropriatezza)
                     decreto_appropriatezza.applicabile = True
                 Catch ex As Exception
-
+                    decreto_appropriatezza = New nuovaPrescrizione.Appropriatezza
                 End Try
             Else
                 decreto_appropriatezza = New nuovaPrescrizione.Appropriatezza
