@@ -168,6 +168,9 @@ Public Class Record_Esami_Temp_Config_ALT
         ' With return_script the statement is returned with a trailing semicolon and nothing is
         ' executed.
         If return_script = True Then
+            If DB.Archivio_Rete <> "" Then
+                Me.decode()
+            End If
             Return strSQL + ";"
         Else
             rc = DB.ExecCommand(strSQL)
