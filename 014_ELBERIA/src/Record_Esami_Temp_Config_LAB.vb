@@ -127,6 +127,9 @@ Public Class Record_Esami_Temp_Config_LAB
         ' With return_script True nothing is executed and rc is left as it was. The statement is
         ' returned with a trailing semicolon so it can be appended to a batch.
         If return_script = True Then
+            If DB.Archivio_Rete <> "" Then
+                decode()
+            End If
             Return comando & ";"
         Else
             rc = DB.ExecCommand(comando)
