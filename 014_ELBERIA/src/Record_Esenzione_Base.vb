@@ -150,9 +150,9 @@ Public MustInherit Class Record_Esenzione_Base
         End Get
         Set(ByVal value As Boolean)
             m_Biffatura_R = m_Biffatura_R_DB.Split("|")
-            ' A list with fewer than seven entries is widened to eight and counted as a change,
+            ' A list with fewer than eight entries is widened to eight and counted as a change,
             ' even when the flag itself keeps its value.
-            If m_Biffatura_R.Length < 7 Then Array.Resize(m_Biffatura_R, 8) : IsModificata = True
+            If m_Biffatura_R.Length < 8 Then Array.Resize(m_Biffatura_R, 8) : IsModificata = True
             If m_Biffatura_R.Length > Tipo Then
                 If m_Biffatura_R(Tipo) = "" Then m_Biffatura_R(Tipo) = CBool(False)
                 If CBool(m_Biffatura_R(Tipo)) <> value Then IsModificata = True
@@ -250,7 +250,7 @@ Public MustInherit Class Record_Esenzione_Base
             m_Codice_Alias = m_Codice_Alias_DB.Split("|")
             ' ReDim with upper bound 7 gives eight slots, indices 0 to 7. Below, IsModificata is
             ' raised only when a stored slot actually changes.
-            If m_Codice_Alias.Length < 7 Then ReDim Preserve m_Codice_Alias(7)
+            If m_Codice_Alias.Length < 8 Then ReDim Preserve m_Codice_Alias(7)
             If m_Codice_Alias.Length > Tipo Then
                 If value.StartsWith("!") Then
                     If m_Codice_Alias(Tipo) <> value Then IsModificata = True
@@ -360,7 +360,7 @@ Public MustInherit Class Record_Esenzione_Base
                 End If
 
                 ris = GB.MyTB.GetDataTable(output, sqlstr)
-                Return "OK"
+                Return ris
             Else
                 Return ris
             End If
