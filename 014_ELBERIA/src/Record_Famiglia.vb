@@ -154,6 +154,7 @@ Public Class Record_Famiglia
                                aggiornamento_rete & _
                                " WHERE rowguid = '{" & rowguid.ToString & "}'"
         If return_script Then
+            If Not DB.Archivio_Rete = "" Then decode()
             Return strSQL & ";"
         Else
             ' The fields are decoded even when the command fails, so the object is returned in
