@@ -181,7 +181,7 @@ Public Class Record_Fattura
         If rc <> "OK" Then Return rc
         If DB.Archivio_Rete <> "" Then
             ' The listed text fields are encoded in place, so the UPDATE below writes the encoded
-            ' form. decode() after execution turns them back into plain text on this object.
+            ' form. decode() afterwards turns them back into plain text on this object.
             code()
             ' The sync time is written only when a network archive is set. Otherwise the column
             ' keeps its stored value.
@@ -225,6 +225,7 @@ Public Class Record_Fattura
         ' With return_script the statement is returned with a trailing semicolon and is not
         ' executed.
         If return_script = True Then
+            If DB.Archivio_Rete <> "" Then decode()
             Return strSQL & ";"
         End If
 
@@ -278,6 +279,7 @@ Public Class Record_Fattura
         Else
             rc = "NF"
         End If
+        Dw.Dispose()
 
         Return rc
     End Function
