@@ -154,6 +154,7 @@ Public Class Record_Fattura_Dettaglio
            ' With return_script the statement is only returned, with a trailing ";", and nothing
            ' is executed here.
            If return_script = True Then
+               If DB.Archivio_Rete <> "" Then decode()
                Return strSQL & ";"
            Else
                rc = DB.ExecCommand(strSQL)
