@@ -56,8 +56,8 @@ Public Class Record_Geriatrica
     End Sub
 
     ''' <summary>
-    ''' Returns -1 if the query fails, 1 when the table is empty, otherwise the numero of the first
-    ''' returned row plus one, so a top value of 41 gives 42. The query does not filter by year.
+    ''' Returns -1 if the query fails, 1 when the table is empty, otherwise the highest numero
+    ''' plus one, so a top value of 41 gives 42. The query does not filter by year.
     ''' </summary>
     Public Function NuovoNumero(ByRef DB As SQL) As Long
         Dim Dw As myDataView = Nothing
@@ -71,9 +71,14 @@ Public Class Record_Geriatrica
             If Dw.Count > 0 Then
                 Dim N As Long
                 N = Dw.getIntegerValue(0, "numero")
+                For i As Integer = 1 To Dw.Count - 1
+                    If Dw.getIntegerValue(i, "numero") > N Then N = Dw.getIntegerValue(i, "numero")
+                Next
                 N = N + 1
+                Dw.Dispose()
                 Return N
             Else
+                Dw.Dispose()
                 Return 1
             End If
         End If
@@ -172,6 +177,9 @@ Public Class Record_Geriatrica
 
         ' Script mode returns the statement with a trailing semicolon and does not run it.
         If return_script Then
+            If DB.Archivio_Rete <> "" Then
+                Me.decode()
+            End If
             Return strSQL & ";"
         Else
             Me.rc = DB.ExecCommand(strSQL)
@@ -228,6 +236,7 @@ Public Class Record_Geriatrica
             Else
                 Me.rc = "NF"
             End If
+            Dw.Dispose()
             Return Me.rc
         End If
     End Function
