@@ -15,8 +15,8 @@ Public Class Record_Gruppi_Esami
     End Property
 
     ''' <summary>
-    ''' inserimento_data is not set here. It keeps DateTime.MinValue until a caller or Load_Record
-    ''' assigns it, and Insert writes whatever value it holds.
+    ''' inserimento_data starts at the current time. A caller or Load_Record may replace it, and Insert
+    ''' writes whatever value it holds.
     ''' </summary>
     Public Sub New()
         ' inizializza record vuoto con valori di default
@@ -25,6 +25,7 @@ Public Class Record_Gruppi_Esami
         Me.nota = ""
         Me.inserimento_medico = ""
         Me.aggiornamento_medico = ""
+        Me.inserimento_data = Now
         Me.aggiornamento_data = Now
         Me.ultima_sincronizzazione = CDate("01/01/1800")
         Me.rc = "NF"
