@@ -225,6 +225,7 @@ Public Class Record_Gruppi_Esami_Dettaglio
             ' A NULL id keeps the value already on the record, which is Guid.Empty for a new
             ' instance.
             If Not IsDBNull(Dw(riga).Item("id")) Then id = Dw(riga).Item("id")
+            If Not IsDBNull(Dw(riga).Item("id_prestazione")) Then id_prestazione = Dw(riga).Item("id_prestazione")
             nome = Dw.getStringValue(riga, "nome", True)
             branca = Dw.getStringValue(riga, "branca", True)
             codice_dm96 = Dw.getStringValue(riga, "codice_dm96", True)
