@@ -129,6 +129,7 @@ Public Class Record_Interventi
                      " WHERE rowguid = '{" & rowguid.ToString & "}'"
         ' Returns the statement with a trailing ";" instead of running it.
         If return_script Then
+            If DB.Archivio_Rete <> "" Then decode()
             Return strSQL & ";"
         Else
             rc = DB.ExecCommand(strSQL)
