@@ -158,6 +158,9 @@ Public Class Record_Monitoraggio
 		' with no matching rowguid, no row is changed.
 		Dim str_sql As String = ("UPDATE " & TableName & " set " & "codice = " & ValidateData.SQLGuid(codice) & "," & "data = " & ValidateData.SQLDateTime(data) & "," & "massima = " & ValidateData.SQLString(massima, 0, True) & "," & "minima = " & ValidateData.SQLString(minima, 0, True) & "," & "primo = " & ValidateData.SQLString(primo, 0, True) & "," & "secondo = " & ValidateData.SQLString(secondo, 0, True) & "," & "terzo = " & ValidateData.SQLString(terzo, 0, True) & "," & "quarto = " & ValidateData.SQLString(quarto, 0, True) & "," & "quinto = " & ValidateData.SQLString(quinto, 0, True) & "," & "sesto = " & ValidateData.SQLString(sesto, 0, True) & "," & "inserimento_data = " & ValidateData.SQLDateTime(inserimento_data) & "," & "inserimento_medico = " & ValidateData.SQLString(inserimento_medico, 0, True) & "," & "aggiornamento_data = " & ValidateData.SQLDateTime(aggiornamento_data) & "," & "aggiornamento_medico = " & ValidateData.SQLString(aggiornamento_medico, 0, True) & "," & "PaS = " & ValidateData.SQLString(PaS, 0, True) & "," & "token_postazione = ''" & sup1 & " WHERE rowguid = '{" & rowguid.ToString & "}'")
 		If return_script = True Then
+			If DB.Archivio_Rete <> "" Then
+				decode()
+			End If
 			Return str_sql & ";"
 		Else
 			rc = DB.ExecCommand(str_sql)
@@ -313,8 +316,13 @@ Public Class Record_Monitoraggio
         ' dictionary. A repeated rowguid overwrites the earlier entry.
         If rc = "OK" Then
             ret = New Dictionary(Of Guid, KeyValuePair(Of Date, String))
+            Dim sec As New Security
             For ii As Integer = 0 To dw.Count - 1
-                ret(dw.getGuidValue(ii, "rowguid")) = New KeyValuePair(Of Date, String)(dw.getDateTimeValue(ii, "data"), dw.getStringValue(ii, campoParametro, True))
+                Dim valore As String = dw.getStringValue(ii, campoParametro, True)
+                If db.Archivio_Rete <> "" Then
+                    valore = sec.decode(valore, False)
+                End If
+                ret(dw.getGuidValue(ii, "rowguid")) = New KeyValuePair(Of Date, String)(dw.getDateTimeValue(ii, "data"), valore)
             Next
         End If
         Return ret
