@@ -111,7 +111,10 @@ Public Class Record_Nota_Cuf
                              ",token_postazione = ''" & _
                              ultima_sincronizzazione & _
                              " WHERE rowguid = '{" & Me.rowguid.ToString & "}'"
-        If return_script Then Return (sSQL & ";")
+        If return_script Then
+            If DB.Archivio_Rete <> "" Then decode()
+            Return (sSQL & ";")
+        End If
 
         rc = DB.ExecCommand(sSQL)
         If DB.Archivio_Rete <> "" Then decode()
