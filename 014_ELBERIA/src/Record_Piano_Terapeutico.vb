@@ -115,6 +115,9 @@ Public Class Record_Piano_Terapeutico
         ' is set only when a network archive is in use.
         strSQL = "UPDATE seltaren_piano_terapeutico set codice = " & ValidateData.SQLGuid(codice) & ",descrizione = " & ValidateData.SQLString(descrizione, 0, True) & ",codice_prodotto = " & ValidateData.SQLString(codice_prodotto, 0, True) & ",prodotto = " & ValidateData.SQLString(prodotto, 0, True) & ",codice_principio_attivo = " & ValidateData.SQLString(codice_principio_attivo, 0, True) & ",principio_attivo = " & ValidateData.SQLString(principio_attivo, 0, True) & ",dosaggio = " & ValidateData.SQLString(dosaggio, 0, True) & ",scadenza = " & ValidateData.SQLDateTime(scadenza) & ",avviso_scadenza = " & ValidateData.SQLString(avviso_scadenza, 0, True) & ",inserimento_data = " & ValidateData.SQLDateTime(inserimento_data) & ",inserimento_medico = " & ValidateData.SQLString(inserimento_medico, 0, True) & ",aggiornamento_data = " & ValidateData.SQLDateTime(aggiornamento_data) & ",aggiornamento_medico = " & ValidateData.SQLString(aggiornamento_medico, 0, True) & ",token_postazione = ''" & strUSync & " WHERE rowguid = '{" & rowguid.ToString & "}'"
         If return_script = True Then
+            If DB.Archivio_Rete <> "" Then
+                decode()
+            End If
             Return strSQL & ";"
         Else
             rc = DB.ExecCommand(strSQL)
