@@ -116,9 +116,10 @@ Public Class Record_Problemi
         End If
 
         Dim strsql As String = "UPDATE seltaren_problemi set codice = " & validatedata.SQLGuid(codice) & ",data_inizio = " & validatedata.SQLDateTime(data_inizio) & ",data_fine = " & validatedata.SQLDateTime(data_fine) & ",problema = " & validatedata.SQLString(problema, 0, True) & ",codice_icd = " & validatedata.SQLString(codice_icd, 0, True) & ",chiuso = " & validatedata.SQLString(chiuso, 0, True) & ",inserimento_data = " & validatedata.SQLDateTime(inserimento_data) & ",inserimento_medico = " & validatedata.SQLString(inserimento_medico, 0, True) & ",aggiornamento_data = " & validatedata.SQLDateTime(aggiornamento_data) & ",aggiornamento_medico = " & validatedata.SQLString(aggiornamento_medico, 0, True) & ",PaS = " & validatedata.SQLString(PaS, 0, True) & ",problemaPadre = " & validatedata.SQLGuid(problemaPadre) & ",token_postazione = ''" & extra & " WHERE rowguid = '{" & rowguid.ToString & "}'"
-        ' On this path nothing runs and decode is not called, so on a shared archive problema and
-        ' codice_icd stay encoded in the record.
+        ' On this path nothing runs, but on a shared archive problema and codice_icd are still
+        ' decoded so the record keeps plain text.
         If return_script = True Then
+            If DB.Archivio_Rete <> "" Then Me.decode()
             Return strsql & ";"
         Else
             rc = DB.ExecCommand(strsql)
