@@ -135,6 +135,9 @@ Public Class Record_Promemoria
         " WHERE rowguid = '{" & rowguid.ToString & "}'"
 
         If return_script Then
+            If DB.Archivio_Rete <> "" Then
+                decode()
+            End If
             Return strSQL & ";"
         End If
 
