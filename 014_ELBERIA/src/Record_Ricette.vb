@@ -155,9 +155,9 @@ Public Class Record_Ricette
     Public Function UpdateNet(ByRef DB As SQL, Optional ByVal return_script As Boolean = False, Optional ByVal loggable As Boolean = True) As String
         Dim str_check_sincronizzazione As String = ""
         If DB.Archivio_Rete <> "" Then 'solo in rete
-            ' code() rewrites the sensitive fields in place, and nothing here decodes them
-            ' afterwards. After this call, including the return_script path, the object holds
-            ' encoded values.
+            ' code() rewrites the sensitive fields in place; they are decoded again once the SQL
+            ' text has been built, so after this call, including the return_script path, the
+            ' object holds plain values.
             Me.code()
             ' ultima_sincronizzazione is only stamped on a network archive. When this string is
             ' empty, the comma that follows still joins token_postazione to id_sogei, so the SQL
@@ -209,6 +209,9 @@ Public Class Record_Ricette
             "token_sogei = " & ValidateData.SQLZippedBase64string(Me.token_sogei) & "," & _
             "IUD = " & ValidateData.SQLString(Me.IUD, 0, True) & " " & _
         "WHERE rowguid = '{" & Me.rowguid.ToString & "}'"
+        If DB.Archivio_Rete <> "" Then 'solo in rete
+            Me.decode()
+        End If
         ' With return_script the SQL is returned with a trailing ";" and is neither executed nor
         ' logged.
         If return_script Then
@@ -281,7 +284,7 @@ Public Class Record_Ricette
     End Function
     Public Function ReadByUidSOLE(UID_SOLE As String, ByRef DB As SQL) As String
         ' Single quotes are doubled to keep the value inside the SQL literal.
-        Dim strSQL As String = "SELECT * FROM " & Record_Ricette.TableName & " WHERE codice_prescrizione_sole = '" & Replace(UID_SOLE, "'", "''") & "'"
+        Dim strSQL As String = "SELECT * FROM " & Record_Ricette.TableName & " WHERE codice_prescrizione_sole = '" & Replace(If(DB.Archivio_Rete <> "", mySec.code(UID_SOLE, False), UID_SOLE), "'", "''") & "'"
         rc = Me.Read(strSQL, DB)
         Return rc
     End Function
@@ -377,8 +380,11 @@ Public Class Record_Ricette
         Dim strSQL As String = "SELECT * FROM seltaren_ricette_dettaglio WHERE id = " & ValidateData.SQLGuid(guid_prescrizione)
 
         Dim dw As New myDataView
-        ' The return code of getView is not checked here.
-        DB.getView(dw, strSQL, "seltaren_ricette_dettaglio")
+        ' If getView fails, an exception is raised instead of returning a partial list.
+        Dim rcView As String = DB.getView(dw, strSQL, "seltaren_ricette_dettaglio")
+        If rcView <> "OK" Then
+            Throw New Exception("Lettura di seltaren_ricette_dettaglio non riuscita: " & rcView)
+        End If
 
         Dim listaFarmaci As New Dictionary(Of Guid, Record_Ricette_Dettaglio)
 
