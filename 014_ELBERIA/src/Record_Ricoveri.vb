@@ -220,7 +220,7 @@ Public Class Record_Ricoveri
         Dim sincro As String = ""
         If DB.Archivio_Rete <> "" Then
             ' Encodes the object's own fields before the SQL is built, so the statement carries
-            ' encoded text. decode below restores them once the command has run.
+            ' encoded text. decode below restores them once the script is returned or the command has run.
             code()
             ' ultima_sincronizzazione is written only when a network archive is set. Local saves
             ' leave the stored value untouched.
@@ -276,6 +276,7 @@ Public Class Record_Ricoveri
         ' With return_script the statement is handed back without being executed, logged or
         ' announced with a refresh event.
         If return_script Then
+            If DB.Archivio_Rete <> "" Then decode()
             Return strSQL & ";"
         End If
 
