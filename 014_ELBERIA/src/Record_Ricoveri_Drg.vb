@@ -97,7 +97,7 @@ Public Class Record_Ricoveri_Drg
         If DB.Archivio_Rete <> "" Then
             ' Encrypts codice_drg and descrizione in place so the SQL below stores the encoded
             ' text. The decode() after ExecCommand puts plaintext back. The return_script branch
-            ' returns before that point and leaves the fields encoded.
+            ' decodes before returning the script.
             code()
             strAPP = ",ultima_sincronizzazione = " & ValidateData.SQLDateTime(Now)
         End If
@@ -107,6 +107,7 @@ Public Class Record_Ricoveri_Drg
         strSQL = "UPDATE seltaren_ricoveri_drg set codice = " & ValidateData.SQLGuid(codice) & ",id = " & ValidateData.SQLGuid(id) & ",codice_drg = " & ValidateData.SQLString(codice_drg, 0, True) & ",descrizione = " & ValidateData.SQLString(descrizione, 0, True) & ",inserimento_data = " & ValidateData.SQLDateTime(inserimento_data) & ",inserimento_medico = " & ValidateData.SQLString(inserimento_medico, 0, True) & ",aggiornamento_data = " & ValidateData.SQLDateTime(aggiornamento_data) & ",aggiornamento_medico = " & ValidateData.SQLString(aggiornamento_medico, 0, True) & ",token_postazione = ''" & strAPP & " WHERE rowguid = '{" & rowguid.ToString & "}'"
 
         If return_script Then
+            If DB.Archivio_Rete <> "" Then decode()
             Return strSQL & ";"
         Else
             rc = DB.ExecCommand(strSQL)
