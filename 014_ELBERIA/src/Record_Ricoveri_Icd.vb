@@ -148,6 +148,7 @@ Public Class Record_Ricoveri_Icd
                  "id," & _
                  "codice_icd," & _
                  "descrizione," & _
+                 "tipo," & _
                  "inserimento_data," & _
                  "inserimento_medico," & _
                  "aggiornamento_data," & _
@@ -156,6 +157,7 @@ Public Class Record_Ricoveri_Icd
                  "'{" & rowguid.ToString & "}'," & ValidateData.SQLGuid(codice) & "," & ValidateData.SQLGuid(id) & "," & _
                  ValidateData.SQLString(codice_icd, 0, True) & "," & _
                  ValidateData.SQLString(Mid(descrizione, 1, 100), 0, True) & "," & _
+                 ValidateData.SQLString(tipo, 0, True) & "," & _
                  ValidateData.SQLDateTime(inserimento_data) & "," & _
                  ValidateData.SQLString(inserimento_medico, 0, True) & "," & _
                  ValidateData.SQLDateTime(aggiornamento_data) & "," & _
@@ -215,11 +217,11 @@ Public Class Record_Ricoveri_Icd
                                 "token_postazione = ''" & _
                                 update_ultima_sincronizzazione & _
                                      " WHERE rowguid = '{" & rowguid.ToString & "}'"
-        ' Returning the script here skips both the ExecCommand and the decode below. With a
-        ' network archive, codice_icd and descrizione are then left in their encoded form on this
-        ' instance.
+        ' Returning the script here skips the ExecCommand below. With a network archive,
+        ' codice_icd and descrizione are decoded first.
         If return_script Then
             ' return query di update
+            If DB.Archivio_Rete <> "" Then decode()
             Return strSQL & ";"
         End If
         rc = DB.ExecCommand(strSQL)
