@@ -123,6 +123,7 @@ Public Class Record_Rischi
         ' The script branch builds the same statement but runs nothing, writes no log and returns
         ' the text with a trailing semicolon.
         If return_script Then
+            If DB.Archivio_Rete <> "" Then decode()
             Return sql + ";"
         Else
             rc = DB.ExecCommand(sql)
