@@ -251,7 +251,12 @@ Public Class Record_Rubrica
         "WHERE rowguid = '{" & rowguid.ToString & "}'"
         ' With return_script True the statement is returned with a trailing ";" and is not
         ' executed.
-        If return_script = True Then Return strSQL & ";"
+        If return_script = True Then
+            If DB.Archivio_Rete <> "" Then
+                decode()
+            End If
+            Return strSQL & ";"
+        End If
         rc = DB.ExecCommand(strSQL)
         ' Restores clear text after the write, whatever the status of ExecCommand.
         If DB.Archivio_Rete <> "" Then
