@@ -187,8 +187,11 @@ Public Class Record_Settings
         ' is kept.
         Dim sel As String = "SELECT rowguid FROM seltaren_settings WHERE oggetto = " & ValidateData.SQLString(idParametro, 0, True) & " AND codice IS NOT NULL"
         Dim result_tb As New DataTable
-        DB.GetDataTable(result_tb, sel)
-        Dim rc As String = ""
+        Dim rc As String = DB.GetDataTable(result_tb, sel)
+        If rc <> "OK" Then
+            Return rc
+        End If
+        rc = ""
         ' Each row is reread by guid and then deleted. Every failure, including "NF" from the
         ' reread, is appended on its own line. "OK" is returned only when nothing failed, which
         ' includes the case of zero rows.
