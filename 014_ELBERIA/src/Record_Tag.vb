@@ -310,15 +310,14 @@ Public Class Record_Tag
                                ValidateData.SQLString(DB.CodiceFiscaleUtente, 0, True), _
                                ValidateData.SQLString(vecchia_descrizione, 0, True))
 
-        strSQL = strSQL & "UPDATE {0} SET tag = {1}, codice_categoria = {2}, aggiornamento_data = {3}, " & _
-                    "aggiornamento_medico = {4}, token_postazione = '' WHERE rowguid = {5};" & vbCrLf
-        strSQL = strSQL & "COMMIT TRANSACTION"
-        strSQL = String.Format(strSQL, Record_Tag.TableName, _
+        strSQL = strSQL & String.Format("UPDATE {0} SET tag = {1}, codice_categoria = {2}, aggiornamento_data = {3}, " & _
+                    "aggiornamento_medico = {4}, token_postazione = '' WHERE rowguid = {5};" & vbCrLf, Record_Tag.TableName, _
                                ValidateData.SQLString(nuova_descrizione, 0, True), _
                                ValidateData.SQLString(nuovo_codice, 0, True), _
                                ValidateData.SQLDateTime(Now), _
-                               ValidateData.SQLString(Me.aggiornamento_medico, 0, True), _
+                               ValidateData.SQLString(DB.CodiceFiscaleUtente, 0, True), _
                                ValidateData.SQLGuid(rowguid))
+        strSQL = strSQL & "COMMIT TRANSACTION"
         rc = DB.ExecCommand(strSQL)
         Return rc
     End Function
