@@ -140,6 +140,7 @@ Public Class Record_Terapie
                                "token_postazione = ''" + arc +
                                " WHERE rowguid = '{" & rowguid.ToString & "}'"
         If return_script Then
+            If DB.Archivio_Rete <> "" Then decode()
             Return strsql + ";"
         Else
             rc = DB.ExecCommand(strsql)
