@@ -51,7 +51,7 @@ Public Class Record_Titolare
         MyBase.New()
         mySec = New Security
         rowguid = System.Guid.NewGuid()
-        timbro_autorizza_uso = mySec.code("N")
+        timbro_autorizza_uso = "N"
         timbro_cooked = ""
         timbro_definizione = ""
         timbro_nome = ""
@@ -113,8 +113,7 @@ Public Class Record_Titolare
             more = ",ultima_sincronizzazione = " & ValidateData.SQLDateTime(Now)
         End If
         ' Here the timbro fields are encoded on every update, not only on a network archive. They
-        ' are decoded after execution, but the return_script path returns while they are still
-        ' encoded.
+        ' are decoded after execution, or before the script is returned.
         Me.code()
         Dim StrSQL As String
         StrSQL = "UPDATE " & TableName & " set "
@@ -134,6 +133,7 @@ Public Class Record_Titolare
         StrSQL += ",token_postazione = ''" & more & " WHERE rowguid = '{" & rowguid.ToString & "}'"
 
         If return_script Then
+            Me.decode()
             Return StrSQL & ";"
         Else
             rc = DB.ExecCommand(StrSQL)
@@ -168,6 +168,7 @@ Public Class Record_Titolare
         ' A missing row is inserted automatically only on a local archive. An rc that is an error
         ' rather than "NF" is returned without inserting.
         If insert_if_missing And rc = "NF" And DB.Archivio_Rete = "" Then
+            Me.tipo_record = tipo_record
             rc = Me.Insert(DB)
         End If
         Return rc
