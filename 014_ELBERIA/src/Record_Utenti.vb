@@ -227,11 +227,10 @@ Public Class Record_Utenti
     End Sub
 
     ''' <summary>
-    ''' Runs mySec.decode in place on password, the personal fields and every abi value.
+    ''' Runs mySec.decode in place on the personal fields and every abi value.
     ''' </summary>
     Sub decode() Implements INetRecord.decode
 
-        password = mySec.decode(password, False)
         nome = mySec.decode(nome, False)
         cognome = mySec.decode(cognome, False)
         codice_fiscale = mySec.decode(codice_fiscale, False)
@@ -686,7 +685,6 @@ Public Class Record_Utenti
         ' executed and rc is unchanged.
         If return_script Then Return strSQL & ";"
         rc = DB.ExecCommand(strSQL)
-        If DB.Archivio_Rete <> "" Then decode()
         Return rc
     End Function
 
@@ -1421,7 +1419,7 @@ Public Class Record_Utenti
         str &= "<xs:element name=""NewDataSet"" msdata:IsDataSet=""true"" msdata:UseCurrentLocale=""true"">"
         str &= "<xs:complexType>"
         str &= "<xs:choice minOccurs=""0"" maxOccurs=""unbounded"">"
-        str &= "<xs:element name="" & tableName & "">"
+        str &= "<xs:element name=""" & TableName & """>"
         str &= "<xs:complexType>"
         str &= "<xs:sequence>"
         str &= "<xs:element name=""rowguid"" msdata:DataType=""System.Guid, mscorlib, Version=2.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"" type=""xs:string"" minOccurs=""0"" />"
