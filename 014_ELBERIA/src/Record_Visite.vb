@@ -126,6 +126,7 @@ Public Class Record_Visite
                 "token_postazione = ''" &
                 ul_sin & " WHERE rowguid = '{" & rowguid.ToString() & "}'"
         If return_script Then
+            If DB.Archivio_Rete <> "" Then decode()
             Return Strsql & ";"
         End If
         rc = DB.ExecCommand(Strsql)
