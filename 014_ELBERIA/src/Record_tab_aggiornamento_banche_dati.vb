@@ -184,8 +184,9 @@ Public Class Record_tab_aggiornamento_banche_dati
             With Me
                 .rowguid = CType(Dw(0)("rowguid"), Guid)
                 .codice_regione = Dw.getStringValue(0, "regione", True)
-                ' This overwrites the Value of the instance this record holds. Because every
-                ' tipiBancaDati property returns a new instance, other records are not affected.
+                ' A fresh instance is taken before its Value is set, so records that share the
+                ' previous instance (for example through clone) are not affected.
+                .tipo_banca_dati = tipiBancaDati.undefined
                 .tipo_banca_dati.Value = Dw.getStringValue(0, "tipo_banca_dati", True)
                 .ultimo_aggiornamento = Dw.getDateTimeValue(0, "ultimo_aggiornamento")
                 .versione = Dw.getStringValue(0, "versione", True)
