@@ -47,8 +47,8 @@ Public Class Record_tab_icd9_2
 
         Dim strSQL As String
         Dim Dw As DataView = Nothing
-        ' A blank or whitespace-only icd_1 stops the insert before any query runs.
-        If Len(icd_1.Trim) > 0 Then
+        ' A blank or whitespace-only icd_2 stops the insert before any query runs.
+        If Len(icd_2.Trim) > 0 Then
             strSQL = "SELECT * FROM tab_icd9_2 WHERE icd_2 = " & SQLString(icd_2, 0, True)
             rc = DB.getViewLocal(strSQL, "tab_icd9_2", Dw)
             If rc <> "OK" Then
