@@ -48,8 +48,8 @@ Public Class Record_tab_icd9_3
 
         Dim strSQL As String
         Dim Dw As DataView = Nothing
-        ' A blank or whitespace-only icd_1 stops the insert before any query runs.
-        If Len(icd_1.Trim) > 0 Then
+        ' A blank or whitespace-only icd_3 stops the insert before any query runs.
+        If Len(icd_3.Trim) > 0 Then
             strSQL = "SELECT * FROM tab_icd9_3 WHERE icd_3 = " & SQLString(icd_3, 0, True)
             rc = DB.getViewLocal(strSQL, "tab_icd9_3", Dw)
             If rc <> "OK" Then
