@@ -49,8 +49,8 @@ Public Class Record_tab_icd9_4
 
         Dim strSQL As String
         Dim Dw As DataView = Nothing
-        ' A blank or whitespace-only icd_1 stops the insert before any query runs.
-        If Len(icd_1.Trim) > 0 Then
+        ' A blank or whitespace-only icd_4 stops the insert before any query runs.
+        If Len(icd_4.Trim) > 0 Then
             strSQL = "SELECT * FROM tab_icd9_4 WHERE icd_4 = " & SQLString(icd_4, 0, True)
             rc = DB.getViewLocal(strSQL, "tab_icd9_4", Dw)
             If rc <> "OK" Then
