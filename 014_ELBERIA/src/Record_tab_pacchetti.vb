@@ -67,9 +67,8 @@ Public Class Record_tab_pacchetti : Inherits SerializableData
     '***************************************************************
     Public Function Update(ByRef DB As SQL) As String
         Dim DW As myDataView = Nothing
-        ' Today() keeps only the date, so the stored update time is always midnight of the current
-        ' day. Delete uses Now() with the full time.
-        aggiornamento_data = Today()
+        ' Now() keeps the full date and time of the update. Delete uses Now() with the full time.
+        aggiornamento_data = Now()
         aggiornamento_medico = DB.CodiceFiscaleUtente
         rc = UpdateNet(DB)
         Return rc
