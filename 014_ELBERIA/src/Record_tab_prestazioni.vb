@@ -115,7 +115,7 @@ Public Class Record_tab_prestazioni
     <XmlIgnore()>
     Public ReadOnly Property nota_erogabilita As Record_tab_erogabilita
         Get
-            If _nota_erogabilita Is Nothing Then
+            If _nota_erogabilita Is Nothing OrElse String.IsNullOrEmpty(codice_nota_erogabilita) Then
                 _nota_erogabilita = New Record_tab_erogabilita()
             End If
             ' The note is re-read only when a code is set and differs from the one already loaded.
@@ -277,7 +277,8 @@ Public Class Record_tab_prestazioni
     Public Function Update(ByRef DB As SQL) As String
         Dim dv As myDataView = Nothing
         If Len(prestazione.Trim) = 0 Then
-            Return "Il nome della prestazione non può essere vuoto."
+            rc = "Il nome della prestazione non può essere vuoto."
+            Return rc
         End If
 
         ' The update date and user are stamped here. UpdateNet writes them as they are.
@@ -532,7 +533,7 @@ Public Class Record_tab_prestazioni
     ''' <summary>
     ''' Lookups run in a fixed order, and each one runs only while rc is not "OK": banca dati code,
     ''' then regional code, then exact description, then description substring filtered by
-    ''' codiceDM96. All of them ask for valid, currently prescribable rows only. With no criteria
+    ''' codiceDM96. Unless solo_se_valida is False, all of them ask for valid, currently prescribable rows only. With no criteria
     ''' given the result stays "NF".
     ''' </summary>
     Public Function Search(ByRef DB As SQL, Optional codice_banca_dati As String = Nothing,
@@ -543,14 +544,14 @@ Public Class Record_tab_prestazioni
         rc = "NF"
         ' The Read* return value is not used here. Each lookup sets rc itself, and the next step
         ' tests that field.
-        If Not String.IsNullOrEmpty(codice_banca_dati) Then ReadByCodiceBancaDati(codice_banca_dati, branca, Nothing, tipo, DB, True)
+        If Not String.IsNullOrEmpty(codice_banca_dati) Then ReadByCodiceBancaDati(codice_banca_dati, branca, Nothing, tipo, DB, solo_se_valida)
 
-        If rc <> "OK" AndAlso Not String.IsNullOrEmpty(codice_regionale) Then ReadByCodiceRegionale(codice_regionale, branca, Nothing, tipo, DB, True)
+        If rc <> "OK" AndAlso Not String.IsNullOrEmpty(codice_regionale) Then ReadByCodiceRegionale(codice_regionale, branca, Nothing, tipo, DB, solo_se_valida)
 
         If rc <> "OK" AndAlso Not String.IsNullOrEmpty(descrizione) Then
-            ReadByDescrizione(descrizione, DB, branca, True)
+            ReadByDescrizione(descrizione, DB, branca, solo_se_valida)
 
-            If rc <> "OK" Then ReadByDescrizioneSimile(descrizione, DB, codiceDM96, True)
+            If rc <> "OK" Then ReadByDescrizioneSimile(descrizione, DB, codiceDM96, solo_se_valida)
         End If
 
         Return rc
@@ -630,7 +631,7 @@ Public Class Record_tab_prestazioni
     ''' </summary>
     Public Shared Function presenteCatalogoRegionale(db As SQL) As Boolean
         Dim DT As New DataTable
-        Dim rc As String = GB.MyDB.GetDataTable_sql(DT, "SELECT DISTINCT catalogo FROM tab_prestazioni WHERE catalogo = 'REG'")
+        Dim rc As String = db.GetDataTable_sql(DT, "SELECT DISTINCT catalogo FROM tab_prestazioni WHERE catalogo = 'REG'")
         If rc = "OK" Then
             If DT.Rows.Count > 0 Then Return True
         Else
