@@ -94,7 +94,7 @@ Public Class Record_tab_prestazioni_extra
             ' A match that carries this record's own rowguid is not a duplicate, so re-saving
             ' under an unchanged name passes.
             For i = 0 To objDw.Count - 1
-                If rowguid.Equals(objDw(0).Item(0)) = False Then
+                If rowguid.Equals(objDw(i).Item(0)) = False Then
                     objDw.Dispose()
                     rc = "Chiave duplicata: la prestazione é già esistente."
                     Return rc
