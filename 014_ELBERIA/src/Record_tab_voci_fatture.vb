@@ -50,11 +50,11 @@ Public Class Record_tab_voci_fatture
             rc = "La prestazione non può essere nulla."
             Return (rc)
         End If
-        ' Creates a bare row, then Update writes every other column and overwrites
+        ' Creates a bare row, then Update writes every other column and sets
         ' aggiornamento_data and aggiornamento_medico with the current time and user. A failed
         ' Update leaves the bare row in place.
         strSQL = "INSERT tab_voci_fatture " & _
-                 "(rowguid,aggiornamento_data,aggiornamento_medico) " & _
+                 "(rowguid,inserimento_data,inserimento_medico) " & _
                  "VALUES('" & _
                  "{" & rowguid.ToString & "}" & "'," & _
                  ValidateData.SQLDateTime(inserimento_data) & "," & _
@@ -77,7 +77,7 @@ Public Class Record_tab_voci_fatture
 
         Dim strSQL As String
         strSQL = "INSERT tab_voci_fatture " & _
-                 "(rowguid,aggiornamento_data,aggiornamento_medico) " & _
+                 "(rowguid,inserimento_data,inserimento_medico) " & _
                  "VALUES('" & _
                  "{" & rowguid.ToString & "}" & "'," & _
                  ValidateData.SQLDateTime(inserimento_data) & "," & _
