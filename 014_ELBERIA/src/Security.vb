@@ -1875,7 +1875,7 @@ Public Class Security
         Dim salt As String = ""
         Using rng As New RNGCryptoServiceProvider()
             For i As Integer = 1 To salt_bytes
-                salt = salt & allowedCharacters(RandomIndex(rng, allowedCharacters.Length - 1))
+                salt = salt & allowedCharacters(RandomIndex(rng, allowedCharacters.Length))
             Next
         End Using
         Return salt
