@@ -136,10 +136,11 @@ Public Class SerializableData
                 f.Delete()
             End If
 
-            Dim xmlwrite As New StreamWriter(fileName, False, New System.Text.UTF8Encoding)
-            Dim xmlserial As XmlSerializer = New XmlSerializer(Me.GetType())
-            xmlserial.Serialize(xmlwrite, Me)
-            xmlwrite.Close()
+            Using xmlwrite As New StreamWriter(fileName, False, New System.Text.UTF8Encoding)
+                Dim xmlserial As XmlSerializer = New XmlSerializer(Me.GetType())
+                xmlserial.Serialize(xmlwrite, Me)
+                xmlwrite.Close()
+            End Using
             Return "OK"
         Catch ex As Exception
             Dim errString As String = ""
@@ -164,9 +165,10 @@ Public Class SerializableData
                 f.Delete()
             End If
             Dim xmlserial As XmlSerializer = New XmlSerializer(Me.GetType())
-            Dim xmlwrite As New StreamWriter(fileName, False, System.Text.Encoding.GetEncoding("iso-8859-1"))
-            xmlserial.Serialize(xmlwrite, Me)
-            xmlwrite.Close()
+            Using xmlwrite As New StreamWriter(fileName, False, System.Text.Encoding.GetEncoding("iso-8859-1"))
+                xmlserial.Serialize(xmlwrite, Me)
+                xmlwrite.Close()
+            End Using
             RaiseEvent serialized()
             Return "OK"
         Catch ex As Exception
@@ -203,10 +205,11 @@ Public Class SerializableData
                 Else
                     xmlserial = New XmlSerializer(Me.GetType(), ignoredItems)
                 End If
-                Dim xmlwrite As New StreamWriter(fileName, False, System.Text.Encoding.GetEncoding("iso-8859-1"))
-                xmlserial.Serialize(xmlwrite, Me)
+                Using xmlwrite As New StreamWriter(fileName, False, System.Text.Encoding.GetEncoding("iso-8859-1"))
+                    xmlserial.Serialize(xmlwrite, Me)
 
-                xmlwrite.Close()
+                    xmlwrite.Close()
+                End Using
 
                 Dim doc As New XmlDocument
                 Try
@@ -256,10 +259,11 @@ Public Class SerializableData
             If (Not f.Exists) Then
                 Dim obj_int As Object = Activator.CreateInstance(Me.GetType)
                 Try
-                    Dim fw As New FileStream(fileName, FileMode.Create)
-                    Dim xmlser As New Xml.Serialization.XmlSerializer(Me.GetType)
-                    xmlser.Serialize(fw, Me)
-                    fw.Close()
+                    Using fw As New FileStream(fileName, FileMode.Create)
+                        Dim xmlser As New Xml.Serialization.XmlSerializer(Me.GetType)
+                        xmlser.Serialize(fw, Me)
+                        fw.Close()
+                    End Using
                     Return obj_int
                 Catch ex As Exception
                     Return obj_int
@@ -267,11 +271,13 @@ Public Class SerializableData
             Else
                 ' FileShare.Read lets other readers open the file while it is being deserialized.
                 fs = New FileStream(fileName, FileMode.Open, FileAccess.Read, FileShare.Read)
-                txtserial = New XmlSerializer(newType)
-                Dim obj As Object = txtserial.Deserialize(fs)
-                fs.Close()
-                errorMessage = "OK"
-                Return obj
+                Using fs
+                    txtserial = New XmlSerializer(newType)
+                    Dim obj As Object = txtserial.Deserialize(fs)
+                    fs.Close()
+                    errorMessage = "OK"
+                    Return obj
+                End Using
             End If
 
         Catch ex As Exception
@@ -361,7 +367,7 @@ Public Class SerializableData
         Dim wSettings As New XmlWriterSettings
         With wSettings
             .Indent = True
-            .IndentChars = vbTab
+            .IndentChars = indentingChar
             .OmitXmlDeclaration = omitXmlDeclaration
             .Encoding = Code
             .CheckCharacters = checkForXmlIllegalChars
@@ -468,7 +474,7 @@ Public Class SerializableData
 
         Dim txtserial As XmlSerializer
         txtserial = New XmlSerializer(newType)
-        Dim obj As Object = txtserial.Deserialize(ms)
+        Dim obj As Object = txtserial.Deserialize(New StreamReader(ms, System.Text.Encoding.UTF8))
         ms = Nothing
         Return obj
     End Function
