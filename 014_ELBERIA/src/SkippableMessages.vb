@@ -20,9 +20,9 @@ Public Class SkippableMessages
         'precedenza diversa da quella al momento definita nelle impostazioni in quanto il paziente ha maggiore priorità della configurazione generale
         'però devo entrare per forza nel setting globale in quanto per il paziente non c'è la possibilità di disattivazione del messaggio da parte dell'utente
         Dim value_globale As String = Record_Settings.readValueByTipo(skipMsgPrefix & messageID.ID, Guid.Empty, oGB.MyDB, Nothing)
-        ' The lookup order is: global database row, then patient database row, then session
+        ' The lookup order is: patient database row, then global database row, then session
         ' dictionary. The first non-Nothing value wins.
-        If value_globale IsNot Nothing Then
+        If value_globale IsNot Nothing AndAlso paziente Is Nothing Then
             Return value_globale
         End If
 
