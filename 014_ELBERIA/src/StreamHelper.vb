@@ -46,7 +46,7 @@ Public Module StreamHelper
         Copy(source, target)
         target.Position = 0
         Dim retval As Image = Image.FromStream(target)
-        target.Close()
+        '' lo stream deve restare aperto per tutta la vita dell'immagine
         Return retval
     End Function
 
@@ -67,7 +67,12 @@ Public Module StreamHelper
     End Sub
     Public Function ReadLong(ByVal source As Stream) As Long
         Dim bytes(7) As Byte
-        source.Read(bytes, 0, 8)
+        Dim letti As Integer = 0
+        Do While letti < 8
+            Dim n As Integer = source.Read(bytes, letti, 8 - letti)
+            If n = 0 Then Throw New EndOfStreamException()
+            letti += n
+        Loop
         Dim ritorno As Long
         ritorno = ritorno + bytes(0) * 1.0
         ritorno = ritorno + bytes(1) * 256.0
