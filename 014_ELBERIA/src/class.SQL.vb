@@ -137,9 +137,11 @@ Public Class SQL
             .myServer_ADDR = Me.myServer_ADDR
             .connectionType = Me.connectionType
 
-            .Db = New SqlClient.SqlConnection(Me.Db.ConnectionString)
-            .Db.StatisticsEnabled = Me.Db.StatisticsEnabled
-            If Me.Db.State = ConnectionState.Open Then .open()
+            If Me.Db IsNot Nothing Then
+                .Db = New SqlClient.SqlConnection(Me.Db.ConnectionString)
+                .Db.StatisticsEnabled = Me.Db.StatisticsEnabled
+                If Me.Db.State = ConnectionState.Open Then .open()
+            End If
 
         End With
 
@@ -429,19 +431,21 @@ Public Class SQL
         ' Opens Db and, unless the catalogue is master, prepares it in a fixed order. First it
         ' detects the database type, then it reads the configuration keys, then it upgrades the
         ' schema. The upgrade reads isAssistiti, isProntuario and Config.versione, so it must come
-        ' last. On a SqlException or a failed upgrade, Db is closed, disposed and set to Nothing,
-        ' and the error text is returned. Other exceptions are not caught here.
+        ' last. On a SqlException, a failed configuration read or a failed upgrade, Db is closed,
+        ' disposed and set to Nothing, and the error text is returned. Other exceptions are not
+        ' caught here.
         Dim rc As String = ""
 
         Dim i As Integer
         Try
+            If Db IsNot Nothing Then Db.Dispose()
             Db = New SqlClient.SqlConnection(myConnectionString)
 
             ' This may replace Db and myPassword before the first Open. It can switch the
             ' connection to a different password and may already leave Db open.
             checkInstancePassword()
 
-            Db.Open()
+            If Db.State <> ConnectionState.Open Then Db.Open()
             ' A master-catalogue connection skips type detection, configuration and upgrade.
             ' connectionType keeps the *_master value set by setConnection.
             If Db.Database.ToLower <> "master" Then
@@ -458,7 +462,13 @@ Public Class SQL
                     End If
                 End If
                 cmd.Dispose()
-                readConfig()
+                Dim cfg_rc As String = readConfig()
+                If cfg_rc <> "OK" And cfg_rc <> "NF" Then
+                    Db.Close()
+                    Db.Dispose()
+                    Db = Nothing
+                    Return cfg_rc
+                End If
                 ' aggiorna_struttura returns "OK" when nothing needs upgrading. Any other value is
                 ' the upgrade's error text, which is passed to the caller after the connection is
                 ' discarded.
@@ -555,9 +565,12 @@ Public Class SQL
 
         If Titolare.titolare_archivio = [Global].GB.obj_Titolare.Codice_Utente Then
             Try
-                Dim master_pwd As String = mySec.decode(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\VALVIVEX\JALNENOR\Config\" & [Global].GB.obj_Titolare.Codice_Utente, "master_pwd", ""), True)
+                ' The registry value is encoded with the fixed key that setAsMasterDB uses.
+                Dim regSec As New Security
+                regSec.defineKey("<ENCRYPTION_KEY_1>", "<ENCRYPTION_KEY_2>")
+                Dim master_pwd As String = regSec.decode(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\VALVIVEX\JALNENOR\Config\" & [Global].GB.obj_Titolare.Codice_Utente, "master_pwd", ""), True)
                 If Password <> master_pwd Then
-                    My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\VALVIVEX\JALNENOR\Config\" & [Global].GB.obj_Titolare.Codice_Utente, "master_pwd", mySec.code(Password, False))
+                    My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\VALVIVEX\JALNENOR\Config\" & [Global].GB.obj_Titolare.Codice_Utente, "master_pwd", regSec.code(Password, True))
                 End If
             Catch ex As Exception
                 [Global].LogUpgrade.Error("Non è stato possibile modificare la password dell'istanza SQL.cysalin nella chiave HKEY_LOCAL_MACHINE\SOFTWARE\VALVIVEX\JALNENOR\Config\" & [Global].GB.obj_Titolare.Codice_Utente & "\master_pwd", ex)
@@ -1054,10 +1067,13 @@ Public Class SQL
         ' Create new FileStream to read schema with.
         Dim fsReadXmlSchema As New System.IO.FileStream(fileName, _
            System.IO.FileMode.Open)
-        ' Read the XML schema into the DataSet.
-        objDataSet.ReadXml(fsReadXmlSchema)
-        ' Close the FileStream.
-        fsReadXmlSchema.Close()
+        Try
+            ' Read the XML schema into the DataSet.
+            objDataSet.ReadXml(fsReadXmlSchema)
+        Finally
+            ' Close the FileStream.
+            fsReadXmlSchema.Close()
+        End Try
         fsReadXmlSchema = Nothing
         objDataView = New myDataView(objDataSet.Tables(tableName))
         Return "OK"
@@ -1126,7 +1142,7 @@ Public Class SQL
     Private Sub myThreadSQL(ByVal p As threadParameters)
         ' Like myThreadGetView, this leaves Db set to Nothing when it finishes.
         open()
-        Dim rc As String = ExecCommand(p.strSQL) ' --> Qua viene inserito il codice da eseguire
+        Dim rc As String = If(myArchivio_Rete = "", execCommand_SQL(p.strSQL), ExecCommand(p.strSQL)) ' --> Qua viene inserito il codice da eseguire
         p.rc = rc
         close()
     End Sub
@@ -2242,6 +2258,10 @@ Public Class SQL
             Dim rc As String = ""
             Dim save As Boolean = False
             DC = DC.Load(fi.FullName, DC.GetType, rc)
+            If DC Is Nothing Then
+                [Global].LogUpgrade.Error(String.Format("Non è stato possibile caricare il file {0}" & vbCrLf & "{1}", fi.FullName, rc))
+                Continue For
+            End If
             If (DataSource.ToUpper = DC.DataSource_Assistiti.ToUpper) AndAlso (DC.Password_Assistiti = "<LEGACY_DB_PASSWORD_1>" Or DC.Password_Assistiti = "<LEGACY_DB_PASSWORD_2>") Then
                 DC.Password_Assistiti = My.Resources.defaultDbPassword
                 Dim msg As String = "Sostituita la password di default per il DB ASSISTITI {0}\{1} nel file {2}"
