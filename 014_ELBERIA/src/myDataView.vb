@@ -183,7 +183,7 @@ Public Class myDataView
         Try
             Dim xstr As String = getIntegerField(rec, fieldName)
             If xstr = "" Then Return "null"
-            If IsNumeric(xstr.Replace("+", "").ToString.Replace("-", "").Replace("/", "").Replace("*", "")) Then Return CLng(xstr.Replace("+", "").ToString.Replace("-", "").Replace("/", "").Replace("*", ""))
+            If IsNumeric(xstr.Replace("+", "").ToString.Replace("-", "").Replace("/", "").Replace("*", "")) Then Return CLng(xstr.Replace("+", "").ToString.Replace("/", "").Replace("*", ""))
             Return "null"
         Catch ex As Exception
             Return "null"
@@ -196,7 +196,7 @@ Public Class myDataView
             If xstr = "" Then Return "null"
             ' Commas become dots so a culture-formatted value is valid as a SQL decimal, for
             ' example "3,5" gives 3.5.
-            If IsNumeric(xstr.Replace("+", "").ToString.Replace("-", "").Replace("/", "").Replace("*", "")) Then Return xstr.Replace(",", ".").ToString.Replace("+", "").Replace("-", "").Replace("/", "").Replace("*", "")
+            If IsNumeric(xstr.Replace("+", "").ToString.Replace("-", "").Replace("/", "").Replace("*", "")) Then Return xstr.Replace(",", ".").ToString.Replace("+", "").Replace("/", "").Replace("*", "")
             Return "null"
         Catch ex As Exception
             Return "null"
