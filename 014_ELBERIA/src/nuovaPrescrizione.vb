@@ -108,7 +108,7 @@ Partial Public Class nuovaPrescrizione
             Set(value As Boolean)
                 ' Brackets are removed first, so toggling never nests them. With "X1", False gives
                 ' "[X1]" and True gives "X1" again. An empty code stays empty whatever the value.
-                Dim codice As String = codiceEsenzionePatologia.TrimStart("[").TrimEnd("]")
+                Dim codice As String = If(codiceEsenzionePatologia, "").TrimStart("[").TrimEnd("]")
                 If value Or codice = "" Then
                     codiceEsenzionePatologia = codice
                 Else
@@ -128,7 +128,7 @@ Partial Public Class nuovaPrescrizione
                 Return True
             End Get
             Set(value As Boolean)
-                Dim codice As String = codiceEsenzioneReddito.TrimStart("[").TrimEnd("]")
+                Dim codice As String = If(codiceEsenzioneReddito, "").TrimStart("[").TrimEnd("]")
                 If value Or codice = "" Then
                     codiceEsenzioneReddito = codice
                 Else
@@ -148,7 +148,7 @@ Partial Public Class nuovaPrescrizione
                 Return True
             End Get
             Set(value As Boolean)
-                Dim codice As String = codiceEsenzioneInvalidita.TrimStart("[").TrimEnd("]")
+                Dim codice As String = If(codiceEsenzioneInvalidita, "").TrimStart("[").TrimEnd("]")
                 If value Or codice = "" Then
                     codiceEsenzioneInvalidita = codice
                 Else
