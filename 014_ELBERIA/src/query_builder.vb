@@ -20,8 +20,8 @@ Public Class query_builder
     Public Function upsertQuery(ByVal tableName As String, Optional ByVal where_clause As String = "", Optional ByVal setIdentityInsertON As Boolean = False) As String
         Dim qy As String = ""
         qy = updateQuery(tableName, where_clause) & ";"
-        qy += vbCrLf & " IF @@ROWCOUNT=0 AND @@ERROR=0" & vbCrLf
-        qy += insertQuery(tableName, setIdentityInsertON)
+        qy += vbCrLf & " IF @@ROWCOUNT=0 AND @@ERROR=0" & vbCrLf & " BEGIN" & vbCrLf
+        qy += insertQuery(tableName, setIdentityInsertON) & ";" & vbCrLf & " END"
 
         Return qy
     End Function
