@@ -87,7 +87,7 @@ Public Class Qy
 
                 Dim i1 As Integer = ss.IndexOf("<")
                 If i1 < 0 Then Exit Do
-                Dim i2 As Integer = ss.IndexOf(">")
+                Dim i2 As Integer = ss.IndexOf(">", i1)
                 If i2 < 0 Then Exit Do
 
                 Dim codi As String = Mid(ss, i1 + 2, i2 - i1 - 1).Trim
@@ -275,6 +275,7 @@ Public Class Qy
                 Dim ritorno As Boolean = False
             End If
 
+            MessageBox.Show(GB.myMDI, mmsg, "Controllo accessi", MessageBoxButtons.OK, MessageBoxIcon.Information)
             GB.UtenteAttivo = Nothing
             Return "KO"
 
@@ -282,6 +283,7 @@ Public Class Qy
             Dim mmsg As String = ""
             mmsg = "Non è stato possibile leggere le autorizzazioni per l'utente " & utente_loggato & " dal controllo accessi dell'archivio di rete." & vbCrLfN(2) & rc
             Dim ritorno As Boolean = False
+            MessageBox.Show(GB.myMDI, mmsg, "Controllo accessi", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             GB.UtenteAttivo = Nothing
             Return "KO"
         End If
@@ -310,6 +312,7 @@ Public Class Qy
                 vbLf & vbLf & _
                 "Chiedere al proprietario dell'archivio di corregere i permessi di accesso."
             Dim ritorno As Boolean = False
+            MessageBox.Show(GB.myMDI, mmsg, "Controllo accessi", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return "KO"
         End If
 
