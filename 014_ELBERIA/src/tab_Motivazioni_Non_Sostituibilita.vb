@@ -14,9 +14,9 @@ Public Class Tab_Motivazioni_Non_Sostituibilita
         ' Each inner query takes the 5 newest notes, and UNION merges them without duplicates. The
         ' outer DISTINCT TOP(5) then keeps at most 5 of the merged notes, ordered alphabetically.
         SQL = "SELECT distinct top(5) * FROM (" & vbCrLf & _
-                "SELECT top(5) nota_non_sostituibile, '' as codice FROM seltaren_ricette_temp WHERE codice = '" & codice_paz.ToString & "' AND (nota_non_sostituibile <> '' and isnull(nota_non_sostituibile_codice,'') = '') ORDER BY inserimento_data desc" & vbCrLf & _
+                "SELECT * FROM (SELECT top(5) nota_non_sostituibile, '' as codice FROM seltaren_ricette_temp WHERE codice = '" & codice_paz.ToString & "' AND (nota_non_sostituibile <> '' and isnull(nota_non_sostituibile_codice,'') = '') ORDER BY inserimento_data desc) as T1" & vbCrLf & _
                 "UNION " & vbCrLf & _
-                "SELECT top(5) D.nota_non_sostituibile, '' as codice FROM seltaren_ricette_dettaglio as D left join seltaren_ricette as R on D.id = R.rowguid WHERE R.codice = '" & codice_paz.ToString & "' AND (nota_non_sostituibile <> '' and isnull(nota_non_sostituibile_codice,'') = '') ORDER BY D.inserimento_data desc" & vbCrLf & _
+                "SELECT * FROM (SELECT top(5) D.nota_non_sostituibile, '' as codice FROM seltaren_ricette_dettaglio as D left join seltaren_ricette as R on D.id = R.rowguid WHERE R.codice = '" & codice_paz.ToString & "' AND (nota_non_sostituibile <> '' and isnull(nota_non_sostituibile_codice,'') = '') ORDER BY D.inserimento_data desc) as T2" & vbCrLf & _
                 ") as A order by nota_non_sostituibile"
         Dim dt_note As New DataTable
         ' The blank row is only added when the query returns "OK". Otherwise dt_note stays empty
