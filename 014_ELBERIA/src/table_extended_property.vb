@@ -23,6 +23,7 @@ Public Class table_extended_property
     Public Function clone(ByRef DB As SQL) As table_extended_property
         Dim TRS As New table_extended_property(table, name)
         TRS.name = name
+        TRS.valore = valore
         Return TRS
     End Function
 
