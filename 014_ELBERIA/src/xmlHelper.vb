@@ -87,17 +87,26 @@ Public Class xmlHelper
 
     Public Function ManualEscaping(ByVal Testo As String) As String
         Dim tmpTesto As String
-        Dim accenti As New List(Of Char)
-        For Each a As Char In Testo.ToCharArray()
-            ' Every character above 126, including 127, is escaped as a decimal entity.
-            If AscW(a) > 126 Then
-                ' Each distinct character is stored once, so Replace runs once per character.
-                If accenti.IndexOf(a) < 0 Then accenti.Add(a)
+        Dim accenti As New List(Of String)
+        Dim i As Integer = 0
+        While i < Testo.Length
+            If Char.IsSurrogatePair(Testo, i) Then
+                Dim coppia As String = Testo.Substring(i, 2)
+                If accenti.IndexOf(coppia) < 0 Then accenti.Insert(0, coppia)
+                i += 2
+            Else
+                Dim a As Char = Testo(i)
+                ' Every character above 126, including 127, is escaped as a decimal entity.
+                If AscW(a) > 126 Then
+                    ' Each distinct character is stored once, so Replace runs once per character.
+                    If accenti.IndexOf(a.ToString()) < 0 Then accenti.Add(a.ToString())
+                End If
+                i += 1
             End If
-        Next
+        End While
         tmpTesto = Testo.Trim
-        For Each a As Char In accenti
-            tmpTesto = tmpTesto.Replace(a, "&#" & AscW(a) & ";")
+        For Each a As String In accenti
+            tmpTesto = tmpTesto.Replace(a, "&#" & If(a.Length = 2, Char.ConvertToUtf32(a, 0), AscW(a)) & ";")
         Next
         Return tmpTesto
     End Function
