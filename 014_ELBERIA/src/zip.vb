@@ -38,9 +38,11 @@ Public Class zip
             ' Any result below 1 counts as failure and returns LastErrorText instead of "OK".
             If (success < 1) Then
                 unzipFile = (zip.LastErrorText)
+                zip.CloseZip()
                 Exit Function
             End If
 
+            zip.CloseZip()
             unzipFile = "OK"
         Catch ex As Exception
             unzipFile = ex.Message
@@ -70,6 +72,7 @@ Public Class zip
             Dim success As Long = zip.Unzip(outDirName)
             If (success < 1) Then
                 unzipFiles = (zip.LastErrorText)
+                zip.CloseZip()
                 Exit Function
             End If
 
@@ -84,6 +87,7 @@ Public Class zip
                 End If
             Next
 
+            zip.CloseZip()
             unzipFiles = "OK"
         Catch ex As Exception
             unzipFiles = ex.Message
@@ -102,6 +106,7 @@ Public Class zip
             zip.OpenZip(inpFileName)
 
             Dim IsProtected As Boolean = zip.IsPasswordProtected(inpFileName)
+            zip.CloseZip()
             If IsProtected Then
                 IsZipFilePretcted = "SI"
                 Exit Function
@@ -126,8 +131,11 @@ Public Class zip
             End If
             zip.NewZip(ZipFilePath)
             ' False turns off recursion, so subdirectory contents are not added.
-            zip.AppendFiles(OriginalFilePath, False)
-            zip.WriteZip()
+            If Not zip.AppendFiles(OriginalFilePath, False) OrElse Not zip.WriteZip() Then
+                ZipFile = zip.LastErrorText
+                zip.CloseZip()
+                Exit Function
+            End If
             zip.CloseZip()
             ZipFile = "OK"
         Catch ex As Exception
@@ -147,9 +155,17 @@ Public Class zip
             zip.NewZip(ZipFilePath)
             ' A Nothing list raises an exception, and its message is returned.
             For Each originalFilePath As String In OriginalFilePaths
-                zip.AppendFiles(originalFilePath, False)
+                If Not zip.AppendFiles(originalFilePath, False) Then
+                    ZipFiles = zip.LastErrorText
+                    zip.CloseZip()
+                    Exit Function
+                End If
             Next
-            zip.WriteZip()
+            If Not zip.WriteZip() Then
+                ZipFiles = zip.LastErrorText
+                zip.CloseZip()
+                Exit Function
+            End If
             zip.CloseZip()
             ZipFiles = "OK"
         Catch ex As Exception
@@ -179,6 +195,7 @@ Public Class zip
             MsgBox(ex.Message)
         End Try
         Dim ret As String = ""
+        If inflatedBytes Is Nothing Then Return ret
 
         Dim utf As New System.Text.UTF8Encoding
         Dim chars() As Char = utf.GetChars(inflatedBytes)

@@ -215,6 +215,7 @@ namespace Chilkat
                 _toAdd.Add(new KeyValuePair<string, string>(name, f));
                 _entries.Add(new ZipEntry(this, name, false, null, null));
             }
+            if (found.Length == 0) LastErrorText = "No file matches " + filePattern;
             return found.Length > 0;
         }
 
