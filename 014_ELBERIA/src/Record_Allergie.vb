@@ -117,11 +117,12 @@ Public Class Record_Allergie
         strSQLsinc & _
         " WHERE rowguid = '{" & rowguid.ToString & "}'"
     If return_script Then
+      If db.Archivio_Rete <> "" Then decode()
       Return strSQL & ";"
     Else
       rc = db.ExecCommand(strSQL)
-      ' Restores plain text once the statement has run. When return_script is True the method
-      ' returns before this line, so descrizione and codice_atc stay encoded in the object.
+      ' Restores plain text once the statement has run, as the script path does before it
+      ' returns.
       If db.Archivio_Rete <> "" Then decode()
       scrivi_log(aggiornamento_data, TableName, rowguid, strSQL, rc, loggable, GB.log_updates, GB.log_updates_file, db)
       Return rc

@@ -297,9 +297,9 @@ Public Class Record_Anamnesi
         ' sUpdSync stays empty otherwise, so ultima_sincronizzazione is written only on a network
         ' archive.
         If DB.Archivio_Rete <> "" Then
-            ' code() rewrites the fields on this object in place, and nothing here decodes them
-            ' again. After this call the object holds the encoded values, even when return_script
-            ' is True. Saving the same instance again would run code() over already encoded text.
+            ' code() rewrites the fields on this object in place; they are decoded again once the
+            ' statement has been built, so the object keeps plain values, also when return_script
+            ' is True.
             Me.code()
             sUpdSync = ",ultima_sincronizzazione = " & ValidateData.SQLDateTime(Now)
         End If
@@ -369,6 +369,9 @@ Public Class Record_Anamnesi
             "aggiornamento_medico = " & ValidateData.SQLString(Me.aggiornamento_medico, 0, True) & "," &
             "token_postazione = ''" & sUpdSync &
             " WHERE rowguid = '{" & Me.rowguid.ToString() & "}'"
+        If DB.Archivio_Rete <> "" Then
+            Me.decode()
+        End If
 
         ' With return_script the statement is returned with a trailing ";" and is neither executed
         ' nor logged.

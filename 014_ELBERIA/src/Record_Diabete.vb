@@ -153,9 +153,10 @@ Public Class Record_Diabete
     & ",token_postazione = ''" _
     & strsql_sinc _
             & " WHERE rowguid = '{" & rowguid.ToString & "}'"
-        ' Returns the statement without running it. decode is not reached, so with a networked
-        ' archive the document fields stay encoded on the object.
+        ' Returns the statement without running it. With a networked archive the document fields
+        ' are decoded first.
         If return_script Then
+            If DB.Archivio_Rete <> "" Then decode()
             Return strsql & ";"
         End If
         rc = DB.ExecCommand(strsql)

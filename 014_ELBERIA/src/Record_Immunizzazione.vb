@@ -342,9 +342,10 @@ Public Class Record_Immunizzazione
                     ultima_sincronizzazione & _
                     " WHERE rowguid = '{" & rowguid.ToString & "}'"
         ' With return_script the statement is returned here with a trailing ";" and is not
-        ' executed. rc is left unchanged, and the decode below is skipped, so on a networked
-        ' archive the eight fields remain encoded in this object.
+        ' executed. rc is left unchanged, and on a networked archive the eight fields are decoded
+        ' first.
         If return_script = True Then
+            If DB.Archivio_Rete <> "" Then decode()
             Return strSQL & ";"
         Else
             rc = DB.ExecCommand(strSQL)

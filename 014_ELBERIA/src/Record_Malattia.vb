@@ -190,6 +190,7 @@ Public Class Record_Malattia
         ' This only returns the built statement with a trailing semicolon. Nothing is executed or
         ' logged.
         If return_script Then
+            If DB.Archivio_Rete <> "" Then Me.decode()
             Return sqlc & ";"
         End If
 

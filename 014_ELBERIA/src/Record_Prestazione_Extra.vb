@@ -279,9 +279,11 @@ Public Class Record_Prestazione_Extra
                                   " WHERE rowguid = '{" & rowguid.ToString() & "}'"
 
         ' With return_script the statement is returned with a trailing ";" and is neither executed
-        ' nor logged. For a networked archive the fields are left in their coded form on this
-        ' path, because the decode below is never reached.
-        If return_script Then Return strUpdate & ";"
+        ' nor logged. For a networked archive the fields are decoded first.
+        If return_script Then
+            If DB.Archivio_Rete <> "" Then decode()
+            Return strUpdate & ";"
+        End If
 
         rc = DB.ExecCommand(strUpdate)
         If DB.Archivio_Rete <> "" Then

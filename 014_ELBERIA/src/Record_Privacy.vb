@@ -99,6 +99,7 @@ Public Class Record_Privacy
         Dim strsql As String = "UPDATE seltaren_privacy set concedi = " & validatedata.SQLString(concedi, 0, True) & ",nega = " & validatedata.SQLString(nega, 0, True) & ",abilitati = " & validatedata.SQLString(abilitati, 0, True) & ",preclusi = " & validatedata.SQLString(preclusi, 0, True) & ",inserimento_data = " & validatedata.SQLDateTime(inserimento_data) & ",inserimento_medico = " & validatedata.SQLString(inserimento_medico, 0, True) & ",aggiornamento_data = " & validatedata.SQLDateTime(aggiornamento_data) & ",aggiornamento_medico = " & validatedata.SQLString(aggiornamento_medico, 0, True) & ",token_postazione = ''" & extra & " WHERE rowguid = '{" & rowguid.ToString & "}'"
         ' With return_script the statement comes back with a trailing ";" and nothing is executed.
         If return_script = True Then
+            If DB.Archivio_Rete <> "" Then Me.decode()
             Return strsql & ";"
         Else
             rc = DB.ExecCommand(strsql)

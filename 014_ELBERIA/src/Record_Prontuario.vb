@@ -51,7 +51,7 @@ Public Class Record_Prontuario
         ' the column keeps its stored value.
         If DB.Archivio_Rete <> "" Then
             ' code() runs before the values are formatted into the query, and decode() runs after
-            ' execution. When return_script is True, decode() is not called.
+            ' execution, or before the statement is returned when return_script is True.
             code()
             LastSyncTime = ",ultima_sincronizzazione = " & ValidateData.SQLDateTime(Now())
         End If
@@ -81,6 +81,7 @@ Public Class Record_Prontuario
                                 "token_postazione = ''" & LastSyncTime & " WHERE rowguid = '{" & rowguid.ToString & "}'"
 
         If return_script Then
+            If DB.Archivio_Rete <> "" Then decode()
             Return myQuery & ";"
         Else
             rc = DB.ExecCommand(myQuery)

@@ -149,9 +149,12 @@ Public Class Record_Protocollo
            " WHERE rowguid = '{" & rowguid.ToString & "}'"
 
 
-        ' Returns the statement without running it. code() has already run by this point and
-        ' decode() is skipped.
-        If return_script Then Return strSQL & ";"
+        ' Returns the statement without running it. code() has already run by this point, so
+        ' decode() runs first.
+        If return_script Then
+            If DB.Archivio_Rete <> "" Then decode()
+            Return strSQL & ";"
+        End If
 
         rc = DB.ExecCommand(strSQL)
         ' Undoes code() so the in-memory values match what was loaded before the update.

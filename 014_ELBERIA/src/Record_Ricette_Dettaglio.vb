@@ -201,6 +201,7 @@ Public Class Record_Ricette_Dettaglio
                 " WHERE rowguid = '{" & rowguid.ToString & "}'"
         ' Returns the statement without running it and without writing a log line.
         If return_script = True Then
+            If DB.Archivio_Rete <> "" Then decode()
             Return strSQL & ";"
         End If
         rc = DB.ExecCommand(strSQL)

@@ -393,6 +393,7 @@ Public MustInherit Class Record_Terapia_Base
             ",token_postazione = ''" & tmp_sinc & _
             " WHERE rowguid = '{" & rowguid.ToString & "}'"
         If return_script Then
+            If DB.Archivio_Rete <> "" Then decode()
             Return strSQL & ";"
         Else
             rc = DB.ExecCommand(strSQL)

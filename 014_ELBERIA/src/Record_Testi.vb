@@ -119,8 +119,8 @@ Public Class Record_Testi
         Dim more As String = ""
         If DB.Archivio_Rete <> "" Then
             ' On a network archive testo is encoded in place before it goes into the SQL text and
-            ' decoded again after execution. When return_script is True the method returns before
-            ' that decode, so testo is left in encoded form.
+            ' decoded again after execution, or before the statement is returned when
+            ' return_script is True.
             Me.code()
             more = ",ultima_sincronizzazione = " & ValidateData.SQLDateTime(Now)
         End If
@@ -138,6 +138,7 @@ Public Class Record_Testi
         StrSQL += ",token_postazione = ''" & more & " WHERE rowguid = '{" & rowguid.ToString & "}'"
 
         If return_script Then
+            If DB.Archivio_Rete <> "" Then Me.decode()
             Return StrSQL & ";"
         Else
             rc = DB.ExecCommand(StrSQL)
