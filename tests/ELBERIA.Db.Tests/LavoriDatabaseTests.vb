@@ -87,6 +87,14 @@ Public Class LavoriDatabaseTests
         Assert.Equal(50.5, r.tariffa)
         Assert.Equal("S", r.soggetta_iva)
         Assert.Equal(22.0, r.aliquota_iva)
+        ' un appuntamento spostato a un altro giorno si ritrova con la sua nuova chiave
+        Dim agenda As New Record_Agenda With {.data = New Date(2024, 5, 6), .ora_inizio = 9, .ora_fine = 10, .appuntamento = "CONTROLLO"}
+        Assert.Equal("OK", agenda.Insert(GB.MyDB))
+        agenda.data = New Date(2024, 5, 7)
+        Assert.Equal("OK", agenda.Update(GB.MyDB))
+        Dim spostato As New Record_Agenda
+        Assert.Equal("OK", spostato.ReadByGuid(agenda.rowguid, GB.MyDB))
+        Assert.Equal(New Date(2024, 5, 7), spostato.data)
     End Sub
 
     <Fact>
@@ -103,8 +111,12 @@ Public Class LavoriDatabaseTests
         Assert.Equal("OK", ricetta.Insert(GB.MyDB))
         For i As Integer = 1 To 2
             Dim f As New Record_Ricette_Dettaglio With {.id = ricetta.rowguid, .codice = p.rowguid, .progressivo = i, .pezzi = i, .nome = "FARMACO " & i}
+            If i = 1 Then f.nota_non_sostituibile = "INTOLLERANZA AL LATTOSIO"
             Assert.Equal("OK", f.Insert(GB.MyDB))
         Next
+        ' la nota libera di non sostituibilita' torna dopo le quattro codificate
+        Dim note = Tab_Motivazioni_Non_Sostituibilita.note_non_sostituibilita(p.rowguid, GB)
+        Assert.Equal("INTOLLERANZA AL LATTOSIO", note.Rows(4)("nota_non_sostituibile"))
         Dim farmaci = Record_Ricette.listaFarmaciPrescrizione(ricetta.rowguid, GB.MyDB)
         Assert.Equal({"FARMACO 1", "FARMACO 2"}, farmaci.Values.Select(Function(f) f.nome).OrderBy(Function(n) n).ToArray())
         Dim esenzioni = Record_Esenzione.get_lista_esenzioni_paziente(p.rowguid, GB.MyDB)

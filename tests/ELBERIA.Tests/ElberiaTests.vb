@@ -39,6 +39,9 @@ Public Class ElberiaTests
         Dim conn2 As Data_Connessione = New Data_Connessione().Load(fileConn, rc)
         Assert.Equal("127.0.0.1,14330", conn2.DataSource_Assistiti)
         Assert.Equal("pw-prova", conn2.Password_Assistiti)
+        ' the same object saved again: still encoded once on disk
+        Assert.Equal("OK", conn.Save(fileConn))
+        Assert.Equal("pw-prova", New Data_Connessione().Load(fileConn, rc).Password_Assistiti)
 
         Dim par As New Data_Parametri With {.URL_Rete = "127.0.0.1:8089/"}
         Dim filePar As String = Path.Combine(cartella, "Predefiniti.parametri.xml")
@@ -51,6 +54,11 @@ Public Class ElberiaTests
         Dim tit2 As Data_Titolare = New Data_Titolare().Load(fileTit, GetType(Data_Titolare), rc)
         Assert.Equal("Dott. Prova", tit2.Nome_Titolare)
         Assert.Equal(fileTit, tit2.fileTitolare)
+        ' the region from a six-character ASL code; the autonomous provinces' codes begin with 04
+        Assert.True(tit2.isLombardia)
+        Dim bolzano As New Data_Titolare With {.Codice_ASL = "041101"}
+        Assert.True(bolzano.isProvBolzano)
+        Assert.False(bolzano.isProvTrento)
     End Sub
 
     ' ELB-12: field encryption round trip, and password hashes.
@@ -93,6 +101,8 @@ Public Class ElberiaTests
         Assert.Equal("OK", zip.unzipFiles(archivio, uscita, "Segreta123", nomi))
         Assert.Equal({"referto.txt"}, nomi.ToArray)
         Assert.Equal(testo, File.ReadAllText(Path.Combine(uscita, "referto.txt")))
+        ' a missing source file makes no archive
+        Assert.NotEqual("OK", zip.ZipFile(Path.Combine(cartella, "vuoto.zip"), Path.Combine(cartella, "manca.txt")))
     End Sub
 
     ' ELB-7: in-memory code tables.
@@ -127,6 +137,14 @@ Public Class ElberiaTests
         Assert.Equal("'{0A1B2C3D-4E5F-6071-8293-A4B5C6D7E8F9}'", ValidateData.SQLGuid(g))
         Assert.Equal("NULL", ValidateData.SQLGuid(Guid.Empty))
         Assert.Equal("-12", ValidateData.SQLInteger(-12))
+        ' the literals a view gives for a row keep the sign
+        Dim numeri As New DataTable
+        numeri.Columns.Add("intero", GetType(Integer))
+        numeri.Columns.Add("decimale", GetType(Double))
+        numeri.Rows.Add(-12, -3.5)
+        Dim vista As New myDataView(numeri)
+        Assert.Equal("-12", vista.getSQLInteger(0, "intero"))
+        Assert.Equal("-3.5", vista.getSQLDouble(0, "decimale"))
         Dim culturaPrima = Threading.Thread.CurrentThread.CurrentCulture
         Try
             Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("it-IT")
@@ -182,6 +200,10 @@ Public Class ElberiaTests
         Assert.Equal(Record_Esenzione_Base.EnumTipoEsenzioneTotale.Tutti, es.totale)
         Assert.True(es.status)
         Assert.True(es.valida)
+        ' a flag list stored with seven entries takes the eighth kind's flag
+        es.m_Biffatura_R_DB = "||||||"
+        es.Biffatura_R(Record_Esenzione_Base.EnumTipoAssociazioneEsenzione.Libera) = True
+        Assert.True(es.Biffatura_R(Record_Esenzione_Base.EnumTipoAssociazioneEsenzione.Libera))
         Dim script As String = es.UpdateNet(db, "", True)
         Assert.Contains("'{" & riga.ToString.ToUpper & "}'", script)
         Assert.Contains("'2030-01-31T00:00:00.000'", script)

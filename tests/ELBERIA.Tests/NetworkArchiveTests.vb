@@ -31,4 +31,19 @@ Public Class NetworkArchiveTests
         End Using
     End Sub
 
+    ' ELB-11: the update script for the network archive carries the encoded fields, and the record
+    ' in memory keeps its plain values and its type, also when it was never loaded.
+    <Fact>
+    Public Sub ELB11_script_per_l_archivio_di_rete_e_record_in_chiaro()
+        Dim db As New SQL([Global].GB)
+        db.Archivio_Rete = "studio1"
+        Dim esame As New Record_Esami_Dettaglio With {.codice = Guid.NewGuid, .tipo = "LA", .nome = "EMOCROMO"}
+        Dim script As String = esame.UpdateNet(db, True)
+        Assert.Contains("tipo = 'LA'", script)
+        Assert.DoesNotContain("EMOCROMO", script)
+        Assert.Equal("EMOCROMO", esame.nome)
+        Assert.Equal("LA", esame.tipo)
+        Assert.Contains("nome = '" & New Security().code("EMOCROMO") & "'", esame.UpdateNet(db, True))
+    End Sub
+
 End Class
