@@ -415,10 +415,11 @@ Public Class Record_Immunizzazione
 
 
             ' data_somministrazione is inserted as text, so it must be in a form the server can
-            ' compare with data_ultima. Quotes in the values are doubled.
+            ' compare with data_ultima. Quotes in the values are doubled. On a networked archive
+            ' categoria is stored encoded, so the value is encoded as UpdateNet stores it.
             str = "SELECT * FROM seltaren_immunizzazioni WHERE campagna_vaccinale = '" & Replace(campagna_vaccinale, "'", "''") & "' AND " &
-                "categoria = '" & valore_categoria & "' AND " &
-                "codice_categoria = '" & guid_paziente.ToString & "' AND " &
+                "categoria = '" & If(db.Archivio_Rete <> "", mySec.code(valore_categoria), valore_categoria) & "' AND " &
+                "codice = '{" & guid_paziente.ToString & "}' AND " &
                 "data_ultima = '" & Replace(data_somministrazione, "'", "''") & "'"
             rc = Me.Read(str, db)
             Return rc

@@ -95,6 +95,12 @@ Public Class LavoriDatabaseTests
         Dim spostato As New Record_Agenda
         Assert.Equal("OK", spostato.ReadByGuid(agenda.rowguid, GB.MyDB))
         Assert.Equal(New Date(2024, 5, 7), spostato.data)
+        ' la prima vaccinazione della campagna si ritrova per paziente quando il codice record non c'e'
+        Dim vaccino As New Record_Immunizzazione With {.codice = p.rowguid, .categoria = "10", .campagna_vaccinale = "2024", .data_ultima = New Date(2024, 10, 15)}
+        Assert.Equal("OK", vaccino.Insert(GB.MyDB))
+        Dim prima As New Record_Immunizzazione
+        Assert.Equal("OK", prima.CercaRecordSOLE("SOLE-1", p.rowguid, "20241015", "16", "2024", GB.MyDB))
+        Assert.Equal(vaccino.rowguid, prima.rowguid)
     End Sub
 
     <Fact>
