@@ -122,6 +122,7 @@ Public Module StreamHelper
             Loop
             '' ricrea l'oggetto in memoria
             Dim tempsource As New IO.MemoryStream(Myinputbytes)
+            formatter.Binder = New SoloTesto
             obj = formatter.Deserialize(tempsource)
             tempsource.Close()
             rc = "OK"
@@ -132,5 +133,13 @@ Public Module StreamHelper
         End Try
         Return retval
     End Function
+
+    '' i messaggi sono sempre testo (NetObject.SaveToMemoryString): ogni altro tipo viene rifiutato
+    Private Class SoloTesto
+        Inherits System.Runtime.Serialization.SerializationBinder
+        Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+            Throw New System.Runtime.Serialization.SerializationException("Tipo non ammesso: " & typeName)
+        End Function
+    End Class
 
 End Module

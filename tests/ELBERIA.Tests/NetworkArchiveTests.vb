@@ -46,4 +46,24 @@ Public Class NetworkArchiveTests
         Assert.Contains("nome = '" & New Security().code("EMOCROMO") & "'", esame.UpdateNet(db, True))
     End Sub
 
+    ' ELB-11 over the socket: each message is text; a peer that sends any other object gets KO.
+    <Fact>
+    Public Sub ELB11_dal_socket_si_legge_solo_testo()
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Using client As New Net.Sockets.TcpClient
+            client.Connect(Net.IPAddress.Loopback, CType(listener.LocalEndpoint, Net.IPEndPoint).Port)
+            Using peer = listener.AcceptTcpClient()
+                StreamHelper.WriteObject("<NetObject />", peer.GetStream())
+                StreamHelper.WriteObject(New Collections.ArrayList From {"K2"}, peer.GetStream())
+                Dim rc As String = ""
+                Assert.Equal("<NetObject />", StreamHelper.ReadObject(client.GetStream(), rc))
+                Assert.Equal("OK", rc)
+                Assert.Null(StreamHelper.ReadObject(client.GetStream(), rc))
+                Assert.StartsWith("KO", rc)
+            End Using
+        End Using
+        listener.Stop()
+    End Sub
+
 End Class
