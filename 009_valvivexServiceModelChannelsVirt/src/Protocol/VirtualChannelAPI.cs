@@ -109,20 +109,21 @@ namespace valvivex.ServiceModel.Channels.VirtualChannel.Protocol
         }
 
         /// <summary>
-        /// Runs on a thread-pool thread on each tick; the timer is stopped while subscribers handle
-        /// data, so ticks that come meanwhile are lost.
+        /// Runs on a thread-pool thread on each tick; the timer is stopped while the tick reads the
+        /// channel and subscribers handle data, so ticks that come meanwhile are lost and no two
+        /// ticks read the same message.
         /// </summary>
         private void TimerElapsed(object sender, System.Timers.ElapsedEventArgs e)
         {
+            _timer.Stop();
             var readedData = ReadLoop();
             if (!string.IsNullOrEmpty(readedData))
             {
-                _timer.Stop();
                 var args = new DataReceivedEventArgs();
                 args.Data = readedData;
                 DataReceived(args);
-                _timer.Start();
             }
+            _timer.Start();
         }
 
         public event EventHandler<DataReceivedEventArgs> OnDataReceived;
