@@ -489,8 +489,8 @@ namespace valvivex.Integra.Connector
 
             System.ServiceModel.Channels.Binding binding = null;
             // Uri lowercases the scheme, so the exact match holds. Any other scheme, including
-            // https, gets BasicHttpBinding. A relative or malformed endpoint throws
-            // UriFormatException.
+            // https, gets WSDualHttpBinding, the HTTP binding that carries the callback. A relative
+            // or malformed endpoint throws UriFormatException.
             if (uri.Scheme == "net.pipe")
             {
                 // Named pipes are used without transport security.
@@ -502,13 +502,13 @@ namespace valvivex.Integra.Connector
             }
             else
             {
-                binding = new BasicHttpBinding();
+                binding = new WSDualHttpBinding();
             }
 
             CustomBinding customBinding = new CustomBinding(binding);
 
             // Only the pipe and TCP bindings carry a binary encoder. For HTTP nothing is found and
-            // the text encoder keeps its own version.
+            // the text encoder keeps its own version, which is already Soap12WSAddressing10.
             var messageEncodingBindingElement = customBinding.Elements.Find<BinaryMessageEncodingBindingElement>();
 
             if (messageEncodingBindingElement != null)

@@ -64,7 +64,7 @@ namespace valvivex.Integra.Gateway
 
         /// <summary>
         /// ServiceHost del gateway all'endpoint dato, con il binding che il connettore sceglie per
-        /// lo stesso schema (net.pipe senza sicurezza, net.tcp, altrimenti http) e l'encoder
+        /// lo stesso schema (net.pipe senza sicurezza, net.tcp, altrimenti http duale) e l'encoder
         /// binario in Soap12WSAddressing10.
         /// </summary>
         public static ServiceHost CreateServiceHost(string endpoint)
@@ -81,7 +81,7 @@ namespace valvivex.Integra.Gateway
             }
             else
             {
-                binding = new BasicHttpBinding();
+                binding = new WSDualHttpBinding();
             }
 
             var customBinding = new CustomBinding(binding);
